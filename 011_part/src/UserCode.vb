@@ -1,0 +1,2199 @@
+Option Compare Text
+
+Imports Foxtable
+
+''' <summary>
+''' Handlers for ribbon buttons, context commands and menus. Most forward straight to a Syscmd
+''' command acting on the current table. Option Compare Text applies, so the string comparisons on
+''' table names and soutype ignore case.
+''' </summary>
+Public Module UserCode
+
+
+    ''' <summary>
+    ''' Range menu opening. Fill commands show only while the current table allows editing. A
+    ''' current table must exist.
+    ''' </summary>
+    Sub AgPKpnZYpTfodbuPl(ByVal e As Foxtable.ContextMenuEventArgs)
+        If OO_00oOO.CurrentTable.AllowEdit Then
+            OO_00oOO.ContextMenus.Items("Range").Items("SerialFill").Visible = True
+            OO_00oOO.ContextMenus.Items("Range").Items("RepeatFill1").Visible = True
+        Else
+            OO_00oOO.ContextMenus.Items("Range").Items("SerialFill").Visible = False
+            OO_00oOO.ContextMenus.Items("Range").Items("RepeatFill1").Visible = False
+        End If
+    End Sub
+
+    Sub AvWac7l0CkrHaxE6E(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.SameHour()
+    End Sub
+    Sub A0V8lPbhu23FkEjY6(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Column.UnFreeze()
+    End Sub
+    Sub AT178fQjx0DsJ0P3D(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Row.MoveUp()
+    End Sub
+    Sub At53nu9ZiZcHozTYG(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.RelationFilter()
+    End Sub
+    Sub AYw43FclctZimSQYM(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.FilterByMonth(12)
+    End Sub
+    Sub Av5DX1dvpbJ0t28kS(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.Import()
+    End Sub
+    Sub ALY4HKOTHQAgkS6tO(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Column.ChangeTextAlign(Foxtable.TextAlignEnum.Center)
+    End Sub
+    Sub Amn8qJetpXIRBesEo(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+        Syscmd.Filter.StateFilter(Foxtable.StateFilterEnum.Added)
+    End Sub
+    Sub A7Sb2Fk6O5qwTpXLe(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.QuickMerge()
+    End Sub
+    Sub AzcAVvl8eDL7jeB0y(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Column.ChangeTextAlign(Foxtable.TextAlignEnum.Right)
+    End Sub
+    Sub A8RcjtJYRWTk2Rhkq(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.LessThan(False)
+    End Sub
+    Sub AmrOpKZpp6h5WJnah(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Edit.SerialFill()
+
+    End Sub
+    Sub APdqU0aFXlkxj5zon(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.OuterTableManager()
+    End Sub
+    Sub AT2zGOZSX7aC0nnJX(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.FilterByQuarter(2)
+
+    End Sub
+    Sub AtESUZ3dtjPSrLHcG(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.NotStartsWith()
+    End Sub
+    Sub AI49eQe2Ewc2eSY94(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.FilterByQuarter(4)
+
+    End Sub
+    Sub AbZdcrC40QwEidokn(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Row.UnLock()
+    End Sub
+    Sub AvFdCjK9uxUa3bbdg(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.QuickExport()
+    End Sub
+    Sub AKR69SKIXmxfExGqj(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Column.Hide()
+    End Sub
+    Sub Aa1x9F1JplLQ95FHC(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.NotLessThan(False)
+    End Sub
+    Sub AfJeWHg4YAauQfhTb(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.FilterByMonth(3)
+
+
+    End Sub
+    Sub AoxzptCCqSCiq5GRH(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Row.Lock()
+    End Sub
+    Sub AJTfmtRkD88MSXKnv(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        ' Help opens from help.chm in the project folder at the index.htm topic, before the app
+        ' window is shown.
+        Help.ShowHelp(Nothing, OO_00oOO.ProjectPath & "help.chm", HelpNavigator.Topic, "index.htm")
+        OO_00oOO.ShowAppWindow("让OZON开店更轻松", 2)
+    End Sub
+    Sub A12b5sd594obXB08D(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Table.Load()
+    End Sub
+    Sub Ac48L6PEdI7Kqj5tZ(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Table.MoveRight()
+    End Sub
+    Sub AqWCtpcezndvsSeqH(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Column.InsertExpressionColumn()
+    End Sub
+    Sub AR7s9ZbuKkE8o3gNX(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.NotNull()
+    End Sub
+    Sub AZz5mz9iERfzGbsjN(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Edit.Delete()
+    End Sub
+    Sub A2zLJ15xEzMN0brY0(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.FilterByMonth(2)
+    End Sub
+    Sub AmPsEVmU9ZCIAd3KI(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Row.Delete()
+    End Sub
+    Sub AcaHrQhI00LxCHphw(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.SameMinute()
+    End Sub
+    Sub AZv8LbsZgJOs9FFh2(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Column.Modify()
+    End Sub
+    Sub ArbTrZfgIbeANwyYh(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.ExportToExcel()
+    End Sub
+    Sub AvHOPtfKTAbRE6cLO(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+
+        ' Raises CurrentCellChanged on the current table so the code that reacts to cell changes
+        ' runs again with the new ribbon setting.
+        OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
+    End Sub
+    ''' <summary>
+    ''' Relabels the comparison items for date or numeric columns. Other types keep whatever text
+    ''' was set before. Needs a current table with a selected column.
+    ''' </summary>
+    Sub AZV4PiqANKhMWczsO(ByVal e As Foxtable.RibbonMenuButtonEventArgs)
+        Dim table As Table = OO_00oOO.CurrentTable
+        Dim menubtn As RibbonMenu.MenuButton = e.MenuButton
+        Dim col As Col = table.Cols(table.ColSel)
+        Dim less As RibbonMenu.Button = CType(menubtn.Items("Less"), RibbonMenu.Button)
+        Dim lessOrEqual As RibbonMenu.Button = CType(menubtn.Items("LessOrEqual"), RibbonMenu.Button)
+        Dim more As RibbonMenu.Button = CType(menubtn.Items("More"), RibbonMenu.Button)
+        Dim moreOrEqual As RibbonMenu.Button = CType(menubtn.Items("MoreOrEqual"), RibbonMenu.Button)
+        If col.IsDate Then
+            less.Text = "早于..."
+            more.Text = "晚于..."
+            lessOrEqual.Text = "不晚于..."
+            moreOrEqual.Text = "不早于..."
+        ElseIf col.IsNumeric Then
+            less.Text = "小于..."
+            more.Text = "大于..."
+            lessOrEqual.Text = "不大于..."
+            moreOrEqual.Text = "不小于..."
+        End If
+    End Sub
+
+
+    Sub AhG9huuBW1YwtAp2Q(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Sort.Ascending()
+
+    End Sub
+    Sub Ai2gDXUZ85RJ3ZDAx(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Row.AddNews(-1)
+    End Sub
+    Sub AF2TwB0bE87WqkUjN(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.Between()
+    End Sub
+    Sub AS4cd5xJca4oXf5lq(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.Backup("", False)
+    End Sub
+    Sub Awe2xMkb3kby7dqio(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Sort.Descending()
+    End Sub
+
+    Sub AguieGWy6L23lAZnb(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Column.Width()
+    End Sub
+    Sub ABabeXa5ZiDw2l0nI(ByVal e As Foxtable.RibbonSplitButtonEventArgs)
+
+        Syscmd.Column.InsertDataColumn()
+    End Sub
+    Sub AWG0eV0E938f5v6LA(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.FilterBoolean(False)
+    End Sub
+    Sub ADc49Yks6KRsBC4lr(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.ModifyOuterDataSource()
+    End Sub
+    Sub ANyVySJm8QP7b5PYy(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.SameWeek()
+    End Sub
+    Sub Ad4rWDdHqvOq5D4Io(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Row.Height()
+    End Sub
+    Sub AQ3CQI7ZQbw2EQeiM(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Row.MoveDown()
+    End Sub
+    Sub AekcmD89JPJYGQvZV(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.Unequal(True)
+    End Sub
+    Sub AULHTt5PZyUDuRDmu(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Table.ModiStructure()
+    End Sub
+    Sub AVJoDE6zX2AyGes4e(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.ModifyProperty()
+    End Sub
+    Sub A4Yn0zXcAKAyPFTJ9(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.SameDay()
+    End Sub
+    Sub AzB5kt1KCzKM40kWk(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.Expression()
+    End Sub
+    Sub AsLmDMVGMVnr3S19l(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.Version()
+    End Sub
+    Sub AQyV6HWTSPfglAS6W(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.Equal(True)
+
+    End Sub
+    ''' <summary>
+    ''' Opens the upstream source document of the current row, chosen by the row's soutype. Its key
+    ''' is the code in soucode.
+    ''' </summary>
+    Sub AcFqWSfNgOIlDWWwD(ByVal e As Foxtable.ContextCommandEventArgs)
+        Dim idstr As String, cbupdate As String, vnd As Foxtable.DataRow
+
+        Dim lkform As String, fldtab As String, souid As String, soucode As String '联查的页面名称， 联查的字段名称，主体表名称 ，来源表名称
+        Dim srtab As String                                                                         '联查操作后,要加载剩余排序的重建表
+        Dim loadtabname As String, fcontent As String
+        Dim frmz As Foxtable.WinForm.Form
+        Dim tb As Foxtable.Table = OO_00oOO.CurrentTable
+
+        ' Rows with no souid, and rows from xx_jhbusiness, stop with a message before any form or
+        ' data is touched.
+        If tb.Current.IsNull("souid") Then
+            MessageBox.Show("当前记录行没有来源ID，联查失败！", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return
+        ElseIf tb.Current.Item("soutype") = "xx_jhbusiness" Then
+            MessageBox.Show("当前行来源于需求计划，不支持联查，请到 [计划维护与备份查询] 中查询！", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return
+        End If
+
+        ' Each soutype sets lkform (form), fldtab (header table), srtab (detail table), idstr
+        ' (code column matched against soucode), cbupdate (function run after loading) and
+        ' loadtabname (passed to that function). A soutype that is not listed leaves all of these
+        ' unset. Adding a source type means adding a branch here.
+        If tb.Current.Item("soutype") = "销售报价单" Then
+            lkform = "ck_sa_bjd"
+            fldtab = "sa_bjd"
+            srtab = "sa_bjds"
+            idstr = "bjcode"
+            cbupdate = "SxGbcstate"
+            loadtabname = "ck_sa_bjd"
+        ElseIf tb.Current.Item("soutype") = "xx_sobusiness" Or tb.Current.Item("soutype") = "销售订单" Then
+            lkform = "ck_sa_sod"
+            fldtab = "sa_sod"
+            srtab = "sa_sods"
+            idstr = "socode"
+            cbupdate = "SxGbcstate"
+            loadtabname = "ck_sa_sod"
+        ElseIf tb.Current.Item("soutype") = "xx_fhbusiness" Then
+            lkform = "ck_sa_fhd"
+            fldtab = "sa_fhd"
+            srtab = "sa_fhds"
+            idstr = "fhcode"
+            cbupdate = "SxGbcstate"
+            loadtabname = "dj_sa_fhd"
+        ElseIf tb.Current.Item("soutype") = "xx_bjbusiness" Then
+            lkform = "ck_sa_bjd"
+            fldtab = "sa_bjd"
+            srtab = "sa_bjds"
+            idstr = "bjcode"
+        ElseIf tb.Current.Item("soutype") = "xx_xjbusiness" Then
+            lkform = "ck_pu_xjd"
+            fldtab = "pu_xjd"
+            srtab = "pu_xjds"
+            idstr = "xjcode"
+            cbupdate = "SxGbcstate"
+            loadtabname = "ck_sa_bjd"
+        ElseIf tb.Current.Item("soutype") = "xx_pobusiness" Then
+            lkform = "ck_pu_pod"
+            fldtab = "pu_pod"
+            srtab = "pu_pods"
+            idstr = "pocode"
+            cbupdate = "SxGbcstate"
+            loadtabname = "ck_pu_pod"
+        ElseIf tb.Current.Item("soutype") = "xx_wobusiness" Then
+            lkform = "ck_pu_wod"
+            fldtab = "pu_wod"
+            srtab = "pu_wods"
+            idstr = "wocode"
+            cbupdate = "SxGbcstate"
+            loadtabname = "ck_pu_wod"
+        ElseIf tb.Current.Item("soutype") = "xx_mobusiness" Then
+            lkform = "ck_mc_mod"
+            fldtab = "mc_mod"
+            srtab = "mc_mods"
+            idstr = "mocode"
+            cbupdate = "SxGbcstate"
+            loadtabname = "ck_mc_mod"
+        ElseIf tb.Current.Item("soutype") = "xx_prbusiness" Then
+            lkform = "ck_mc_pud"
+            fldtab = "mc_pud"
+            srtab = "mc_puds"
+            idstr = "pucode"
+            cbupdate = "SxGbcstate"
+            loadtabname = "ck_mc_pud"
+        ElseIf tb.Current.Item("soutype") = "xx_thbusiness" Then
+            lkform = "ck_sa_fhd"
+            fldtab = "sa_fhd"
+            srtab = "sa_fhds"
+            idstr = "fhcode"
+            cbupdate = "SxGbcstate"
+            loadtabname = "dj_sa_thd"
+        ElseIf tb.Current.Item("soutype") = "xx_pdbusiness" Then
+            lkform = "ck_st_pdd"
+            fldtab = "st_pdd"
+            srtab = "st_pdds"
+            idstr = "pdcode"
+            cbupdate = "SxStcstate"
+            loadtabname = "ck_st_pdd"
+        ElseIf tb.Current.Item("soutype") = "xx_dbbusiness" Then
+            lkform = "ck_st_dbd"
+            fldtab = "st_dbd"
+            srtab = "st_dbds"
+            idstr = "dbcode"
+            cbupdate = "SxStcstate"
+            loadtabname = "ck_st_dbd"
+        ElseIf tb.Current.Item("soutype") = "xx_sqbusiness" Then
+            lkform = "ck_st_crksqd"
+            fldtab = "st_crksqd"
+            srtab = "st_crksqds"
+            idstr = "crcode"
+            cbupdate = "SxStcstate"
+            loadtabname = "ck_st_crksqd"
+
+        End If
+        ' The sy_from row must exist for the translated name of lkform, since vnd is used without
+        ' a Nothing check.
+        vnd = OO_00oOO.DataTables("sy_from").Find("menuname ='" & OO_00oOO.Functions.Execute("MessFanyi", lkform, ProjectConfig.GetConfigValue("LangSet", "CN")) & "'", "", 0)
+
+        ' Each comma-separated part of runcode is passed to Loadtab as written, without trimming.
+        If vnd.IsNull("runcode") = False Then
+            fcontent = vnd.Item("runcode")
+            ' 判断所执行命令有无逗号，如有，分别执行
+            If fcontent.Contains(",") Then
+                For Each s As String In fcontent.Split(",")
+                    OO_00oOO.Functions.Execute("Loadtab", s)
+
+                Next
+            Else  '只执行一个命令
+                OO_00oOO.Functions.Execute("Loadtab", fcontent)
+            End If
+
+        End If
+
+
+        ' Only the part before the first "-" is used as the document code. "SO1001-3" gives
+        ' "SO1001"; a value with no "-" is used whole.
+        souid = tb.Current.Item("soucode")
+        If souid.Contains("-") Then
+            soucode = souid.Split("-")(0)
+        Else
+            soucode = souid
+        End If
+
+        ' This refuses while the target form is open with its header table editable, because the
+        ' reload would replace the document being edited.
+        If OO_00oOO.Forms(lkform).Opened AndAlso OO_00oOO.Tables(fldtab).AllowEdit Then
+            MessageBox.Show("当前打开的界面有单据正在编辑,请保存后再试!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return
+        End If
+        OO_00oOO.Forms(lkform).Show(Int32.MaxValue, Int32.MaxValue)
+        ' Single quotes are doubled for the filter literal, so O'Brien becomes 'O''Brien'.
+        ' Children load after the header so LoadChildren has header IDs to match.
+        OO_00oOO.DataTables(fldtab).LoadFilter = idstr & " = '" & soucode.Replace("'", "''") & "'"
+        OO_00oOO.DataTables(fldtab).Load(False)
+        OO_00oOO.DataTables(fldtab).LoadChildren(srtab, "ID", "ID")
+        ' The grid filter matches the load filter, so only this document shows.
+        OO_00oOO.Tables(fldtab).Filter = idstr & " = '" & soucode.Replace("'", "''") & "'"
+
+        ' cbupdate and BtnQxsz both run only after the data is loaded, so they work on the
+        ' requested document.
+        OO_00oOO.Functions.Execute(cbupdate, lkform, fldtab, loadtabname)
+        frmz = OO_00oOO.Forms(lkform)
+        OO_00oOO.Functions.Execute("BtnQxsz", frmz)
+    End Sub
+    Sub AQShIoBUirbuRv0el(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.NewExcelTemplate()
+    End Sub
+    Sub AYwtVcgl9W5dQ6Vt9(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.FilterBoolean(True)
+    End Sub
+    Sub AfhOD0ziZF2z87Cds(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Row.HideSelectedRows()
+    End Sub
+    Sub AJHWZVJOtvF1wkpkl(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Column.Hide()
+    End Sub
+    Sub An3mxiBLVedknddAq(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Edit.RepeatFill()
+    End Sub
+    Sub AJwNCyLWEpu3FnHMl(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        OO_00oOO.MainTable.SetLoadTree()
+    End Sub
+    Sub AZiZkK3UMuR9e6Fgq(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Sort.UnSort()
+    End Sub
+    Sub Af2hjLz6IVIisb2Py(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Column.Freeze()
+    End Sub
+    Sub Au0N2UtDdukGkdx7z(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.SetFileWatcher()
+    End Sub
+    Sub A5H6cv13udSVd8WkA(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.NotLessThan(False)
+    End Sub
+    Sub AwPXecCKqW9c5pQ0L(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Column.UnHide()
+    End Sub
+    Sub AQjyIB3oRRMufKFBu(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Row.MoveUp()
+    End Sub
+    Sub AhqyIjGp8ZkgmFGbQ(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.StartsWith()
+    End Sub
+    Sub AIaXunQm7Ccux8AiY(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Column.MoveRight()
+    End Sub
+    Sub A7iShSehCDXsTg1AC(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.FilterByQuarter(2)
+    End Sub
+    Sub AHISfecEM73lItrDP(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.StartsWith()
+    End Sub
+    Sub AiWWMZK6o3ryZteBb(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.FunctionManager()
+    End Sub
+    Sub Ar6xzeOk145MNDuo2(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Sort.Descending()
+
+    End Sub
+    ''' <summary>
+    ''' The Print and DirectPrint handlers differ only in their two flags. Each does nothing when no
+    ''' table is current.
+    ''' </summary>
+    Sub A9sPLgE7NLJ3Gl2tI(ByVal e As Foxtable.RibbonButtonEventArgs)
+        If OO_00oOO.CurrentTable IsNot Nothing Then
+            OO_00oOO.CurrentTable.Print(False, False)
+        End If
+    End Sub
+    Sub A3BMNjCouXQS6c7NW(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.MoreThan(True)
+    End Sub
+    Sub Ax0tGOqFz69Zlz33V(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Table.CodeReportManager()
+    End Sub
+    Sub AFMeE85FnCfd6qxA3(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Column.EditExpression()
+    End Sub
+    Sub A51256WOfGREVsnSy(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.EditMyTimers()
+    End Sub
+    Sub Aairy50Mz25vxBur4(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Row.Clone()
+    End Sub
+
+    Sub Ag0dadte8bCBpbGaP(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.Contains()
+    End Sub
+    Sub AtvIP29e5nys9S6wg(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.Like()
+    End Sub
+    Sub Avf2cD0UxaOVedc6X(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Table.QueryManager()
+    End Sub
+    Sub AMkGu7Mbkg3e79XKj(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.Initialize()
+    End Sub
+    Sub AxPKIjS1tSSU25cOY(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        OO_00oOO.MainTable.OpenFilterTree()
+    End Sub
+    Sub ASVPKkBSprkFoUFNQ(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.Null()
+    End Sub
+    Sub AXJ9XtbrRtVxLOL2B(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.Null()
+    End Sub
+
+    Sub A9LOz7j57orqxbLIJ(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.ShowUnqiueValues()
+    End Sub
+    Sub ApBIAWnTw0qKeL7H8(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.Unequal(True)
+    End Sub
+    ''' <summary>
+    ''' Makes the state-filter toggles match the current table's StateFilter.
+    ''' </summary>
+    Sub APRL0W2AqWwbvuEIs(ByVal e As Foxtable.RibbonMenuButtonEventArgs)
+        Dim menu As RibbonMenu.MenuButton = e.MenuButton
+        Dim state As StateFilterEnum
+
+        ' Without a current table, state is never assigned and keeps the enum's default value.
+        If OO_00oOO.CurrentTable IsNot Nothing Then
+            state = OO_00oOO.CurrentTable.StateFilter
+        End If
+
+
+        ' The second "=" is a comparison, so only the toggle matching state is pressed and all
+        ' others are released.
+        CType(menu.Items("Added"), RibbonMenu.ToggleButton).Pressed = state = StateFilterEnum.Added
+        CType(menu.Items("Modified"), RibbonMenu.ToggleButton).Pressed = state = StateFilterEnum.Modified
+        CType(menu.Items("UnChanged"), RibbonMenu.ToggleButton).Pressed = state = StateFilterEnum.UnChanged
+        CType(menu.Items("Original"), RibbonMenu.ToggleButton).Pressed = state = StateFilterEnum.Original
+        CType(menu.Items("ModifiedOriginal"), RibbonMenu.ToggleButton).Pressed = state = StateFilterEnum.ModifiedOriginal
+        CType(menu.Items("Default"), RibbonMenu.ToggleButton).Pressed = state = StateFilterEnum.Default
+    End Sub
+    Sub AZwPq3alvdWUsGQ80(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.Unequal(False)
+    End Sub
+    Sub AM3Jp99shiaxCU2JO(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.UnFilter()
+    End Sub
+    Sub AtQzmRFQuQMMseNOi(ByVal e As Foxtable.RibbonButtonEventArgs)
+        If OO_00oOO.CurrentTable IsNot Nothing Then
+            OO_00oOO.CurrentTable.DirectPrint(False, False)
+        End If
+
+    End Sub
+    Sub ADRro3ZnBCaRN6ZDu(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Column.UnHide()
+    End Sub
+    Sub AVWi5CdmvpKtCJMF0(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.EndsWith()
+    End Sub
+    Sub Ap2UP8RaRsXWyoqT1(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.NotBetween()
+    End Sub
+    Sub Ar3GYkzW2u46dk4ol(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.Redirect()
+    End Sub
+    Sub AIQynHCjjWSRCEsFn(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Edit.SerialFill()
+    End Sub
+    Sub A3Rqvmr4i6gQleApt(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.FilterByMonth(12)
+
+
+    End Sub
+    Sub AWRH4yWME3gOg1qYl(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.ImportFromXML()
+    End Sub
+    Sub AywJEdjkNQulFqRSN(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Table.MergeFromText()
+    End Sub
+    Sub AyB1s4ttmtOianOqo(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Table.SetFunctionColumn()
+    End Sub
+    Sub ARNBssP81OXFJ804s(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+
+        Syscmd.Table.ToggleSortAndFilter()
+    End Sub
+
+    Sub AUzQ3iKLlc55t7XIi(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        OO_00oOO.CurrentTable.BuildChart()
+    End Sub
+    Sub A8dvc4vKr6V002zmh(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.HideSameValues()
+    End Sub
+    Sub AruXkzoJ2HMlloDSF(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.NotLike()
+    End Sub
+    Sub AtwgNkz3s34Zjr7EK(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+        Syscmd.Filter.StateFilter(Foxtable.StateFilterEnum.UnChanged)
+    End Sub
+    Sub AEs1BqDlU47B5VR6s(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.NotLessThan(True)
+    End Sub
+    Sub AKIgEph9PHw4ncQa5(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Project.ExportToExcel()
+    End Sub
+    Sub ANWAlVxXWhk8nctqt(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Column.DataToExp()
+    End Sub
+    Sub AxlYW3PdVxF1AP9sa(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Column.Delete()
+    End Sub
+
+    Sub AnCc9JMD93rUTBVfz(ByVal e As Foxtable.RibbonButtonEventArgs)
+        If OO_00oOO.CurrentTable IsNot Nothing Then
+            OO_00oOO.CurrentTable.DirectPrint(True, False)
+        End If
+
+    End Sub
+    Sub AiFSW1OttsXVBXpEK(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Table.ExcelReportManager()
+    End Sub
+    Sub AhdLn2IYXewBT79PB(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.ToggleSubtotalMode()
+    End Sub
+
+    Sub AARl7Cy44hXwxMKmT(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.ToggleMergeMode()
+    End Sub
+    Sub AQVBhGCmCmpP3b1cI(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.ModifyUserCellStyle()
+    End Sub
+    Sub ABbYEvuxtcFDFd5vT(ByVal e As Foxtable.RibbonSplitButtonEventArgs)
+        Syscmd.Row.AddNew()
+    End Sub
+    Sub AyWRMEwYlnDQMm2vY(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.OpenWordTemplate()
+    End Sub
+
+    Sub AWXHj5nhrJzUSsVwM(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Column.Freeze()
+    End Sub
+    Sub AYbZJQm3l22khxZrA(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.FilterByMonth(11)
+    End Sub
+    Sub AuUx5eC9qfDg8kbA9(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.Contains()
+    End Sub
+    Sub AvRajSNzCBMm7ALtg(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.LessThan(True)
+    End Sub
+    Sub AaIRSVCYRhGuvRQTn(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.FilterByMonth(3)
+    End Sub
+    Sub Ao8YQRfNArg7K1kVf(ByVal e As Foxtable.RibbonGroupEventArgs)
+        Syscmd.Table.ModifyLookAndFeel()
+    End Sub
+    Sub Am3SxpjjOMF3Srg2M(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.ToggleGrandTotal()
+    End Sub
+    Sub AFB2RxkVxpo1UIKKU(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Table.ExportToXML()
+    End Sub
+    Sub AryENNeoCRZsdYeOG(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.FilterByQuarter(1)
+    End Sub
+    Sub AH9wlJCoTRT1oj5I4(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Column.AddDataColumn()
+    End Sub
+    Sub AMDbwZLzXsggRJSWa(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.Compact(True)
+    End Sub
+    Sub AwLLCRzSyBxhyqH20(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.QuickImport()
+    End Sub
+    ''' <summary>
+    ''' Sets up the cell filter context menu for the selected column's type and the current cell's
+    ''' value. It does nothing when no column is selected.
+    ''' </summary>
+    Sub AB4B12OOYeh0IYWTA(ByVal e As ContextCommandMenuEventArgs)
+        Dim table As Table = OO_00oOO.CurrentTable
+        If table.ColSel < 0 Then Exit Sub
+        Dim menu As RibbonMenu.ContextCommandMenu = e.CommandMenu
+        Dim col As Col = table.Cols(table.ColSel)
+        Dim less As RibbonMenu.ContextCommand = CType(menu.Items("Less"), RibbonMenu.ContextCommand)
+        Dim lessOrEqual As RibbonMenu.ContextCommand = CType(menu.Items("LessOrEqual"), RibbonMenu.ContextCommand)
+        Dim more As RibbonMenu.ContextCommand = CType(menu.Items("More"), RibbonMenu.ContextCommand)
+        Dim moreOrEqual As RibbonMenu.ContextCommand = CType(menu.Items("MoreOrEqual"), RibbonMenu.ContextCommand)
+        Dim equal As RibbonMenu.ContextCommand = CType(menu.Items("Equal"), RibbonMenu.ContextCommand)
+        Dim uequal As RibbonMenu.ContextCommand = CType(menu.Items("NotEqual"), RibbonMenu.ContextCommand)
+        Dim filtertrue As RibbonMenu.ContextCommand = CType(menu.Items("FilterTrue"), RibbonMenu.ContextCommand)
+        Dim filterfalse As RibbonMenu.ContextCommand = CType(menu.Items("FilterFalse"), RibbonMenu.ContextCommand)
+        Dim sameperiod As RibbonMenu.ContextCommandMenu = CType(menu.Items("SamePeriod"), RibbonMenu.ContextCommandMenu)
+        Dim Period As RibbonMenu.ContextCommandMenu = CType(menu.Items("Period"), RibbonMenu.ContextCommandMenu)
+        Dim stringfilter As RibbonMenu.ContextCommandMenu = CType(menu.Items("StringFilter"), RibbonMenu.ContextCommandMenu)
+        Dim valuefilter As RibbonMenu.ContextCommandMenu = CType(menu.Items("ValueFilter"), RibbonMenu.ContextCommandMenu)
+        Dim samevalues As RibbonMenu.ContextCommandMenu = CType(menu.Items("SameValues"), RibbonMenu.ContextCommandMenu)
+        Dim null As RibbonMenu.ContextCommand = CType(menu.Items("Null"), RibbonMenu.ContextCommand)
+        Dim notnull As RibbonMenu.ContextCommand = CType(menu.Items("NotNull"), RibbonMenu.ContextCommand)
+        If col.IsDate Then
+            valuefilter.Text = "日期筛选"
+        ElseIf col.IsNumeric Then
+            valuefilter.Text = "数值筛选"
+        End If
+
+        ' With no current row, every item that needs a value is hidden; Period stays for date
+        ' columns because it needs none. Items not set in this branch keep the visibility from the
+        ' previous opening.
+        If table.Position < 0 Then
+            less.Visible = False
+            lessOrEqual.Visible = False
+            more.Visible = False
+            moreOrEqual.Visible = False
+            equal.Visible = False
+            uequal.Visible = False
+            sameperiod.Visible = False
+            Period.Visible = col.IsDate
+
+        Else
+            Period.Visible = col.IsDate
+            sameperiod.Visible = col.IsDate
+
+            ' SamePeriod gets a delimiter only when Period is hidden. For date columns both show
+            ' with no delimiter between them.
+            sameperiod.Delimiter = Not Period.Visible
+
+            stringfilter.Visible = col.IsString
+            valuefilter.Visible = col.IsDate OrElse col.IsNumeric
+            valuefilter.Delimiter = col.IsNumeric
+
+
+            If col.IsDate Then
+                ' Hour and Minute are hidden when the column's DateTimeFormat is Date, since the
+                ' values carry no time.
+                sameperiod.Items("Hour").Visible = col.DataCol.DateTimeFormat <> DateTimeFormatEnum.Date
+                sameperiod.Items("Minute").Visible = col.DataCol.DateTimeFormat <> DateTimeFormatEnum.Date
+            End If
+            ' Boolean columns offer only the True and False filters; the comparison, SameValues,
+            ' Null and NotNull items are hidden.
+            If col.IsBoolean Then
+                filtertrue.Visible = True
+                filterfalse.Visible = True
+                equal.Visible = False
+                uequal.Visible = False
+                less.Visible = False
+                more.Visible = False
+                lessOrEqual.Visible = False
+                moreOrEqual.Visible = False
+                samevalues.Visible = False
+                null.Visible = False
+                notnull.Visible = False
+
+            Else
+                filtertrue.Visible = False
+                filterfalse.Visible = False
+                equal.Visible = True
+                uequal.Visible = True
+                null.Visible = True
+                notnull.Visible = True
+                ' Range comparisons are hidden for strings and for a null current cell, which has
+                ' no value to compare against.
+                If table.Current.IsNull(table.ColSel) OrElse col.IsString Then
+                    less.Visible = False
+                    more.Visible = False
+                    lessOrEqual.Visible = False
+                    moreOrEqual.Visible = False
+                Else
+                    less.Visible = True
+                    more.Visible = True
+                    lessOrEqual.Visible = True
+                    moreOrEqual.Visible = True
+
+
+                End If
+
+            End If
+
+            ' This block runs after the type block so that a null current cell overrides the Equal
+            ' and NotEqual visibility set there.
+            If table.Current.IsNull(table.ColSel) Then
+                equal.Visible = False
+                uequal.Visible = False
+
+                sameperiod.Visible = False
+                valuefilter.Delimiter = True
+            ElseIf col.IsString Then
+                ' Labels quote the cell text, cut to 15 characters plus "...". A 20-character text
+                ' shows its first 15. Empty text is not cut.
+                Dim desc As String = table.Text
+                If desc > "" Then
+                    If desc.Length > 15 Then desc = desc.Substring(0, 15) & "..."
+                End If
+                equal.Text = "等于 " & Chr(34) & desc & Chr(34)
+                uequal.Text = "不等于 " & Chr(34) & desc & Chr(34)
+            ElseIf col.IsNumeric Then
+                ' Numeric and date labels use the cell text as shown in the grid, not the stored
+                ' value.
+                equal.Text = "等于 " & table.Text
+                uequal.Text = "不等于 " & table.Text
+                less.Text = "小于 " & table.Text
+                lessOrEqual.Text = "不大于 " & table.Text
+                more.Text = "大于 " & table.Text
+                moreOrEqual.Text = "不小于 " & table.Text
+            ElseIf col.IsDate Then
+                equal.Text = "等于 " & table.Text
+                uequal.Text = "不等于 " & table.Text
+                less.Text = "早于 " & table.Text
+                more.Text = "晚于 " & table.Text
+                lessOrEqual.Text = "不晚于 " & table.Text
+                moreOrEqual.Text = "不早于 " & table.Text
+            End If
+
+
+        End If
+
+    End Sub
+    Sub ALB7q3thNxzUN9kbS(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.SaveTableView()
+    End Sub
+    Sub Af4rPkFHVoR97nzRw(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.EditTree()
+    End Sub
+    Sub AYreMbxvCOHCiH0ig(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Edit.Cut()
+    End Sub
+    Sub ACFNR7s2rZPs9qhZZ(ByVal e As Foxtable.RibbonButtonEventArgs)
+        If OO_00oOO.CurrentTable IsNot Nothing Then
+            OO_00oOO.CurrentTable.Print(True, False)
+        End If
+    End Sub
+    Sub ACS9pVClviPFBE8a7(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Table.WordReportManager()
+    End Sub
+    Sub AWr6lZAiaCS3NnZ6t(ByVal e As Foxtable.RibbonCheckBoxEventArgs)
+        OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
+    End Sub
+    Sub AS1dTXARXIrSd6RRJ(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Edit.Copy()
+    End Sub
+    Sub AmoxP6xHnjMQ7XEGE(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Edit.ClearZero()
+    End Sub
+    Sub AQp8YhO6YlLEcsZEt(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.LockStatusFilter(False)
+    End Sub
+    Sub ADfydCPMRcEzy40ZQ(ByVal e As Foxtable.RibbonCheckBoxEventArgs)
+        OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
+    End Sub
+    Sub Ajb7xDUEGGbGL5AqQ(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.ViewStructure()
+
+
+    End Sub
+    Sub ApFZLmjoqTJAI3kSV(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.Unequal(False)
+    End Sub
+    Sub AMKeDZ1l4xLwrIkdM(ByVal e As Foxtable.RibbonCheckBoxEventArgs)
+        OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
+    End Sub
+    Sub AJgncRjqUcOu7U0xV(ByVal e As Foxtable.RibbonSplitButtonEventArgs)
+
+        Syscmd.Row.Refresh()
+    End Sub
+
+
+    Sub AZyZzaVVbpaK36HYY(ByVal e As Foxtable.RibbonButtonEventArgs)
+        If OO_00oOO.CurrentTable IsNot Nothing Then
+            OO_00oOO.CurrentTable.PrintSetting()
+        End If
+
+    End Sub
+    Sub AwmSYYgtv3iJFnZ6Z(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Column.ModifyProperty()
+    End Sub
+    Sub A7qVT0yTWCdufWteF(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.FilterByMonth(9)
+
+    End Sub
+    Sub A8huCftK6X6MlAgmS(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.RebuildGroupTable()
+    End Sub
+    ''' <summary>
+    ''' Row menu opening. Insert, Clone, MoveUp and MoveDown follow AllowEdit. The delete item is
+    ''' hidden in both cases.
+    ''' </summary>
+    Sub A3ZFrg8mrZ6pXYv1y(ByVal e As Foxtable.ContextMenuEventArgs)
+        If OO_00oOO.CurrentTable.AllowEdit Then
+            OO_00oOO.ContextMenus.Items("Row").Items("Insert").Visible = True
+            OO_00oOO.ContextMenus.Items("Row").Items("Clone").Visible = True
+            OO_00oOO.ContextMenus.Items("Row").Items("MoveUp").Visible = True
+            OO_00oOO.ContextMenus.Items("Row").Items("MoveDown").Visible = True
+            OO_00oOO.ContextMenus.Items("Row").Items("delete").Visible = False
+        Else
+            OO_00oOO.ContextMenus.Items("Row").Items("Insert").Visible = False
+            OO_00oOO.ContextMenus.Items("Row").Items("Clone").Visible = False
+            OO_00oOO.ContextMenus.Items("Row").Items("MoveUp").Visible = False
+            OO_00oOO.ContextMenus.Items("Row").Items("MoveDown").Visible = False
+            OO_00oOO.ContextMenus.Items("Row").Items("delete").Visible = False
+        End If
+    End Sub
+    Sub AIvV1I1zazZxILiwT(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.SameMonth()
+    End Sub
+    Sub AwTN2OWL3RlEBLvMG(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+        Syscmd.Filter.StateFilter(Foxtable.StateFilterEnum.Original)
+    End Sub
+    ''' <summary>
+    ''' This toggles AllowEdit on the selected column's DataCol. It does nothing with no current
+    ''' table or no selected column.
+    ''' </summary>
+    Sub A78OiYOAXluGzolou(ByVal e As Foxtable.RibbonButtonEventArgs)
+        If OO_00oOO.CurrentTable IsNot Nothing Then
+            If OO_00oOO.CurrentTable.ColSel >= 0 Then
+                Dim col As Col = OO_00oOO.CurrentTable.Cols(OO_00oOO.CurrentTable.ColSel)
+                Dim col1 As DataCol = col.DataCol
+                col1.AllowEdit = Not col1.AllowEdit
+            End If
+        End If
+    End Sub
+    Sub AWpk1RG9KwaI6q4TG(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.SameYear()
+
+    End Sub
+    Sub AmJqEHDwPCtOLEzPq(ByVal e As Foxtable.RibbonButtonEventArgs)
+        OO_00oOO.CreateBlankAccessFile()
+
+
+    End Sub
+    Sub A8bQyMnJD7VUaDiTM(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.TableViewManager()
+    End Sub
+    Sub Ag77BBgEdiCaUY8Re(ByVal e As Foxtable.RibbonSplitButtonEventArgs)
+        Syscmd.Column.AddDataColumn()
+    End Sub
+    Sub AL5dQ02z0s82FutQy(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.Unequal(False)
+
+    End Sub
+    ''' <summary>
+    ''' Title, menu strip and tab are set again after every Open, so each opening starts on the
+    ''' first tab without the menu.
+    ''' </summary>
+    Sub AUjvi4ejnn83GYVY9(ByVal e As Foxtable.RibbonButtonEventArgs)
+        OO_00oOO.Forms("update").Open(Int32.MaxValue, Int32.MaxValue)
+        OO_00oOO.Forms("update").Text = "软件版本"
+        OO_00oOO.Forms("update").Strips("menu").Visible = False
+        Dim tab As Foxtable.WinForm.TabControl = CType(OO_00oOO.Forms("update").Controls("TabControl1"), Foxtable.WinForm.TabControl)
+        tab.SelectedIndex = 0
+
+    End Sub
+    Sub AEtDNw7SlplE7nSTj(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.FilterByMonth(6)
+
+    End Sub
+    Sub A1PfUHbU2QgHHgmhk(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+        ' Flips the current pause state of MyTimers rather than copying the toggle's Pressed
+        ' value.
+        OO_00oOO.MyTimers.Pause = Not OO_00oOO.MyTimers.Pause
+    End Sub
+    Sub AzDI03jqiot4Ro4g5(ByVal e As Foxtable.RibbonButtonEventArgs)
+        OO_00oOO.MainTable.OpenLoadTree()
+    End Sub
+    Sub AnqdXL1QR7sRnW2c6(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.Between()
+    End Sub
+    Sub A0qoAbHLSbpPsykT2(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.Exit(False)
+    End Sub
+    Sub A4gk28vUXYEMS1AzO(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Row.HideUnSelectedRows()
+    End Sub
+    Sub A11Mot9rb4bTVPF2W(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.ToAccess()
+    End Sub
+    Sub AUPCLyOFuvPNDG6UW(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Column.MoveLeft()
+    End Sub
+    Sub ACjnnDsAW8R3wRHUN(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.ChangeFont()
+    End Sub
+    Sub AesRslMHRNtH2CTnr(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Edit.Paste()
+    End Sub
+    Sub AhqwGbFE7AmvsJrbQ(ByVal e As Foxtable.RibbonButtonEventArgs)
+        If OO_00oOO.CurrentTable IsNot Nothing Then
+            OO_00oOO.CurrentTable.Print(False, True)
+        End If
+
+    End Sub
+    Sub AmdWnTvFB3UMlgCBI(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.AddTemporaryTable()
+    End Sub
+    ''' <summary>
+    ''' Opens the material card for the current row. Only columns named exactly matecode or 物料编码
+    ''' count. If a table has both, the form is loaded twice and the second code wins.
+    ''' </summary>
+    Sub A8f4JNkYv713LRUgH(ByVal e As Foxtable.ContextCommandEventArgs)
+        Dim tb As Foxtable.Table = OO_00oOO.CurrentTable
+
+        OO_00oOO.Functions.Execute("Loadtab", "sy_cinvtype")
+        OO_00oOO.Functions.Execute("Loadtab", "sa_cuslpmate")
+        OO_00oOO.Functions.Execute("Loadtab", "en_bom")
+        Dim col As Col, matecode As String
+        For Each col In tb.Cols
+            If col.Name = "matecode" Or col.Name = "物料编码" Then
+                If col.Name = "matecode" Then
+                    matecode = "matecode"
+                ElseIf col.Name = "物料编码" Then
+                    matecode = "物料编码"
+                End If
+                ' Quotes in the code are doubled. The same condition loads sy_material and then
+                ' positions the grid on the matching row.
+                OO_00oOO.DataTables("sy_material").LoadFilter = "matecode='" & Convert.ToString(tb.Current.Item(matecode)).Replace("'", "''") & "'"
+                OO_00oOO.DataTables("sy_material").Load(True)
+                OO_00oOO.Tables("sy_material").Position = OO_00oOO.Tables("sy_material").FindRow("matecode='" & Convert.ToString(tb.Current.Item(matecode)).Replace("'", "''") & "'")
+
+                OO_00oOO.Forms("ck_sy_material").Show(Int32.MaxValue, Int32.MaxValue)
+            End If
+        Next
+    End Sub
+    Sub ABm5D9EDyGZljLWwp(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.ShowUnqiueValues()
+    End Sub
+    Sub ADcXeCbGs6Db9m0VQ(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.NotMoreThan(False)
+    End Sub
+
+    Sub ASoM1haYjrkxfPZHL(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.FormDesigner()
+    End Sub
+    Sub APa42KJaQ2wgCk0tL(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+        Syscmd.Filter.StateFilter(StateFilterEnum.Default)
+    End Sub
+    Sub AgMriW8FuwfhHzpWn(ByVal e As Foxtable.RibbonCheckBoxEventArgs)
+        OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
+    End Sub
+    Sub AAU2fN5omjR3NceLY(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Column.ChangeTextAlign(Foxtable.TextAlignEnum.Left)
+    End Sub
+    Sub A8PR0GexGOG9d9yac(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.SwitchUser()
+    End Sub
+
+    Sub Ak2KjNq6lqv3CslXB(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.NotEndsWith()
+    End Sub
+    Sub AC9EO6qLBs1iwoY3F(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Sort.Ascending()
+    End Sub
+    Sub AEXHRXlKQxC50CSGS(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.FilterByQuarter(1)
+    End Sub
+    Sub ACXdR4QHZPF3SO4nS(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.EndsWith()
+    End Sub
+    Sub ACmE92HNgrKpstFho(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.CommandWindow()
+    End Sub
+    Sub A2degX3nAk49h1xNg(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.ExcelVBCode()
+    End Sub
+    Sub AjbxouUp9i5nfCvZs(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Table.ModifyDataRelation()
+    End Sub
+    Sub Az5lMhCgj57F5Mlk1(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.Refrence()
+    End Sub
+    Sub AE2D7eT0SVx3K4VC4(ByVal e As Foxtable.RibbonSplitButtonEventArgs)
+        ' The split button's main part runs the AddDataTable item's click, so both share one
+        ' handler.
+        CType(e.SplitButton.Items("AddDataTable"), RibbonMenu.Button).PerformClick()
+    End Sub
+    Sub AosNlquf72QWkLbqV(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.FilterByMonth(5)
+    End Sub
+    Sub AQhUqDlVwzKZPmRGU(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.FilterByMonth(8)
+    End Sub
+    Sub AIqp95bwdT5gZh8cE(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.Merge()
+    End Sub
+    Sub A7vWwwQu0Q724MCa3(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.FilterByQuarter(4)
+    End Sub
+    Sub AO18Qax5bFr4B131o(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.FilterByMonth(11)
+
+    End Sub
+    Sub AtIDae6VhD4MEJzej(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.FilterByMonth(8)
+    End Sub
+    Sub AGTxTIpnrRn262t9o(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Edit.Replace()
+
+    End Sub
+    Sub AbSHGqka8wI1a2076(ByVal e As Foxtable.ContextCommandEventArgs)
+        Dim table As Table = OO_00oOO.CurrentTable
+        ' Word wrap is set before AutoSizeRows so row heights are measured on the wrapped text.
+        table.CellStyles.Normal.WordWrap = True
+        table.AutoSizeRows(2)
+
+    End Sub
+    Sub AgMPvy8IJdJQxadsc(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.PublishProject()
+    End Sub
+
+    Sub AjdkXMEhYqocWihk0(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.LockStatusFilter(True)
+    End Sub
+    Sub AO8MXWphxIjwbH6DB(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.FilterByMonth(9)
+    End Sub
+    Sub A1drDYaLZ7xpikayV(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.Equal(False)
+    End Sub
+    Sub AhEcPdZk1hfHPzqqo(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.FilterByMonth(10)
+    End Sub
+
+    Sub ATZziPpdADa4k930i(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+        Syscmd.Filter.StateFilter(StateFilterEnum.ModifiedOriginal)
+    End Sub
+    Sub AWwJi26pTdm5LB6r0(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.MoreThan(False)
+    End Sub
+    Sub AhqyUJPULD7ouLsdP(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.FilterByMonth(10)
+    End Sub
+
+    Sub AERUmKROBaGIZwlMQ(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Row.AddNew()
+    End Sub
+    Sub AfRE0ph66T3OC3HIF(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Sort.UnSort()
+    End Sub
+    Sub AQ9DLgEwdPiv27Fig(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.Load()
+    End Sub
+    Sub A4VIFKLyXiFOTlYf5(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.MoreThan(True)
+    End Sub
+    Sub AF9sKayrPaEwIn1PE(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.NewWordTemplate()
+    End Sub
+    Sub ABTjXbTEIMr0peRtj(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.NotMoreThan(True)
+    End Sub
+    ''' <summary>
+    ''' Same relabelling as the ribbon version, for the context command menu. It needs a selected
+    ''' column, since ColSel is not checked.
+    ''' </summary>
+    Sub AKc4LpQfldfww79yV(ByVal e As Foxtable.ContextCommandMenuEventArgs)
+        Dim table As Table = OO_00oOO.CurrentTable
+        Dim menu As RibbonMenu.ContextCommandMenu = e.CommandMenu
+        Dim col As Col = table.Cols(table.ColSel)
+        Dim less As RibbonMenu.ContextCommand = CType(menu.Items("Less"), RibbonMenu.ContextCommand)
+        Dim lessOrEqual As RibbonMenu.ContextCommand = CType(menu.Items("LessOrEqual"), RibbonMenu.ContextCommand)
+        Dim more As RibbonMenu.ContextCommand = CType(menu.Items("More"), RibbonMenu.ContextCommand)
+        Dim moreOrEqual As RibbonMenu.ContextCommand = CType(menu.Items("MoreOrEqual"), RibbonMenu.ContextCommand)
+        If col.IsDate Then
+            less.Text = "早于..."
+            more.Text = "晚于..."
+            lessOrEqual.Text = "不晚于..."
+            moreOrEqual.Text = "不早于..."
+        ElseIf col.IsNumeric Then
+            less.Text = "小于..."
+            more.Text = "大于..."
+            lessOrEqual.Text = "不大于..."
+            moreOrEqual.Text = "不小于..."
+        End If
+    End Sub
+    Sub ARUfw1KUyg0o2lWLB(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.NotContains()
+    End Sub
+    Sub AaNCSTIFF7VBqXwTk(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.MoreThan(False)
+    End Sub
+    Sub AkNdHm86EtRfJHrPV(ByVal e As Foxtable.RibbonButtonEventArgs)
+        OO_00oOO.Forms("编码方案").Show(Int32.MaxValue, Int32.MaxValue)
+    End Sub
+    Sub AAK1sHvWcuo1i5cbG(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.ExportToExcel()
+    End Sub
+    ''' <summary>
+    ''' Raises DataColChanged for the selected column's DataCol. It does nothing with no current
+    ''' table or no selected column.
+    ''' </summary>
+    Sub ArDBmzLPHJ63SdVMw(ByVal e As Foxtable.RibbonButtonEventArgs)
+        If OO_00oOO.CurrentTable IsNot Nothing Then
+            If OO_00oOO.CurrentTable.ColSel >= 0 Then
+                Dim col As Col = OO_00oOO.CurrentTable.Cols(OO_00oOO.CurrentTable.ColSel)
+                Dim col1 As DataCol = col.DataCol
+
+                col1.RaiseDataColChanged()
+            End If
+        End If
+    End Sub
+    Sub AzyuvvUKLPyCCgwYi(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.FilterByMonth(7)
+    End Sub
+    Sub AX3qDXQDrPkvr5Xef(ByVal e As Foxtable.RibbonCheckBoxEventArgs)
+        OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
+    End Sub
+    Sub AlqGqASPe3ejdT83u(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Row.Clone()
+
+    End Sub
+    Sub A9REvpEQF62g7EwVT(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.NotContains()
+    End Sub
+    ''' <summary>
+    ''' Ribbon menu counterpart of the context filter menu. It adds a Separator item and, with no
+    ''' current row, also hides the True and False filters and the separator. ColSel is used without
+    ''' a negative check, so a column must be selected.
+    ''' </summary>
+    Sub A6aoGuVGLzR5MsR8w(ByVal e As Foxtable.RibbonMenuButtonEventArgs)
+        Dim table As Table = OO_00oOO.CurrentTable
+        Dim menubtn As RibbonMenu.MenuButton = e.MenuButton
+        Dim col As Col = table.Cols(table.ColSel)
+        Dim less As RibbonMenu.Button = CType(menubtn.Items("Less"), RibbonMenu.Button)
+        Dim lessOrEqual As RibbonMenu.Button = CType(menubtn.Items("LessOrEqual"), RibbonMenu.Button)
+        Dim more As RibbonMenu.Button = CType(menubtn.Items("More"), RibbonMenu.Button)
+        Dim moreOrEqual As RibbonMenu.Button = CType(menubtn.Items("MoreOrEqual"), RibbonMenu.Button)
+        Dim equal As RibbonMenu.Button = CType(menubtn.Items("Equal"), RibbonMenu.Button)
+        Dim uequal As RibbonMenu.Button = CType(menubtn.Items("NotEqual"), RibbonMenu.Button)
+        Dim sameperiod As RibbonMenu.MenuButton = CType(menubtn.Items("SamePeriod"), RibbonMenu.MenuButton)
+        Dim Period As RibbonMenu.MenuButton = CType(menubtn.Items("Period"), RibbonMenu.MenuButton)
+        Dim sep As RibbonMenu.Separator = CType(menubtn.Items("Separator"), RibbonMenu.Separator)
+        Dim stringfilter As RibbonMenu.MenuButton = CType(menubtn.Items("StringFilter"), RibbonMenu.MenuButton)
+        Dim valuefilter As RibbonMenu.MenuButton = CType(menubtn.Items("ValueFilter"), RibbonMenu.MenuButton)
+        Dim filtertrue As RibbonMenu.Button = CType(menubtn.Items("FilterTrue"), RibbonMenu.Button)
+        Dim filterfalse As RibbonMenu.Button = CType(menubtn.Items("FilterFalse"), RibbonMenu.Button)
+        Dim null As RibbonMenu.Button = CType(menubtn.Items("Null"), RibbonMenu.Button)
+        Dim notnull As RibbonMenu.Button = CType(menubtn.Items("NotNull"), RibbonMenu.Button)
+        If col.IsDate Then
+            valuefilter.Text = "日期筛选"
+        ElseIf col.IsNumeric Then
+            valuefilter.Text = "数值筛选"
+        End If
+        If table.Position < 0 Then
+            filtertrue.Visible = False
+            filterfalse.Visible = False
+            less.Visible = False
+            lessOrEqual.Visible = False
+            more.Visible = False
+            moreOrEqual.Visible = False
+            equal.Visible = False
+            uequal.Visible = False
+            sameperiod.Visible = False
+            sep.Visible = False
+            Period.Visible = col.IsDate
+        Else
+            Period.Visible = col.IsDate
+            sameperiod.Visible = col.IsDate
+            ' The separator shows for date, string and numeric columns and is hidden for all other
+            ' types, including boolean.
+            sep.Visible = col.IsDate Or col.IsString Or col.IsNumeric
+            stringfilter.Visible = col.IsString
+            valuefilter.Visible = col.IsDate Or col.IsNumeric
+
+            If col.IsDate Then
+                sameperiod.Items("Hour").Visible = col.DataCol.DateTimeFormat <> DateTimeFormatEnum.Date
+                sameperiod.Items("Minute").Visible = col.DataCol.DateTimeFormat <> DateTimeFormatEnum.Date
+            End If
+
+            If col.IsBoolean Then
+                filtertrue.Visible = True
+                filterfalse.Visible = True
+                equal.Visible = False
+                uequal.Visible = False
+                less.Visible = False
+                more.Visible = False
+                lessOrEqual.Visible = False
+                moreOrEqual.Visible = False
+                null.Visible = False
+                notnull.Visible = False
+            Else
+                filtertrue.Visible = False
+                filterfalse.Visible = False
+                equal.Visible = True
+                uequal.Visible = True
+                null.Visible = True
+                notnull.Visible = True
+                If table.Current.IsNull(table.ColSel) OrElse col.IsString Then
+                    less.Visible = False
+                    more.Visible = False
+                    lessOrEqual.Visible = False
+                    moreOrEqual.Visible = False
+                Else
+                    less.Visible = True
+                    more.Visible = True
+                    lessOrEqual.Visible = True
+                    moreOrEqual.Visible = True
+                End If
+            End If
+
+            ' As in the context menu, a null current cell hides Equal, NotEqual and SamePeriod
+            ' after the type block has run.
+            If table.Current.IsNull(table.ColSel) Then
+                equal.Visible = False
+                uequal.Visible = False
+                menubtn.Items("SamePeriod").Visible = False
+            ElseIf col.IsString Then
+                Dim desc As String = table.Text
+                If desc > "" Then
+                    If desc.Length > 15 Then desc = desc.Substring(0, 15) & "..."
+                End If
+                equal.Text = "等于 " & Chr(34) & desc & Chr(34)
+                uequal.Text = "不等于 " & Chr(34) & desc & Chr(34)
+            ElseIf col.IsNumeric Then
+                equal.Text = "等于 " & table.Text
+                uequal.Text = "不等于 " & table.Text
+                less.Text = "小于 " & table.Text
+                lessOrEqual.Text = "不大于 " & table.Text
+                more.Text = "大于 " & table.Text
+                moreOrEqual.Text = "不小于 " & table.Text
+            ElseIf col.IsDate Then
+                equal.Text = "等于 " & table.Text
+                uequal.Text = "不等于 " & table.Text
+                less.Text = "早于 " & table.Text
+                more.Text = "晚于 " & table.Text
+                lessOrEqual.Text = "不晚于 " & table.Text
+                moreOrEqual.Text = "不早于 " & table.Text
+            End If
+        End If
+    End Sub
+    Sub AXHqklwOBbTGlJ25r(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.ShowSameValues()
+    End Sub
+    Sub AtWeriOve2CHFiW83(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Row.Insert()
+    End Sub
+    Sub Az7S8DBM50lsVtih7(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.UnFilter()
+    End Sub
+    Sub AnCXdKNGclgaHQvQ3(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.FilterByMonth(1)
+    End Sub
+    Sub AfBhIuGyHWrrnR9B4(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Edit.Find()
+    End Sub
+    Sub AWW9dHrmx8J9Vx30K(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.FilterByMonth(7)
+    End Sub
+    Sub AtLTnZ4jTowSO0zQ1(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Column.AddExpressionColumn()
+    End Sub
+    Sub AWtXH2XHvgw6OemzV(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.MergeFromXML()
+    End Sub
+
+    Sub A0ulVZRpIM5570711(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.NotMoreThan(True)
+    End Sub
+    Sub ApPHFdX5oxkFSsgcw(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.NotBetween()
+    End Sub
+    Sub AHhyeL70MKFZS1vP7(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.Variable()
+    End Sub
+    Sub A85fnEhJrtbPOqD9c(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.NotStartsWith()
+    End Sub
+    Sub AglVo9a7IOzfq0ul0(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.Delete()
+    End Sub
+    Sub AaIpHGAosnOhMruZg(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Column.ExpToData()
+    End Sub
+    Sub AaIqh9DqvepPAxL5b(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.ModiProjectInfo()
+    End Sub
+    Sub AQsbpD0s4c8mVLbJe(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.ModifyProperty()
+    End Sub
+    Sub AT6wqaP1Vt7U1Xvsy(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.NotLessThan(True)
+    End Sub
+    Sub A8PAD7SJijfHNhmk8(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.SameMinute()
+    End Sub
+    Sub AVrXPd6nsJYd6PCJt(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.Equal(False)
+
+    End Sub
+    Sub AgccAoItotB3wVpGl(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Column.InsertDataColumn()
+    End Sub
+
+
+
+    Sub AzNU422tA1KAOYYhw(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.NotLike()
+
+    End Sub
+    Sub AxDLtik0wAU1BPSkd(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.Advanced()
+    End Sub
+    Sub ACtlPA1Ex378LTmyV(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.ExportToText()
+    End Sub
+
+    Sub AwMEmMjgAUcI7HY8F(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.NotNull()
+    End Sub
+    Sub Ao5DZqjqmQqUK9lBU(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.Unequal(False)
+    End Sub
+    Sub AqOHD1g6gBaqe0Pmi(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.MoveLeft()
+    End Sub
+    ''' <summary>
+    ''' 更新状态栏信息
+    ''' </summary>
+    Sub AugGTbz9qun1F5hl9()
+        If OO_00oOO.CurrentTable Is Nothing Then Exit Sub
+
+        ' 记录表变量
+        Dim table As Table = OO_00oOO.CurrentTable
+
+        '当前选择的项目变化时，更新状态条信息
+        If CBool(OO_00oOO.Vars.Var("SysUpdateAggregate")) Then
+
+            ' 检测鼠标键是否放开,控制键是否放开
+            If System.Windows.Forms.Control.MouseButtons <> System.Windows.Forms.MouseButtons.None OrElse System.Windows.Forms.Control.ModifierKeys <> Keys.None Then
+                ' Returning here, before the flag is cleared, keeps the update pending while a
+                ' mouse button or Shift/Ctrl/Alt is held and the selection may still grow. A later
+                ' call computes it once input is released.
+                Return
+            End If
+
+            ' 记录自定义状态栏信息
+            Dim msg As String = ""
+
+            ' 设置刷新状态为未刷新
+            OO_00oOO.Vars.Var("SysUpdateAggregate") = False
+
+            ' 判断 Ribbon 中是否按下聚合按钮
+            ' 如果按下,则执行聚合
+            Dim group As RibbonMenu.Group = OO_00oOO.RibbonTabs("Other").Groups("Aggregate")
+            ' When the Aggregate toggle is not pressed, the flag has already been cleared. Nothing
+            ' is recomputed until the selection changes again, and Message3 keeps the blank set by
+            ' the selection handler.
+            Dim btn As RibbonMenu.ToggleButton = CType(group.Items("Aggregate"), RibbonMenu.ToggleButton)
+
+            ' 如果没有按下聚合按钮,则退出
+            If Not btn.Pressed Then Return
+
+            ' 释放
+            btn = Nothing
+
+            '执行聚合,并写入消息
+            If CType(group.Items("Count"), RibbonMenu.CheckBox).Checked Then
+                ' Every aggregate covers the selected block, TopRow..BottomRow by
+                ' LeftCol..RightCol. With Count and Sum checked over cells 10, 20 and 30, msg
+                ' becomes "计数:3 累计:60 ". Each part ends with a space.
+                msg += "计数:" & CStr(table.Aggregate(Foxtable.AggregateEnum.Count, table.TopRow, table.LeftCol, table.BottomRow, table.RightCol)) & " "
+            End If
+
+            '执行聚合,并写入消息
+            If CType(group.Items("Sum"), RibbonMenu.CheckBox).Checked Then
+                msg += "累计:" & CStr(table.Aggregate(Foxtable.AggregateEnum.Sum, table.TopRow, table.LeftCol, table.BottomRow, table.RightCol)) & " "
+            End If
+
+            '执行聚合,并写入消息
+            If CType(group.Items("Average"), RibbonMenu.CheckBox).Checked Then
+                msg += "平均:" & CStr(table.Aggregate(Foxtable.AggregateEnum.Average, table.TopRow, table.LeftCol, table.BottomRow, table.RightCol)) & " "
+            End If
+
+            '执行聚合,并写入消息
+            If CType(group.Items("Max"), RibbonMenu.CheckBox).Checked Then
+                msg += "最大:" & CStr(table.Aggregate(Foxtable.AggregateEnum.Max, table.TopRow, table.LeftCol, table.BottomRow, table.RightCol)) & " "
+            End If
+
+            '执行聚合,并写入消息
+            If CType(group.Items("Min"), RibbonMenu.CheckBox).Checked Then
+                msg += "最小:" & CStr(table.Aggregate(Foxtable.AggregateEnum.Min, table.TopRow, table.LeftCol, table.BottomRow, table.RightCol)) & " "
+            End If
+
+            '执行聚合,并写入消息
+            Dim m As RibbonMenu.MenuButton = CType(group.Items("Other"), RibbonMenu.MenuButton)
+            ' Std, StdPop, Var and VarPop are toggle buttons under the Other menu, so Pressed is
+            ' read instead of Checked. For 10, 20 and 30: Std 10, StdPop about 8.165, Var 100,
+            ' VarPop about 66.67.
+            If CType(m.Items("Std"), RibbonMenu.ToggleButton).Pressed Then
+                msg += "标准差:" & CStr(table.Aggregate(Foxtable.AggregateEnum.Std, table.TopRow, table.LeftCol, table.BottomRow, table.RightCol)) & " "
+            End If
+
+            '执行聚合,并写入消息
+            If CType(m.Items("StdPop"), RibbonMenu.ToggleButton).Pressed Then
+                msg += "总体标准差:" & CStr(table.Aggregate(Foxtable.AggregateEnum.StdPop, table.TopRow, table.LeftCol, table.BottomRow, table.RightCol)) & " "
+            End If
+
+            '执行聚合,并写入消息
+            If CType(m.Items("Var"), RibbonMenu.ToggleButton).Pressed Then
+                msg += "方差:" & CStr(table.Aggregate(Foxtable.AggregateEnum.Var, table.TopRow, table.LeftCol, table.BottomRow, table.RightCol)) & " "
+            End If
+
+            '执行聚合,并写入消息
+            If CType(m.Items("VarPop"), RibbonMenu.ToggleButton).Pressed Then
+                msg += "总体方差:" & CStr(table.Aggregate(Foxtable.AggregateEnum.VarPop, table.TopRow, table.LeftCol, table.BottomRow, table.RightCol)) & " "
+            End If
+
+            ' 释放
+            m = Nothing
+            ' Message3 is replaced whole. With the toggle pressed and nothing checked, it becomes
+            ' empty.
+            group = Nothing
+
+            ' 显示消息
+            Foxtable.RibbonMenu.StatusBar.Message3 = msg
+
+        End If
+    End Sub
+
+    '设置定时刷新标志(该事件在单元格文本改变时触发，此时还不能更新统计值)
+    Sub A0R8veOoqKtsESHTW()
+        OO_00oOO.Vars.Var("SysUpdatePrintInfo") = True
+
+    End Sub
+
+    ''' <summary>
+    ''' Selection handler for the status bar totals. It clears Message3 and the flag first, so every
+    ''' early return leaves the status bar blank with nothing pending.
+    ''' </summary>
+    Sub AbeaMMRNWWwcstH9j(ByVal e As Foxtable.TableEventArgs)
+        Foxtable.RibbonMenu.StatusBar.Message3 = ""
+        OO_00oOO.Vars.Var("SysUpdateAggregate") = False
+
+        '判断是不是当前表
+        If e.Table IsNot OO_00oOO.CurrentTable OrElse OO_00oOO.CurrentTable Is Nothing Then
+            Return
+        End If
+
+        ' 记录表变量
+        Dim table As Table = OO_00oOO.CurrentTable
+
+
+        '如果选择了多行的话
+        If table.TopRow <> table.BottomRow OrElse table.LeftCol <> table.RightCol Then
+            ' Totals are armed only for a selection larger than one cell in which every column
+            ' from index 1 up is numeric. For LeftCol 0 to RightCol 3, column 0 is skipped and
+            ' columns 1 to 3 must all be numeric. A single cell never arms them.
+            Dim i As Integer
+            For i = table.LeftCol To table.RightCol
+                ' 必须是数值列
+                If i < 1 Then Continue For
+                If table.Cols(i).IsNumeric = False Then
+                    Return
+                End If
+            Next
+        Else
+            Return
+        End If
+
+
+        '定义全局变量
+        OO_00oOO.Vars.Var("SysUpdateAggregate") = True
+    End Sub
+    Sub AYFduLuEUz2rTDVg0(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.RebuildCrossTable()
+    End Sub
+    Sub AwQvBleT7duf1WRIB(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+        OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
+    End Sub
+    Sub ASKkvS9QryMDBfKM3(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.HideSameValues()
+    End Sub
+    Sub AzXfzui8jSMlmIair(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.Users()
+    End Sub
+    Sub AKEPiJ6Xjp4kxXwm8(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Row.Insert()
+    End Sub
+    Sub Ag7WUy5LScPHZAEYe(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+        OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
+
+    End Sub
+    Sub AQ6otLBO0d58eubFb(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+        ' Only a real change marks NeedSaveSetting, so pressing the toggle into its current state
+        ' does not flag the table.
+        If OO_00oOO.CurrentTable IsNot Nothing AndAlso OO_00oOO.CurrentTable.ListMode <> e.ToggleButton.Pressed Then
+            OO_00oOO.CurrentTable.NeedSaveSetting = True
+            OO_00oOO.CurrentTable.ListMode = e.ToggleButton.Pressed
+
+        End If
+
+    End Sub
+    Sub AqvyNpN6bef9lsNJs(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+        OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
+
+    End Sub
+    Sub Apsi7ExEdshOvL1hr(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.FilterByMonth(4)
+    End Sub
+    Sub AmKRAUO1gLjpqpjRC(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.LessThan(False)
+    End Sub
+    Sub AwnbFZLuparszwIO1(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.FilterBoolean(True)
+    End Sub
+    Sub AVWH355useZOLbZZU(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.Values()
+    End Sub
+    Sub AK5teJjOxKbq9AUQy(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.ImportFromText()
+    End Sub
+    ''' <summary>
+    ''' Same as the other DataColChanged button: it raises the event for the selected column's
+    ''' DataCol, and only when a table and a column are selected.
+    ''' </summary>
+    Sub ARsUZC4rDXmnD1ALU(ByVal e As Foxtable.RibbonButtonEventArgs)
+        If OO_00oOO.CurrentTable IsNot Nothing Then
+            If OO_00oOO.CurrentTable.ColSel >= 0 Then
+                Dim col As Col = OO_00oOO.CurrentTable.Cols(OO_00oOO.CurrentTable.ColSel)
+                Dim col1 As DataCol = col.DataCol
+
+                col1.RaiseDataColChanged()
+            End If
+        End If
+    End Sub
+    Sub AYUL4IAoXPnZqpXLM(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.Equal(False)
+
+    End Sub
+    Sub Ab1EUe9DTman82el1(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.SameWeek()
+
+    End Sub
+    Sub AYUYYjUgvt9Oyujf8(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.VBCode()
+    End Sub
+    Sub ACUjfYMuBav7dxz3E(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.Equal(True)
+    End Sub
+    Sub ADfXH3DwJKXHRtLpN(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.DesignRibbonMenu()
+    End Sub
+    Sub Aoxqdhk5Cu8B7vLeQ(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.SameHour()
+    End Sub
+    Sub AHfKk2XfFCAQBNIAV(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+
+        Syscmd.Filter.StateFilter(Foxtable.StateFilterEnum.Modified)
+    End Sub
+    Sub ASACF4yO4l7Ciovej(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Project.SetDeviceWatcher()
+    End Sub
+    Sub A0ajXhahfLo0IrlwR(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Edit.Symbol()
+    End Sub
+    Sub AJRc3h0tnpDmfH2If(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.SameDay()
+    End Sub
+    Sub A4hLCJvHfYtLlc4D3(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.ShowRedundantValues()
+    End Sub
+    Sub AnNZzFhB2E74CvR0L(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Edit.Reject()
+    End Sub
+    ''' <summary>
+    ''' Opens the downstream document for the current detail row. The detail table's name, in the
+    ''' form "header.detail", picks the form to open (lkform), its header table (fldtab) and its
+    ''' detail table (srtab). Names not listed get a message and nothing is opened.
+    ''' </summary>
+    Sub ASTvDcc2zVFdl4uPP(ByVal e As Foxtable.ContextCommandEventArgs)
+        Dim vnd As Foxtable.DataRow
+        Dim cmd As Foxtable.SQLCommand, cmd1 As Foxtable.SQLCommand, cmd2 As Foxtable.SQLCommand, cmd3 As Foxtable.SQLCommand
+        Dim lkform As String, fldtab As String, souid1 As String '联查的页面名称， 联查的字段名称，主体表名称
+        Dim srtab As String                                                                         '联查操作后,要加载剩余排序的重建表
+        Dim tb As Foxtable.Table = OO_00oOO.CurrentTable
+        Dim frd As Foxtable.DataRow, souidstr As String
+        Dim soutype As String, loadtabname As String, fcontent As String
+        Dim frmz As Foxtable.WinForm.Form
+
+        ' Every branch must set lkform, fldtab, srtab and souidstr. Branches that find the target
+        ' with an SQL query also set souid1 to a ready-made filter. Branches that set soutype
+        ' narrow the row search further down.
+        If tb.Name = "sa_bjd.sa_bjds" Then
+            lkform = "ck_sa_sod"
+            fldtab = "sa_sod"
+            srtab = "sa_sods"
+            souidstr = tb.Current.Item("zid")
+            loadtabname = "dj_sa_sod"
+        ElseIf tb.Name = "sa_sod.sa_sods" Then
+            lkform = "ck_sa_fhd"
+            fldtab = "sa_fhd"
+            srtab = "sa_fhds"
+            souidstr = tb.Current.Item("zid")
+            loadtabname = "dj_sa_fhd"
+        ElseIf tb.Name = "sa_fhd.sa_fhds" Then
+            lkform = "ck_st_crk4"
+            fldtab = "st_crk4"
+            srtab = "st_crks4"
+            ' This reads the current row of the sa_fhd header table, not of tb. The header's ynred
+            ' flag picks between dj_st_crk4r and dj_st_crk4c.
+            If OO_00oOO.Tables("sa_fhd").Current.Item("ynred") = True Then
+                loadtabname = "dj_st_crk4r"
+            Else
+                loadtabname = "dj_st_crk4c"
+            End If
+
+
+            souidstr = tb.Current.Item("zid")
+
+        ElseIf tb.Name = "pu_pod.pu_pods" Then
+            lkform = "ck_st_crk1"
+            fldtab = "st_crk1"
+            srtab = "st_crks1"
+            loadtabname = "dj_st_crk1r"
+            souidstr = tb.Current.Item("zid")
+        ElseIf tb.Name = "pu_wod.pu_wods" Then
+            lkform = "ck_st_crk2"
+            fldtab = "st_crk2"
+            srtab = "st_crks2"
+            loadtabname = "dj_st_crk2r2"
+            souidstr = tb.Current.Item("zid")
+            cmd = New Foxtable.SQLCommand
+            ' The query takes the newest matching st_vcrks2 id (top 1 ordered by id desc), so the
+            ' latest document wins when several exist. With an id of 57, souid1 becomes "id = 57".
+            cmd.CommandText = "select top 1 id from st_vcrks2 where djname='dj_st_crk2r2' and souid=" & souidstr & " and djname='" & loadtabname & "' order by id desc"
+            cmd.ConnectionName = "Appdb"
+            ' An empty result stops here with a message, before any form is opened or data loaded.
+            If cmd.ExecuteScalar <> Nothing Then
+                souid1 = "id = " & cmd.ExecuteScalar
+            Else
+                MessageBox.Show("当前业务没有执行入库，没有下游单据!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Return
+            End If
+        ElseIf tb.Name = "pu_wods.pu_wody" Then
+            lkform = "ck_st_crk2"
+            fldtab = "st_crk2"
+            srtab = "st_crks2"
+            loadtabname = "dj_st_crk2c1"
+            ' The pu_wody and mc_mody rows are matched on yid, not zid as in the other branches.
+            souidstr = tb.Current.Item("yid")
+            cmd1 = New Foxtable.SQLCommand
+            ' This branch filters only on djname = dj_st_crk2c1, so it looks for the outbound
+            ' document rather than the receipt found by the pu_wods branch.
+            cmd1.CommandText = "select top 1 id from st_vcrks2 where souid=" & souidstr & " and djname='" & loadtabname & "' order by id desc"
+            cmd1.ConnectionName = "Appdb"
+            If cmd1.ExecuteScalar <> Nothing Then
+                souid1 = "id = " & cmd1.ExecuteScalar
+            Else
+                MessageBox.Show("当前业务没有执行发料，没有下游单据!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Return
+            End If
+        ElseIf tb.Name = "mc_mod.mc_mods" Then
+            lkform = "ck_st_crk3"
+            fldtab = "st_crk3"
+            srtab = "st_crks3"
+            loadtabname = "dj_st_crk3r2"
+            souidstr = tb.Current.Item("zid")
+            cmd2 = New Foxtable.SQLCommand
+            cmd2.CommandText = "select top 1 id from st_vcrks3 where djname='dj_st_crk3r2' and souid=" & souidstr & " and djname='" & loadtabname & "' order by id desc"
+            cmd2.ConnectionName = "Appdb"
+            If cmd2.ExecuteScalar <> Nothing Then
+                souid1 = "id = " & cmd2.ExecuteScalar
+            Else
+                MessageBox.Show("当前业务没有执行入库，没有下游单据!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Return
+            End If
+
+        ElseIf tb.Name = "mc_mods.mc_mody" Then
+            lkform = "ck_st_crk3"
+            fldtab = "st_crk3"
+            srtab = "st_crks3"
+            loadtabname = "dj_st_crk3c1"
+            souidstr = tb.Current.Item("yid")
+            cmd3 = New Foxtable.SQLCommand
+            cmd3.CommandText = "select top 1 id from st_vcrks3 where souid=" & souidstr & " and djname='" & loadtabname & "' order by id desc"
+            cmd3.ConnectionName = "Appdb"
+            If cmd3.ExecuteScalar <> Nothing Then
+                souid1 = "id = " & cmd3.ExecuteScalar
+            Else
+                MessageBox.Show("当前业务没有执行领料，没有下游单据!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Return
+            End If
+        ElseIf tb.Name = "mc_pud.mc_puds" Then
+            ' Rows whose plansx is "采购件" open the purchase order form. Any other value opens the
+            ' pu_wod form. No st_vcrks query runs here, so the row search below is used.
+            If tb.Current.Item("plansx") = "采购件" Then
+                lkform = "ck_pu_pod"
+                fldtab = "pu_pod"
+                srtab = "pu_pods"
+            Else
+                lkform = "ck_pu_wod"
+                fldtab = "pu_wod"
+                srtab = "pu_wods"
+            End If
+            souidstr = tb.Current.Item("zid")
+
+        ElseIf tb.Name = "st_pdd.st_pdds" Then
+            lkform = "ck_st_crk5"
+            fldtab = "st_crk5"
+            srtab = "st_crks5"
+            souidstr = tb.Current.Item("zid")
+            soutype = "xx_pdbusiness"
+        ElseIf tb.Name = "st_dbd.st_dbds" Then
+            lkform = "ck_st_crk5"
+            fldtab = "st_crk5"
+            srtab = "st_crks5"
+            souidstr = tb.Current.Item("zid")
+            soutype = "xx_dbbusiness"
+        ElseIf tb.Name = "st_crksqd.st_crksqds" Then
+            lkform = "ck_st_crk5"
+            fldtab = "st_crk5"
+            srtab = "st_crks5"
+            souidstr = tb.Current.Item("zid")
+            soutype = "xx_sqbusiness"
+        ElseIf tb.Name = "qm_shd.qm_shds" Then
+            If tb.Current.Item("soutype") = "xx_pobusiness" Then
+                lkform = "ck_st_crk1"
+                fldtab = "st_crk1"
+                srtab = "st_crks1"
+                souidstr = tb.Current.Item("zid")
+                soutype = "xx_pobusiness"
+            ElseIf tb.Current.Item("soutype") = "xx_wobusiness" Then
+                lkform = "ck_st_crk2"
+                fldtab = "st_crk2"
+                srtab = "st_crks2"
+                souidstr = tb.Current.Item("zid")
+                soutype = "xx_wobusiness"
+            Else
+                Exit Sub
+            End If
+        ElseIf tb.Name = "qm_mobjd.qm_mobjds" Then
+            lkform = "ck_st_crk3"
+            fldtab = "st_crk3"
+            srtab = "st_crks3"
+            souidstr = tb.Current.Item("zid")
+            soutype = "xx_mobusiness"
+        Else
+            MessageBox.Show("当前界面暂时不支持联查操作!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Exit Sub
+        End If
+
+        ' The sy_from row is found by the translated menu name of lkform, using the LangSet config
+        ' value (default "CN"). vnd is used without a Nothing check, so sy_from must hold a row
+        ' for every form named above.
+        vnd = OO_00oOO.DataTables("sy_from").Find("menuname ='" & OO_00oOO.Functions.Execute("MessFanyi", lkform, ProjectConfig.GetConfigValue("LangSet", "CN")) & "'", "", 0)
+
+        ' runcode may list several names separated by commas; each one goes to Loadtab in turn.
+        ' Parts are not trimmed, so "a, b" passes "a" and " b".
+        If vnd.IsNull("runcode") = False Then
+            fcontent = vnd.Item("runcode")
+            ' 判断所执行命令有无逗号，如有，分别执行
+            If fcontent.Contains(",") Then
+                For Each s As String In fcontent.Split(",")
+                    OO_00oOO.Functions.Execute("Loadtab", s)
+
+                Next
+            Else  '只执行一个命令
+                OO_00oOO.Functions.Execute("Loadtab", fcontent)
+            End If
+
+        End If
+
+        ' The check refuses to reload a form whose header table is in edit mode, because the load
+        ' below would replace the rows being edited.
+        If OO_00oOO.Forms(lkform).Opened AndAlso OO_00oOO.Tables(fldtab).AllowEdit Then
+            MessageBox.Show("当前打开的界面有单据正在编辑,请保存后再试!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return
+        End If
+
+        ' The count always tests souid, even for the qm_ branches whose row search below uses
+        ' dhzid or cdzid. A zero count ends the lookup before the form is shown.
+        If OO_00oOO.Functions.Execute("SqlCompute", srtab, "count(ID)", "souid=" & souidstr) = 0 Then
+            MessageBox.Show("当前业务没有执行，没有下游单据!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return
+        End If
+
+
+        OO_00oOO.Forms(lkform).Show(Int32.MaxValue, Int32.MaxValue)
+
+        ' souid1 equals Nothing when no st_vcrks query ran, since an unassigned String compares
+        ' equal to Nothing in VB. In that case the target header is found from the first matching
+        ' detail row.
+        If souid1 = Nothing Then
+            If soutype = Nothing Then
+                ' The filter column depends on the source: dhzid for qm_shd, cdzid for qm_mobjd,
+                ' and souid otherwise. The soutype condition is added only when a branch set
+                ' soutype.
+                frd = CType(OO_00oOO.Functions.Execute("SqlFindRow", srtab, "souid=" & souidstr), Foxtable.DataRow)
+
+            ElseIf tb.Name = "qm_shd.qm_shds" Then
+                frd = CType(OO_00oOO.Functions.Execute("SqlFindRow", srtab, "soutype = '" & soutype & "' and dhzid=" & souidstr), Foxtable.DataRow)
+            ElseIf tb.Name = "qm_mobjd.qm_mobjds" Then
+                frd = CType(OO_00oOO.Functions.Execute("SqlFindRow", srtab, "soutype = '" & soutype & "' and cdzid=" & souidstr), Foxtable.DataRow)
+            Else
+                frd = CType(OO_00oOO.Functions.Execute("SqlFindRow", srtab, "soutype = '" & soutype & "' and souid=" & souidstr), Foxtable.DataRow)
+            End If
+
+            ' frd is read without a Nothing check, so a search that finds no row fails here.
+            ' Headers load before LoadChildren so the detail rows can be matched to them by ID.
+            OO_00oOO.DataTables(fldtab).LoadFilter = "id = " & frd.Item("ID")
+            OO_00oOO.DataTables(fldtab).Load(False)
+            OO_00oOO.DataTables(fldtab).LoadChildren(srtab, "ID", "ID")
+            ' The view filter repeats the load condition, so the grid shows only the requested
+            ' document.
+            OO_00oOO.Tables(fldtab).Filter = "id = " & frd.Item("ID")
+        Else
+            OO_00oOO.DataTables(fldtab).LoadFilter = souid1
+            OO_00oOO.DataTables(fldtab).Load(False)
+            OO_00oOO.DataTables(fldtab).LoadChildren(srtab, "ID", "ID")
+            OO_00oOO.Tables(fldtab).Filter = souid1
+        End If
+
+        ' Btn_sx is clicked only after the data is loaded and filtered, so its handler sees the
+        ' new rows.
+        OO_00oOO.Forms(lkform).Controls("Btn_sx").PerformClick()
+
+        frmz = OO_00oOO.Forms(lkform)
+        OO_00oOO.Functions.Execute("BtnQxsz", frmz)
+
+    End Sub
+
+
+    ''' <summary>
+    ''' All tables are refreshed so grids already on screen repaint with or without the
+    ''' modified-cell marks.
+    ''' </summary>
+    Sub A8r3u7cuz2BVT3Ab6(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+        OO_00oOO.MarkModifedCell = e.ToggleButton.Pressed
+        Dim table As Table
+        For Each table In OO_00oOO.Tables
+            table.Refresh()
+        Next
+
+    End Sub
+    Sub Asr2YRKCXaN5cx6Xf(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Edit.Replace()
+    End Sub
+    Sub Aj8DVz49USxLIRswJ(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.FilterByMonth(5)
+    End Sub
+    Sub AwjQalWpmOyAbvQeS(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.ModifyLookAndFeel()
+    End Sub
+
+
+    Sub AkeeWYH3r8fo9NGb3(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+        OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
+    End Sub
+    Sub AxQtbYxA3VSJX4WO5(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.Values()
+    End Sub
+    Sub AM9KmZ7T3VB8vL2Mw(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.Recyle()
+    End Sub
+    Sub ADjMm81HKRS0mrMxa(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Row.MoveDown()
+    End Sub
+    Sub A21zBDxcyewHyg7ap(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.NotEndsWith()
+    End Sub
+    Sub AhEbcLHMb0RjZ2RRh(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.FilterByMonth(2)
+    End Sub
+
+    Sub A11VFUHZ348oVeZoY(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.SameQuarter()
+    End Sub
+    Sub AHWusfjgfDc8C5RU0(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.BarCode()
+    End Sub
+    Sub AiNJjwoajRnI3IEtq(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Column.UnFreeze()
+    End Sub
+    Sub AtgEcpdCGVmcd3S7f(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Row.Load()
+    End Sub
+    Sub AqL6R69BARn1I50BY(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.OpenExcelTemplate()
+    End Sub
+    Sub ASlOUVzKe87Rabucd(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.FilterByMonth(4)
+    End Sub
+    Sub Aw3TeVOPx9wmMCVrE(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.ShowSameValues()
+    End Sub
+    Sub AkeduR7pcrZj0GZKe(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.NotMoreThan(False)
+    End Sub
+
+    ''' <summary>
+    ''' Toggles AllowEdit on the whole DataTable behind the current table, not only on this view.
+    ''' </summary>
+    Sub Asb5AquApq07ynkx8(ByVal e As Foxtable.RibbonButtonEventArgs)
+        If OO_00oOO.CurrentTable IsNot Nothing Then
+            OO_00oOO.CurrentTable.DataTable.AllowEdit = Not OO_00oOO.CurrentTable.DataTable.AllowEdit
+        End If
+    End Sub
+    Sub AxFU6B2pppjAVlbJ1(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.ExecuteSQL()
+    End Sub
+    Sub AuSMwlh282xbASvEb(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.AddDataTable()
+    End Sub
+    Sub AUctgV3qFHi03apWH(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.FilterByMonth(6)
+    End Sub
+    Sub A9xEO3K5cKPs7pLkQ(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.FilterByQuarter(3)
+    End Sub
+
+    Sub AVhyPwe7RKNeO6trx(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.SetUKey()
+    End Sub
+    Sub AXrYINlTlVjj1TiM6(ByVal e As Foxtable.RibbonButtonEventArgs)
+        If OO_00oOO.CurrentTable IsNot Nothing Then
+            OO_00oOO.CurrentTable.DirectPrint(False, True)
+        End If
+    End Sub
+    ''' <summary>
+    ''' Cell menu opening. The three items are hidden first, then shown per table, so nothing is
+    ''' left over from the previous table.
+    ''' </summary>
+    Sub AZX24oeZHLOwub483(ByVal e As Foxtable.ContextMenuEventArgs)
+        OO_00oOO.ContextMenus.Items("Cell").Items("lcywbill").Visible = False
+        OO_00oOO.ContextMenus.Items("Cell").Items("lczxbill").Visible = False
+        OO_00oOO.ContextMenus.Items("Cell").Items("openmate").Visible = False
+        Dim tb As Foxtable.Table = OO_00oOO.CurrentTable
+        Dim col As Col
+        For Each col In tb.Cols
+            ' Matching is by substring, so a column such as "xmatecode" also shows openmate. The
+            ' open handler acts only on columns named exactly matecode or 物料编码.
+            If col.Name.Contains("matecode") Or col.Name.Contains("物料编码") Then
+                OO_00oOO.ContextMenus.Items("Cell").Items("openmate").Visible = True
+            End If
+        Next
+        ' The tables that show lczxbill are the same fourteen that ASTvDcc2zVFdl4uPP has branches
+        ' for. Keep both lists in step. The st_crk tables show only lcywbill.
+        If tb.Name = "sa_sod.sa_sods" Or tb.Name = "sa_fhd.sa_fhds" Or tb.Name = "pu_pod.pu_pods" Or tb.Name = "pu_wod.pu_wods" _
+                Or tb.Name = "mc_mod.mc_mods" Or tb.Name = "qm_shd.qm_shds" Or tb.Name = "qm_mobjd.qm_mobjds" Then
+            OO_00oOO.ContextMenus.Items("Cell").Items("lcywbill").Visible = True
+            OO_00oOO.ContextMenus.Items("Cell").Items("lczxbill").Visible = True
+        ElseIf tb.Name = "sa_bjd.sa_bjds" Or tb.Name = "mc_pud.mc_puds" _
+                Or tb.Name = "pu_wods.pu_wody" Or tb.Name = "mc_mods.mc_mody" Or tb.Name = "st_pdd.st_pdds" Or tb.Name = "st_dbd.st_dbds" Or tb.Name = "st_crksqd.st_crksqds" Then
+            OO_00oOO.ContextMenus.Items("Cell").Items("lczxbill").Visible = True
+        ElseIf tb.Name = "st_crk3.st_crks3" Or tb.Name = "st_crk4.st_crks4" Or tb.Name = "st_crk5.st_crks5" Or tb.Name = "st_crk1.st_crks1" Or tb.Name = "st_crk2.st_crks2" Then
+            OO_00oOO.ContextMenus.Items("Cell").Items("lcywbill").Visible = True
+        End If
+
+    End Sub
+
+    Sub AwqzRElKjGTFn0V5g(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Edit.RepeatFill()
+    End Sub
+    Sub At7M38cYEWOKc5ipf(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.SameQuarter()
+    End Sub
+    Sub AJ5SPhVm0jbV3SEQn(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.Rename()
+    End Sub
+    Sub AhbKQsmlkqe4uwCL8(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Project.ViewCode()
+    End Sub
+    Sub A2Bh8hx0bplEwYFol(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.ShowRedundantValues()
+    End Sub
+    Sub ApRSdySODsBrDP933(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.Equal(False)
+    End Sub
+    Sub AUd5Fa9jxaXfiz0WR(ByVal e As Foxtable.RibbonButtonEventArgs)
+        OO_00oOO.MainTable.SetFilterTree()
+    End Sub
+    Sub APMC1GtM1cczVLlKq(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Filter.FilterByMonth(1)
+    End Sub
+    Sub A3KG4x6PNK5uaNriT(ByVal e As Foxtable.RibbonButtonEventArgs)
+        Syscmd.Table.Copy()
+    End Sub
+    Sub AcBWp50L54j8t3NvF(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.Like()
+    End Sub
+
+    Sub Aw0S13ZYiFA2z5WEr(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Row.Delete()
+    End Sub
+    Sub ATgb755byRdFnSaEG(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.FilterByQuarter(3)
+    End Sub
+    Sub Am63JdnL4ZxYbC7R5(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.LessThan(True)
+    End Sub
+
+    Sub A6wxYF3dx2TlLVg5x(ByVal e As Foxtable.ContextCommandEventArgs)
+        Syscmd.Filter.SameMonth()
+    End Sub
+    Sub ADLqU9kE5gEPjhC8U(ByVal e As Foxtable.ContextCommandEventArgs)
+
+        Syscmd.Filter.FilterBoolean(False)
+    End Sub
+    Sub AzcgoudADgFObQY3R(ByVal e As Foxtable.RibbonButtonEventArgs)
+
+        Syscmd.Filter.SameYear()
+    End Sub
+
+
+End Module
