@@ -1,0 +1,341 @@
+' Stand-in for the host program (Foxtable): the grid that shows a Table, a DataGridView raising the
+' host's grid events (PrepareEdit, StartEdit, AfterEdit, ChangeEdit, KeyPressEdit, KeyDownEdit,
+' DrawCell, Click) on the part that handles the Table, with ComboList and DropForm drop-downs.
+Imports System.Data
+Imports SWF = System.Windows.Forms
+
+Namespace Foxtable
+
+    Friend Class Grid
+        Inherits SWF.DataGridView
+        Friend ReadOnly Table As Table
+        Friend DropDownCol As Col
+        Private DropForm As WinForm.Form
+        Private ListPopup As SWF.ListBox
+        Private Editor As SWF.TextBox
+        Private Syncing As Boolean
+
+        Friend Sub New(t As Table)
+            Table = t
+            t.Grid = Me
+            Dock = SWF.DockStyle.Fill
+            AllowUserToAddRows = False
+            AutoGenerateColumns = True
+            SelectionMode = SWF.DataGridViewSelectionMode.CellSelect
+            Me.ReadOnly = Not t.AllowEdit
+            Rebind()
+        End Sub
+
+        Friend Sub Rebind()
+            DataSource = Table.View
+            ApplyColumns()
+        End Sub
+
+        Private ReadOnly Property FormOf As WinForm.Form
+            Get
+                Return Host.FormOfTable(Table)
+            End Get
+        End Property
+
+        Protected Overrides Sub OnDataBindingComplete(e As SWF.DataGridViewBindingCompleteEventArgs)
+            MyBase.OnDataBindingComplete(e)
+            ApplyColumns()
+        End Sub
+
+        ''' <summary>System columns stay hidden; SetColVisibleWidth shows only the listed columns, in order and width.</summary>
+        Friend Sub ApplyColumns()
+            If Columns.Count = 0 Then Return
+            ColumnHeadersHeight = Math.Max(4, Table.HeaderRowHeight)
+            RowTemplate.Height = Math.Max(4, Table.DefaultRowHeight)
+            For Each c As SWF.DataGridViewColumn In Columns
+                If c.Name = "✓" Then Continue For
+                c.Visible = Not c.DataPropertyName.StartsWith("_")
+                c.SortMode = SWF.DataGridViewColumnSortMode.NotSortable
+            Next
+            If Table.VisibleCols IsNot Nothing Then
+                Dim order = 1
+                For Each c As SWF.DataGridViewColumn In Columns
+                    If c.Name <> "✓" Then c.Visible = False
+                Next
+                For Each kv In Table.VisibleCols
+                    Dim c = Columns.Cast(Of SWF.DataGridViewColumn).FirstOrDefault(Function(x) String.Equals(x.DataPropertyName, kv.Key, StringComparison.OrdinalIgnoreCase))
+                    If c Is Nothing Then Continue For
+                    c.Visible = True
+                    If kv.Value > 0 Then c.Width = kv.Value
+                    c.DisplayIndex = Math.Min(order, Columns.Count - 1)
+                    order += 1
+                Next
+            End If
+            Dim check = Columns("✓")
+            If Table.ShowCheckBox AndAlso check Is Nothing Then
+                Columns.Insert(0, New SWF.DataGridViewCheckBoxColumn With {.Name = "✓", .HeaderText = "", .Width = 24})
+            ElseIf Not Table.ShowCheckBox AndAlso check IsNot Nothing Then
+                Columns.Remove(check)
+            End If
+            If Table.ExtendLastCol Then
+                Dim last = Columns.Cast(Of SWF.DataGridViewColumn).Where(Function(c) c.Visible).OrderBy(Function(c) c.DisplayIndex).LastOrDefault()
+                If last IsNot Nothing Then last.AutoSizeMode = SWF.DataGridViewAutoSizeColumnMode.Fill
+            End If
+        End Sub
+
+        Friend Shadows Sub Refresh()
+            MyBase.Refresh()
+        End Sub
+
+        Friend Function ColAt(index As Integer) As Col
+            If index < 0 OrElse index >= Columns.Count OrElse Columns(index).Name = "✓" Then Return Nothing
+            Dim n = Columns(index).DataPropertyName
+            If n = "" OrElse n.StartsWith("_") Then Return Nothing
+            Return Table.ColOf(n)
+        End Function
+
+        Friend Function RowAt(index As Integer) As Row
+            If index < 0 OrElse index >= Table.View.Count Then Return Nothing
+            Return Table.RowOf(Table.View(index).Row)
+        End Function
+
+        ''' <summary>The current cell's column, as an index of Table.Cols; -1 when none.</summary>
+        Friend ReadOnly Property CurrentColIndex As Integer
+            Get
+                If CurrentCell Is Nothing Then Return -1
+                Dim c = ColAt(CurrentCell.ColumnIndex)
+                If c Is Nothing Then Return -1
+                Return Table.ColNames().IndexOf(c.Name)
+            End Get
+        End Property
+
+        ''' <summary>Selected range as Table row and Cols indexes (Left, Top, Right, Bottom).</summary>
+        Friend ReadOnly Property SelectionBounds As Drawing.Rectangle
+            Get
+                Dim names = Table.ColNames()
+                Dim cells = SelectedCells.Cast(Of SWF.DataGridViewCell).Where(Function(c) ColAt(c.ColumnIndex) IsNot Nothing).ToList()
+                If cells.Count = 0 Then Return Drawing.Rectangle.FromLTRB(CurrentColIndex, Table.Position, CurrentColIndex, Table.Position)
+                Dim cols = cells.Select(Function(c) names.IndexOf(ColAt(c.ColumnIndex).Name)).ToList()
+                Return Drawing.Rectangle.FromLTRB(cols.Min(), cells.Min(Function(c) c.RowIndex), cols.Max(), cells.Max(Function(c) c.RowIndex))
+            End Get
+        End Property
+
+        Friend Sub ShowPosition(i As Integer)
+            If Syncing OrElse i < 0 OrElse i >= Rows.Count Then Return
+            Syncing = True
+            Try
+                Dim col = If(CurrentCell IsNot Nothing, CurrentCell.ColumnIndex, Columns.Cast(Of SWF.DataGridViewColumn).Where(Function(c) c.Visible).Select(Function(c) c.Index).DefaultIfEmpty(-1).First())
+                If col >= 0 AndAlso Columns(col).Visible Then CurrentCell = Rows(i).Cells(col)
+            Catch
+            Finally
+                Syncing = False
+            End Try
+        End Sub
+
+        Protected Overrides Sub OnCurrentCellChanged(e As EventArgs)
+            MyBase.OnCurrentCellChanged(e)
+            If CurrentCell Is Nothing Then Return
+            If Not Syncing Then
+                Syncing = True
+                Table.Position = CurrentCell.RowIndex
+                Syncing = False
+            End If
+            ' PrepareEdit runs as a cell becomes current, so its ComboList or DropForm is ready for the edit.
+            Dim c = ColAt(CurrentCell.ColumnIndex), r = RowAt(CurrentCell.RowIndex)
+            If c IsNot Nothing AndAlso r IsNot Nothing Then Host.Raise(Table.EventsPart, "PrepareEdit", New RowColEventArgs(Table, r, c))
+        End Sub
+
+        Protected Overrides Sub OnEnter(e As EventArgs)
+            MyBase.OnEnter(e)
+            Host.SetCurrentTable(Table)
+        End Sub
+
+        Protected Overrides Sub OnSelectionChanged(e As EventArgs)
+            MyBase.OnSelectionChanged(e)
+            Host.SelectionChanged(Table)
+        End Sub
+
+        Protected Overrides Sub OnCellBeginEdit(e As SWF.DataGridViewCellCancelEventArgs)
+            MyBase.OnCellBeginEdit(e)
+            Dim c = ColAt(e.ColumnIndex), r = RowAt(e.RowIndex)
+            If c Is Nothing OrElse r Is Nothing Then Return
+            If Not Table.AllowEdit OrElse Not c.DataCol.AllowEdit Then
+                e.Cancel = True
+                Return
+            End If
+            Dim a As New RowColEventArgs(Table, r, c)
+            Host.Raise(Table.EventsPart, "StartEdit", a)
+            e.Cancel = a.Cancel
+        End Sub
+
+        Protected Overrides Sub OnCellEndEdit(e As SWF.DataGridViewCellEventArgs)
+            MyBase.OnCellEndEdit(e)
+            CloseDropDown(False)
+            If Editor IsNot Nothing Then
+                RemoveHandler Editor.TextChanged, AddressOf EditorTextChanged
+                RemoveHandler Editor.KeyPress, AddressOf EditorKeyPress
+                RemoveHandler Editor.KeyDown, AddressOf EditorKeyDown
+                Editor = Nothing
+            End If
+            ' The edit is written to the row first, so AfterEdit reads the new value.
+            If e.RowIndex < Table.View.Count Then Table.View(e.RowIndex).EndEdit()
+            Dim c = ColAt(e.ColumnIndex), r = RowAt(e.RowIndex)
+            If c IsNot Nothing AndAlso r IsNot Nothing Then Host.Raise(Table.EventsPart, "AfterEdit", New RowColEventArgs(Table, r, c))
+        End Sub
+
+        Protected Overrides Sub OnEditingControlShowing(e As SWF.DataGridViewEditingControlShowingEventArgs)
+            MyBase.OnEditingControlShowing(e)
+            Editor = TryCast(e.Control, SWF.TextBox)
+            If Editor Is Nothing Then Return
+            AddHandler Editor.TextChanged, AddressOf EditorTextChanged
+            AddHandler Editor.KeyPress, AddressOf EditorKeyPress
+            AddHandler Editor.KeyDown, AddressOf EditorKeyDown
+            Dim c = ColAt(CurrentCell.ColumnIndex)
+            If c IsNot Nothing AndAlso (c.ComboList & "") <> "" Then OpenList(c)
+        End Sub
+
+        Private Sub EditorTextChanged(sender As Object, e As EventArgs)
+            Dim c = ColAt(CurrentCell.ColumnIndex)
+            If c Is Nothing Then Return
+            Host.Raise(Table.EventsPart, "ChangeEdit", New ChangeEditEventArgs(Table, c, Editor.Text))
+            If DropForm IsNot Nothing Then Host.Fire(DropForm.Def, "DropDownOpened", New FormEventArgs(DropForm))
+        End Sub
+
+        Private Sub EditorKeyPress(sender As Object, e As SWF.KeyPressEventArgs)
+            Dim c = ColAt(CurrentCell.ColumnIndex)
+            If c IsNot Nothing Then Host.Raise(Table.EventsPart, "KeyPressEdit", New KeyPressEditEventArgs(Table, c, e.KeyChar))
+        End Sub
+
+        Private Sub EditorKeyDown(sender As Object, e As SWF.KeyEventArgs)
+            Dim c = ColAt(CurrentCell.ColumnIndex)
+            If c Is Nothing Then Return
+            Dim a As New KeyEditEventArgs(Table, c, e.KeyCode)
+            Host.Raise(Table.EventsPart, "KeyDownEdit", a)
+            If a.Cancel Then
+                e.Handled = True
+                e.SuppressKeyPress = True
+            ElseIf e.KeyCode = SWF.Keys.Enter AndAlso DropDownCol IsNot Nothing Then
+                CloseDropDown(True)
+            ElseIf e.KeyCode = SWF.Keys.Escape AndAlso DropDownCol IsNot Nothing Then
+                CloseDropDown(False)
+            End If
+        End Sub
+
+        Protected Overrides Function ProcessDialogKey(keyData As SWF.Keys) As Boolean
+            ' Enter with a drop-down open picks its current entry.
+            If keyData = SWF.Keys.Enter AndAlso DropDownCol IsNot Nothing Then
+                CloseDropDown(True)
+                Return True
+            End If
+            Return MyBase.ProcessDialogKey(keyData)
+        End Function
+
+        Protected Overrides Sub OnCellClick(e As SWF.DataGridViewCellEventArgs)
+            MyBase.OnCellClick(e)
+            Dim c = ColAt(e.ColumnIndex)
+            If e.RowIndex >= 0 AndAlso e.ColumnIndex >= 0 AndAlso Columns(e.ColumnIndex).Name = "✓" Then
+                Dim dr = Table.View(e.RowIndex).Row
+                If Not Table.Checked.Remove(dr) Then Table.Checked.Add(dr)
+                InvalidateCell(e.ColumnIndex, e.RowIndex)
+            End If
+            If c Is Nothing OrElse e.RowIndex < 0 Then Return
+            Host.Raise(Table.EventsPart, "Click", New CellClickEventArgs(Table, FormOf, c, RowAt(e.RowIndex)))
+        End Sub
+
+        Protected Overrides Sub OnCellFormatting(e As SWF.DataGridViewCellFormattingEventArgs)
+            MyBase.OnCellFormatting(e)
+            If e.RowIndex >= 0 AndAlso e.ColumnIndex >= 0 AndAlso Columns(e.ColumnIndex).Name = "✓" Then
+                e.Value = e.RowIndex < Table.View.Count AndAlso Table.Checked.Contains(Table.View(e.RowIndex).Row)
+                e.FormattingApplied = True
+            End If
+        End Sub
+
+        ''' <summary>DrawCell: a named user style colours the cell; Text replaces its text; StartDraw/EndDraw paint into it.</summary>
+        Protected Overrides Sub OnCellPainting(e As SWF.DataGridViewCellPaintingEventArgs)
+            MyBase.OnCellPainting(e)
+            If e.RowIndex < 0 OrElse e.ColumnIndex < 0 Then Return
+            Dim c = ColAt(e.ColumnIndex)
+            If c Is Nothing OrElse Table.EventsPart Is Nothing Then Return
+            Dim a As New DrawCellEventArgs(Table, c, RowAt(e.RowIndex), e)
+            Host.Raise(Table.EventsPart, "DrawCell", a)
+            a.Finish()
+        End Sub
+
+        ' --- drop-downs: a ComboList shows a list under the cell; a DropForm opens that form as the drop-down ---
+
+        Friend Property EditText As String
+            Get
+                If Editor IsNot Nothing Then Return Editor.Text
+                If CurrentCell Is Nothing Then Return ""
+                Return CurrentCell.Value & ""
+            End Get
+            Set(value As String)
+                If Editor Is Nothing AndAlso CurrentCell IsNot Nothing Then BeginEdit(False)
+                If Editor IsNot Nothing Then
+                    Editor.Text = value
+                    Editor.SelectionStart = value.Length
+                ElseIf CurrentCell IsNot Nothing Then
+                    CurrentCell.Value = value
+                End If
+            End Set
+        End Property
+
+        Private Function CellScreenBounds() As Drawing.Rectangle
+            Dim r = GetCellDisplayRectangle(CurrentCell.ColumnIndex, CurrentCell.RowIndex, False)
+            Return RectangleToScreen(r)
+        End Function
+
+        Private Sub OpenList(c As Col)
+            ListPopup = New SWF.ListBox With {.IntegralHeight = False}
+            ListPopup.Items.AddRange(c.ComboList.Split("|"c).Where(Function(s) s <> "").Cast(Of Object).ToArray())
+            Dim r = GetCellDisplayRectangle(CurrentCell.ColumnIndex, CurrentCell.RowIndex, False)
+            ListPopup.SetBounds(r.Left, r.Bottom, Math.Max(r.Width, 120), Math.Min(160, 18 * ListPopup.Items.Count + 6))
+            Controls.Add(ListPopup)
+            ListPopup.BringToFront()
+            AddHandler ListPopup.Click, Sub(s, e)
+                                            If ListPopup IsNot Nothing AndAlso ListPopup.SelectedItem IsNot Nothing Then
+                                                EditText = CStr(ListPopup.SelectedItem)
+                                                EndEdit()
+                                            End If
+                                        End Sub
+        End Sub
+
+        ''' <summary>The entries of the open ComboList drop-down.</summary>
+        Friend ReadOnly Property ListItems As List(Of String)
+            Get
+                If ListPopup Is Nothing Then Return New List(Of String)
+                Return ListPopup.Items.Cast(Of Object).Select(Function(o) CStr(o)).ToList()
+            End Get
+        End Property
+
+        Friend Sub OpenDropDown(c As Col)
+            If DropDownCol IsNot Nothing OrElse (c.DropForm & "") = "" Then Return
+            If Editor Is Nothing Then BeginEdit(False)
+            DropDownCol = c
+            DropForm = OO_00oOO.Forms(c.DropForm)
+            DropForm.DropTable = Table
+            DropForm.DropDownBox = New WinForm.DropDownBox(DropForm, Me) With {.IsOpen = True}
+            Dim w = DropForm.Window
+            w.FormBorderStyle = SWF.FormBorderStyle.SizableToolWindow
+            w.StartPosition = SWF.FormStartPosition.Manual
+            w.ShowInTaskbar = False
+            Dim b = CellScreenBounds()
+            w.Location = New Drawing.Point(b.Left, b.Bottom)
+            DropForm.Open()
+            Host.Fire(DropForm.Def, "DropDownOpened", New FormEventArgs(DropForm))
+            If Editor IsNot Nothing Then Editor.Focus()
+        End Sub
+
+        ''' <summary>Closes the drop-down form; DropDownClosed tells whether a value was picked.</summary>
+        Friend Sub CloseDropDown(selected As Boolean)
+            If ListPopup IsNot Nothing Then
+                Controls.Remove(ListPopup)
+                ListPopup.Dispose()
+                ListPopup = Nothing
+            End If
+            If DropDownCol Is Nothing Then Return
+            Dim f = DropForm
+            DropDownCol = Nothing
+            DropForm = Nothing
+            f.DropDownBox.IsOpen = False
+            Host.Fire(f.Def, "DropDownClosed", New DropDownClosedEventArgs(f, selected))
+            f.Close()
+        End Sub
+    End Class
+
+End Namespace
