@@ -78,7 +78,7 @@ Namespace Foxtable
 
         Friend Sub New(name As String, dt As DataTable, eventsPart As String)
             Me.Name = name
-            EventsPart = eventsPart
+            Me.EventsPart = eventsPart
             Bind(dt)
         End Sub
 

@@ -249,9 +249,9 @@ Namespace Foxtable
         Protected Overrides Sub OnCellPainting(e As SWF.DataGridViewCellPaintingEventArgs)
             MyBase.OnCellPainting(e)
             If e.RowIndex < 0 OrElse e.ColumnIndex < 0 Then Return
-            Dim c = ColAt(e.ColumnIndex)
-            If c Is Nothing OrElse Table.EventsPart Is Nothing Then Return
-            Dim a As New DrawCellEventArgs(Table, c, RowAt(e.RowIndex), e)
+            Dim c = ColAt(e.ColumnIndex), r = RowAt(e.RowIndex)
+            If c Is Nothing OrElse r Is Nothing OrElse Table.EventsPart Is Nothing Then Return
+            Dim a As New DrawCellEventArgs(Table, c, r, e)
             Host.Raise(Table.EventsPart, "DrawCell", a)
             a.Finish()
         End Sub

@@ -428,7 +428,8 @@ Namespace Foxtable
             StartPosition = SWF.FormStartPosition.CenterScreen
             For Each t In OO_00oOO.Tables.ToList()
                 Dim page As New SWF.TabPage(t.Name) With {.Tag = t}
-                page.Controls.Add(New Grid(t))
+                ' The grid's last line adds a row.
+                page.Controls.Add(New Grid(t) With {.AllowUserToAddRows = True})
                 Pages.TabPages.Add(page)
             Next
             AddHandler Pages.SelectedIndexChanged, Sub(s, e) If Pages.SelectedTab IsNot Nothing Then Host.SetCurrentTable(CType(Pages.SelectedTab.Tag, Table))
@@ -437,6 +438,14 @@ Namespace Foxtable
             Controls.Add(Ribbon)
             Controls.Add(Status)
             MainMenuStrip = Ribbon
+        End Sub
+
+        ''' <summary>Brings a main table's grid to the front.</summary>
+        Friend Sub ShowTable(t As Table)
+            For Each p As SWF.TabPage In Pages.TabPages
+                If p.Tag Is t Then Pages.SelectedTab = p
+            Next
+            Host.SetCurrentTable(t)
         End Sub
 
         Friend Sub ShowStatus()
