@@ -26,9 +26,47 @@ Public Module TestHost
         Return dir
     End Function
 
-    ''' <summary>Opens the project as the start does (parts, data source, Startup); message boxes get closed and recorded.</summary>
-    Public Function OpenProject(Optional ByVal folder As String = Nothing) As String
+    ''' <summary>The file the next file dialog picks.</summary>
+    Public FileToOpen As String
+
+    ''' <summary>A small shop: products in two categories, orders, purchase orders, stock movements and counts.</summary>
+    Public Const ShopData As String = "
+INSERT INTO 商品档案 (SKU, 商品名称, 规格型号, 单位, 商品分类, 状态, 创建日期) VALUES
+ ('A-1', '马克杯', '350ml 红', '个', '厨房', '使用中', '2026-11-01 00:00:00'),
+ ('B-2', '台灯', 'LED 白', '台', '家居', '使用中', '2026-12-01 00:00:00'),
+ ('C-3', '羊毛袜', '三双装', '包', '服装', '已停用', '2026-12-05 00:00:00');
+INSERT INTO OZON订单 (发货号, 订单号, SKU, 商品名称, 规格型号, 数量, 订单状态, 店铺, 发货截止, 城市) VALUES
+ ('1000-0001-1', '1000-0001', 'A-1', '马克杯', '350ml 红', 2, '等待备货', '北店', '2026-12-10 12:00:00', 'Москва'),
+ ('1000-0002-1', '1000-0002', 'B-2', '台灯', 'LED 白', 1, '等待打包', '南店', '2026-12-20 12:00:00', 'Казань'),
+ ('1000-0003-1', '1000-0003', 'A-1', '马克杯', '350ml 红', 1, '已发运', '北店', '2026-12-05 12:00:00', 'Москва');
+INSERT INTO 采购订单 (采购单号, SKU, 商品名称, 数量, 单价, 金额, 供应商, 订单状态, 采购日期, 交货日期) VALUES
+ ('PO-1', 'A-1', '马克杯', 5, 3, 15, '义乌', '未入库', '2026-12-01 00:00:00', '2026-12-12 00:00:00'),
+ ('PO-2', 'B-2', '台灯', 2, 20, 40, '深圳', '已入库', '2026-11-20 00:00:00', '2026-11-25 00:00:00'),
+ ('PO-3', 'A-1', '马克杯', 3, 3, 9, '义乌', '未入库', '2026-12-03 00:00:00', '2026-12-18 00:00:00');
+INSERT INTO 出入库记录 (单据类型, 来源ID, 来源单号, 单据日期, SKU, 入库数量, 出库数量) VALUES
+ ('采购入库', NULL, 'R-1', '2026-11-01 00:00:00', 'A-1', 10, NULL),
+ ('销售出库', 1, '1000-0001-1', '2026-12-02 00:00:00', 'A-1', NULL, 3),
+ ('采购入库', NULL, 'R-2', '2026-12-08 00:00:00', 'A-1', 4, NULL),
+ ('采购入库', NULL, 'R-3', '2026-11-25 00:00:00', 'B-2', 2, NULL);
+INSERT INTO 盘点单 (盘点日期, 状态, SKU, 商品名称) VALUES
+ ('2026-12-01 00:00:00', '未调整', 'A-1', '马克杯'),
+ ('2026-11-20 00:00:00', '已调整', 'B-2', '台灯');
+INSERT INTO 店铺管理 (ozonname, ClientId, ApiKey) VALUES ('北店', '1001', 'key-north'), ('南店', '1002', 'key-south');
+"
+
+    ''' <summary>Opens the project as the start does (parts, data source, Startup); message boxes get closed and recorded.
+    ''' Data, when given, is in the database before the start.</summary>
+    Public Function OpenProject(Optional ByVal folder As String = Nothing, Optional ByVal data As String = Nothing) As String
         If folder Is Nothing Then folder = NewProject()
+        If data IsNot Nothing Then
+            Using c As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & folder & "ozdb.db")
+                c.Open()
+                Using cmd = c.CreateCommand()
+                    cmd.CommandText = File.ReadAllText(folder & "ozdb.sql") & data
+                    cmd.ExecuteNonQuery()
+                End Using
+            End Using
+        End If
         Messages.Clear()
         If Closer Is Nothing Then
             Closer = New Timer With {.Interval = 50}
@@ -41,11 +79,34 @@ Public Module TestHost
 
     Private Sub CloseMessageBoxes(sender As Object, e As EventArgs)
         For Each f In Application.OpenForms.Cast(Of Form).ToList()
+            If f.GetType().Name = "DialogForm" Then AnswerFileDialog(f)
             If Not f.GetType().Name.Contains("MessageBox") Then Continue For
             Dim text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(f)
             Messages.Add(CStr(If(text, f.Text)))
             f.Close()
         Next
+    End Sub
+
+    ''' <summary>A file dialog gets FileToOpen typed into its file name box and Open pressed, or is cancelled.</summary>
+    Private Sub AnswerFileDialog(f As Form)
+        Dim all As New List(Of Control)
+        Dim walk As Action(Of Control) = Nothing
+        walk = Sub(c)
+                                             all.Add(c)
+                                             For Each ch As Control In c.Controls
+                                                 walk(ch)
+                                             Next
+                                         End Sub
+        walk(f)
+        Dim label = all.FirstOrDefault(Function(c) c.Text = "File name:")
+        If FileToOpen Is Nothing OrElse label Is Nothing Then
+            f.Close()
+            Return
+        End If
+        Dim box = all.OfType(Of ComboBox).OrderBy(Function(c) Math.Abs(c.Top - label.Top)).First()
+        box.Text = FileToOpen
+        FileToOpen = Nothing
+        all.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick()
     End Sub
 
     ''' <summary>Lets pending window messages (and message boxes) run.</summary>

@@ -25,7 +25,6 @@ Public Sub ChangeEdit(ByVal e As Foxtable.ChangeEditEventArgs)
 			Dim t1 As Table = Tables("skucz_Table1")
 			Dim sql As String = "select sku as 商品编码,商品名称,规格型号,状态 from 商品档案 where 状态 = '使用中' and  (sku like '%" & val & "%' or 商品名称 like '%" & val & "%' or 规格型号 like '%" & val & "%')"
 			t1.Fill(sql, "ozdb", True)
-			Dim r As Row = Tables("盘点单").Rows(Tables("盘点单").Position + 1)
 			Forms("skucz").Controls("CheckBox1").Checked = FALSE
 		End If
 	End If	

@@ -50,8 +50,6 @@ Public Module UserCode
                     ' literals.
                     Dim s As String = ("" & e.Text).Replace("'", "''")
                     Tables("skucz_Table1").Fill("select sku as 商品编码,商品名称,规格型号,状态 from 商品档案 where 状态 = '使用中' and  (sku like '%" & s & "%' or 商品名称 like '%" & s & "%' or 规格型号 like '%" & s & "%')", "ozdb", True)
-                    Dim r As Row
-                    r = Tables("采购订单").Rows(Tables("采购订单").Position + 1)
 
                     Forms("skucz").Controls("CheckBox1").Checked = False
                 End If

@@ -34,7 +34,6 @@ Public Module UserCode
                 Dim strKey As String = Replace(e.Text, "'", "''")
                 '直接重新填充表格数据，过滤掉不符合条件的记录
                 Tables("skucz_Table1").Fill("select sku as 商品编码,商品名称,规格型号,状态 from 商品档案 where 状态 = '使用中' and  (sku like '%" & strKey & "%' or 商品名称 like '%" & strKey & "%' or 规格型号 like '%" & strKey & "%')", "ozdb", True)
-                Dim x_row As Foxtable.Row = Tables(e.Form.Name & "_Table6").Rows(Tables(e.Form.Name & "_Table6").Position + 1)
                 Forms("skucz").Controls("CheckBox1").Checked = False
             End If
         End If

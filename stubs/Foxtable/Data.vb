@@ -477,7 +477,13 @@ Namespace Foxtable
         End Function
 
         Public Function Compute(expression As String, Optional ByVal filter As String = "") As Object
-            Return Base.Compute(expression, filter)
+            Return ComputeOn(Base, expression, filter)
+        End Function
+
+        ''' <summary>An aggregate over the rows that match; Count(*) counts them.</summary>
+        Friend Shared Function ComputeOn(t As System.Data.DataTable, expression As String, filter As String) As Object
+            If Regex.IsMatch(expression, "^\s*count\s*\(\s*\*\s*\)\s*$", RegexOptions.IgnoreCase) Then Return t.Select(filter).Length
+            Return t.Compute(expression, filter)
         End Function
 
         ''' <summary>Rows read straight from the data source, apart from the loaded ones.</summary>

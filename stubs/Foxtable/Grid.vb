@@ -67,8 +67,8 @@ Namespace Foxtable
         Friend VisibleCols As List(Of KeyValuePair(Of String, Integer))
 
         Public Property GrandTotal As Boolean
-        Public Property DefaultRowHeight As Integer = 22
-        Public Property ExtendLastCol As Boolean
+        Private _rowHeight As Integer = 22
+        Private _extendLastCol As Boolean
         Public Property ListMode As Boolean
         Public Property NeedSaveSetting As Boolean
         Public Property StateFilter As StateFilterEnum = StateFilterEnum.[Default]
@@ -219,6 +219,26 @@ Namespace Foxtable
             If Grid IsNot Nothing Then Grid.AutoResizeRows(DataGridViewAutoSizeRowsMode.AllCells)
         End Sub
 
+        Public Property DefaultRowHeight As Integer
+            Get
+                Return _rowHeight
+            End Get
+            Set(value As Integer)
+                _rowHeight = value
+                If Grid IsNot Nothing Then Grid.ApplyColumns()
+            End Set
+        End Property
+
+        Public Property ExtendLastCol As Boolean
+            Get
+                Return _extendLastCol
+            End Get
+            Set(value As Boolean)
+                _extendLastCol = value
+                If Grid IsNot Nothing Then Grid.ApplyColumns()
+            End Set
+        End Property
+
         Public Property ShowCheckBox As Boolean
             Get
                 Return _showCheckBox
@@ -261,8 +281,12 @@ Namespace Foxtable
             _dt.Save()
         End Sub
 
+        ''' <summary>Ends the edit in progress, writing an open drop-down box's value into its cell.</summary>
         Public Sub FinishEditing()
-            If Grid IsNot Nothing Then Grid.EndEdit()
+            If Grid IsNot Nothing Then
+                Grid.WriteDropValue()
+                Grid.EndEdit()
+            End If
             For Each rv As DataRowView In View
                 rv.EndEdit()
             Next
@@ -284,7 +308,7 @@ Namespace Foxtable
         End Function
 
         Public Function Compute(expression As String, Optional ByVal filter As String = "") As Object
-            Return View.Table.Compute(expression, Within(filter))
+            Return DataTable.ComputeOn(View.Table, expression, Within(filter))
         End Function
 
         Public Function FindRow(filter As String) As Integer

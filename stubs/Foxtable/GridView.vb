@@ -47,6 +47,9 @@ Namespace Foxtable
             If Columns.Count = 0 Then Return
             ColumnHeadersHeight = Math.Max(4, Table.HeaderRowHeight)
             RowTemplate.Height = Math.Max(4, Table.DefaultRowHeight)
+            For Each r As SWF.DataGridViewRow In Rows
+                r.Height = RowTemplate.Height
+            Next
             For Each c As SWF.DataGridViewColumn In Columns
                 If c.Name = "✓" Then Continue For
                 c.Visible = Not c.DataPropertyName.StartsWith("_")
@@ -165,7 +168,10 @@ Namespace Foxtable
 
         Protected Overrides Sub OnCellEndEdit(e As SWF.DataGridViewCellEventArgs)
             MyBase.OnCellEndEdit(e)
-            CloseDropDown(False)
+            If ListPopup IsNot Nothing Then
+                Controls.Remove(ListPopup)
+                ListPopup = Nothing
+            End If
             If Editor IsNot Nothing Then
                 RemoveHandler Editor.TextChanged, AddressOf EditorTextChanged
                 RemoveHandler Editor.KeyPress, AddressOf EditorKeyPress
@@ -193,7 +199,6 @@ Namespace Foxtable
             Dim c = ColAt(CurrentCell.ColumnIndex)
             If c Is Nothing Then Return
             Host.Raise(Table.EventsPart, "ChangeEdit", New ChangeEditEventArgs(Table, c, Editor.Text))
-            If DropForm IsNot Nothing Then Host.Fire(DropForm.Def, "DropDownOpened", New FormEventArgs(DropForm))
         End Sub
 
         Private Sub EditorKeyPress(sender As Object, e As SWF.KeyPressEventArgs)
@@ -209,21 +214,8 @@ Namespace Foxtable
             If a.Cancel Then
                 e.Handled = True
                 e.SuppressKeyPress = True
-            ElseIf e.KeyCode = SWF.Keys.Enter AndAlso DropDownCol IsNot Nothing Then
-                CloseDropDown(True)
-            ElseIf e.KeyCode = SWF.Keys.Escape AndAlso DropDownCol IsNot Nothing Then
-                CloseDropDown(False)
             End If
         End Sub
-
-        Protected Overrides Function ProcessDialogKey(keyData As SWF.Keys) As Boolean
-            ' Enter with a drop-down open picks its current entry.
-            If keyData = SWF.Keys.Enter AndAlso DropDownCol IsNot Nothing Then
-                CloseDropDown(True)
-                Return True
-            End If
-            Return MyBase.ProcessDialogKey(keyData)
-        End Function
 
         Protected Overrides Sub OnCellClick(e As SWF.DataGridViewCellEventArgs)
             MyBase.OnCellClick(e)
@@ -256,29 +248,29 @@ Namespace Foxtable
             a.Finish()
         End Sub
 
-        ' --- drop-downs: a ComboList shows a list under the cell; a DropForm opens that form as the drop-down ---
+        ' --- drop-downs: a ComboList shows a list under the cell; a DropForm opens that form under a box
+        ' that takes the typing (the drop-down box), and writes its value into the cell when asked ---
+
+        Friend DropBox As SWF.TextBox
+        Private DropRow As DataRow
+        Private DropColName As String
 
         Friend Property EditText As String
             Get
+                If DropBox IsNot Nothing Then Return DropBox.Text
                 If Editor IsNot Nothing Then Return Editor.Text
                 If CurrentCell Is Nothing Then Return ""
                 Return CurrentCell.Value & ""
             End Get
             Set(value As String)
-                If Editor Is Nothing AndAlso CurrentCell IsNot Nothing Then BeginEdit(False)
-                If Editor IsNot Nothing Then
+                If DropBox IsNot Nothing Then
+                    DropBox.Text = value
+                    DropBox.SelectionStart = value.Length
+                ElseIf Editor IsNot Nothing Then
                     Editor.Text = value
-                    Editor.SelectionStart = value.Length
-                ElseIf CurrentCell IsNot Nothing Then
-                    CurrentCell.Value = value
                 End If
             End Set
         End Property
-
-        Private Function CellScreenBounds() As Drawing.Rectangle
-            Dim r = GetCellDisplayRectangle(CurrentCell.ColumnIndex, CurrentCell.RowIndex, False)
-            Return RectangleToScreen(r)
-        End Function
 
         Private Sub OpenList(c As Col)
             ListPopup = New SWF.ListBox With {.IntegralHeight = False}
@@ -303,10 +295,24 @@ Namespace Foxtable
             End Get
         End Property
 
+        ''' <summary>Opens the column's DropForm under its cell; the text typed so far moves into the drop-down box.</summary>
         Friend Sub OpenDropDown(c As Col)
-            If DropDownCol IsNot Nothing OrElse (c.DropForm & "") = "" Then Return
-            If Editor Is Nothing Then BeginEdit(False)
+            If DropDownCol IsNot Nothing OrElse (c.DropForm & "") = "" OrElse CurrentCell Is Nothing OrElse Table.Current Is Nothing Then Return
+            Dim typed = If(Editor IsNot Nothing, Editor.Text, "")
+            If IsCurrentCellInEditMode Then
+                CancelEdit()
+                EndEdit()
+            End If
+            DropRow = Table.Current.Data
+            DropColName = c.Name
             DropDownCol = c
+            Dim r = GetCellDisplayRectangle(CurrentCell.ColumnIndex, CurrentCell.RowIndex, False)
+            DropBox = New SWF.TextBox With {.Bounds = r}
+            Controls.Add(DropBox)
+            DropBox.BringToFront()
+            AddHandler DropBox.TextChanged, Sub(s, e) Host.Raise(Table.EventsPart, "ChangeEdit", New ChangeEditEventArgs(Table, c, DropBox.Text))
+            AddHandler DropBox.KeyPress, Sub(s, e) Host.Raise(Table.EventsPart, "KeyPressEdit", New KeyPressEditEventArgs(Table, c, e.KeyChar))
+            AddHandler DropBox.KeyDown, AddressOf DropBoxKeyDown
             DropForm = OO_00oOO.Forms(c.DropForm)
             DropForm.DropTable = Table
             DropForm.DropDownBox = New WinForm.DropDownBox(DropForm, Me) With {.IsOpen = True}
@@ -314,11 +320,34 @@ Namespace Foxtable
             w.FormBorderStyle = SWF.FormBorderStyle.SizableToolWindow
             w.StartPosition = SWF.FormStartPosition.Manual
             w.ShowInTaskbar = False
-            Dim b = CellScreenBounds()
-            w.Location = New Drawing.Point(b.Left, b.Bottom)
+            w.Location = New Drawing.Point(RectangleToScreen(r).Left, RectangleToScreen(r).Bottom)
             DropForm.Open()
+            EditText = typed
             Host.Fire(DropForm.Def, "DropDownOpened", New FormEventArgs(DropForm))
-            If Editor IsNot Nothing Then Editor.Focus()
+            DropBox.Focus()
+        End Sub
+
+        Private Sub DropBoxKeyDown(sender As Object, e As SWF.KeyEventArgs)
+            Dim a As New KeyEditEventArgs(Table, DropDownCol, e.KeyCode)
+            Host.Raise(Table.EventsPart, "KeyDownEdit", a)
+            If a.Cancel Then
+                e.Handled = True
+                e.SuppressKeyPress = True
+            ElseIf e.KeyCode = SWF.Keys.Enter Then
+                CloseDropDown(True)
+            ElseIf e.KeyCode = SWF.Keys.Escape Then
+                CloseDropDown(False)
+            End If
+        End Sub
+
+        Friend Sub FocusDropBox()
+            If DropBox IsNot Nothing Then DropBox.Focus()
+        End Sub
+
+        ''' <summary>Writes the drop-down box's value into the cell it opened from.</summary>
+        Friend Sub WriteDropValue()
+            If DropBox Is Nothing OrElse DropRow Is Nothing Then Return
+            DropRow(DropColName) = If(DropBox.Text = "", Nothing, DropBox.Text)
         End Sub
 
         ''' <summary>Closes the drop-down form; DropDownClosed tells whether a value was picked.</summary>
@@ -334,6 +363,10 @@ Namespace Foxtable
             DropForm = Nothing
             f.DropDownBox.IsOpen = False
             Host.Fire(f.Def, "DropDownClosed", New DropDownClosedEventArgs(f, selected))
+            Controls.Remove(DropBox)
+            DropBox.Dispose()
+            DropBox = Nothing
+            DropRow = Nothing
             f.Close()
         End Sub
     End Class

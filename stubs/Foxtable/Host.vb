@@ -457,6 +457,13 @@ Namespace Foxtable
             Status.Refresh()
         End Sub
 
+        Protected Overrides Sub OnShown(e As EventArgs)
+            MyBase.OnShown(e)
+            For Each f In OwnedForms
+                f.BringToFront()
+            Next
+        End Sub
+
         Protected Overrides Sub OnFormClosing(e As SWF.FormClosingEventArgs)
             MyBase.OnFormClosing(e)
             Host.CloseProject()

@@ -190,7 +190,12 @@ Namespace Foxtable
                 StartInfo.UseShellExecute = True
             End If
             Syscmd.Record("Process.Start", StartInfo.FileName)
-            Return MyBase.Start()
+            ' False when this machine has nothing that opens it.
+            Try
+                Return MyBase.Start()
+            Catch ex As ComponentModel.Win32Exception
+                Return False
+            End Try
         End Function
 
         Public Shared Shadows Function Start(info As ProcessStartInfo) As Process

@@ -93,6 +93,8 @@ Namespace Foxtable.WinForm
             _opened = True
             Host.Fire(Def, "AfterLoad", New FormEventArgs(Me))
             _loading = False
+            ' The main window owns the forms, so they stay in front of it.
+            If Window.Owner Is Nothing AndAlso OO_00oOO.BaseMainForm IsNot Nothing Then Window.Owner = OO_00oOO.BaseMainForm
             Window.Show()
         End Sub
 
@@ -132,6 +134,8 @@ Namespace Foxtable.WinForm
             If x.@text IsNot Nothing Then base.Text = x.@text
             If x.@dock IsNot Nothing Then
                 base.Dock = CType([Enum].Parse(GetType(SWF.DockStyle), x.@dock, True), SWF.DockStyle)
+                If x.@w IsNot Nothing Then base.Width = CInt(x.@w)
+                If x.@h IsNot Nothing Then base.Height = CInt(x.@h)
             Else
                 base.SetBounds(CInt(If(x.@x, "0")), CInt(If(x.@y, "0")), CInt(If(x.@w, "100")), CInt(If(x.@h, "24")))
             End If
@@ -396,12 +400,14 @@ Namespace Foxtable.WinForm
 
     Public Class TabControl
         Inherits Control
+        Private Changing As Boolean
 
         Friend Sub New(f As Form, x As XElement)
             MyBase.New(f, x, New SWF.TabControl())
             Dim tc = CType(Base, SWF.TabControl)
             Host.Bind(x, "SelectedIndexChanged", Sub(h) AddHandler tc.SelectedIndexChanged, Sub(s, e) h(New ControlEventArgs(f, Me)))
             Host.Bind(x, "TabPageChanging", Sub(h) AddHandler tc.Selecting, Sub(s, e)
+                                                                                  If Changing Then Return
                                                                                   Dim a As New TabPageChangingEventArgs(f, Me)
                                                                                   h(a)
                                                                                   e.Cancel = a.Cancel
@@ -419,12 +425,20 @@ Namespace Foxtable.WinForm
             Next
         End Sub
 
+        ''' <summary>Changing the page from code asks TabPageChanging first, as a click does.</summary>
         Public Property SelectedIndex As Integer
             Get
                 Return CType(Base, SWF.TabControl).SelectedIndex
             End Get
             Set(value As Integer)
-                CType(Base, SWF.TabControl).SelectedIndex = value
+                Dim tc = CType(Base, SWF.TabControl)
+                If value = tc.SelectedIndex Then Return
+                Dim a As New TabPageChangingEventArgs(Form, Me)
+                Host.Fire(Def, "TabPageChanging", a)
+                If a.Cancel Then Return
+                Changing = True
+                tc.SelectedIndex = value
+                Changing = False
             End Set
         End Property
     End Class
@@ -435,7 +449,17 @@ Namespace Foxtable.WinForm
         Friend Sub New(f As Form, x As XElement)
             MyBase.New(f, x, New SWF.SplitContainer With {.Orientation = If(x.@orientation = "horizontal", SWF.Orientation.Horizontal, SWF.Orientation.Vertical)})
             Dim sc = CType(Base, SWF.SplitContainer)
-            If x.@distance IsNot Nothing Then sc.SplitterDistance = CInt(x.@distance)
+            ' The splitter goes to its place once the container has its size.
+            If x.@distance IsNot Nothing Then
+                Dim d = CInt(x.@distance)
+                AddHandler sc.SizeChanged, Sub(s, e)
+                                               Dim room = If(sc.Orientation = SWF.Orientation.Vertical, sc.Width, sc.Height)
+                                               If room > d + sc.Panel2MinSize AndAlso sc.SplitterDistance <> d AndAlso Not sc.Tag Is "set" Then
+                                                   sc.SplitterDistance = d
+                                                   sc.Tag = "set"
+                                               End If
+                                           End Sub
+            End If
             Panel1 = New SplitPanel(sc, 1)
             Panel2 = New SplitPanel(sc, 2)
             If x.@collapsed = "1" Then Panel1.Collapsed = True
@@ -481,11 +505,12 @@ Namespace Foxtable.WinForm
 
     Public Class TreeView
         Inherits Control
+        Private Selecting As Boolean
 
         Friend Sub New(f As Form, x As XElement)
             MyBase.New(f, x, New SWF.TreeView With {.HideSelection = False})
             Dim tv = CType(Base, SWF.TreeView)
-            Host.Bind(x, "AfterSelect", Sub(h) AddHandler tv.AfterSelect, Sub(s, e) h(New TreeViewEventArgs(f, Me)))
+            Host.Bind(x, "AfterSelect", Sub(h) AddHandler tv.AfterSelect, Sub(s, e) If Not Selecting Then h(New TreeViewEventArgs(f, Me)))
         End Sub
 
         Public ReadOnly Property Nodes As TreeNodeCollection
@@ -520,7 +545,12 @@ Namespace Foxtable.WinForm
                 Return If(n Is Nothing, Nothing, New TreeNode(n))
             End Get
             Set(value As TreeNode)
+                ' A selection made by code does not raise AfterSelect; a user's does. The handle is made
+                ' first, so the selection happens now and not when the window shows.
+                Dim made = Base.Handle
+                Selecting = True
                 CType(Base, SWF.TreeView).SelectedNode = If(value Is Nothing, Nothing, value.Base)
+                Selecting = False
             End Set
         End Property
     End Class
@@ -875,13 +905,12 @@ Namespace Foxtable.WinForm
         End Property
 
         Public Sub [Select]()
-            Grid.Focus()
+            Grid.FocusDropBox()
         End Sub
 
         ''' <summary>Writes the box's value into the cell.</summary>
         Public Sub WriteValue()
-            Grid.CommitEdit(SWF.DataGridViewDataErrorContexts.Commit)
-            Grid.EndEdit()
+            Grid.WriteDropValue()
         End Sub
 
         Friend Sub Close(selected As Boolean)

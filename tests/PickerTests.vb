@@ -1,0 +1,110 @@
+Imports Xunit
+
+''' <summary>Step 3: the product picker skucz, dropped down from a SKU cell of 采购订单, 盘点单 and the MRP table.</summary>
+Public Class PickerTests
+
+    Private Shared ReadOnly NonPublic As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+
+    ''' <summary>Types a character into a cell, as a keystroke does: the edit starts, KeyPressEdit runs.</summary>
+    Private Shared Sub TypeInto(t As Table, row As Integer, col As String, ch As Char)
+        Dim g = t.Grid
+        g.FindForm().Show()
+        Dim c = g.Columns.Cast(Of DataGridViewColumn).First(Function(x) String.Equals(x.DataPropertyName, col, StringComparison.OrdinalIgnoreCase))
+        g.CurrentCell = g.Rows(row).Cells(c.Index)
+        g.BeginEdit(False)
+        g.EditingControl.Text = ch
+        GetType(Control).GetMethod("OnKeyPress", NonPublic).Invoke(g.EditingControl, {New KeyPressEventArgs(ch)})
+    End Sub
+
+    Private Shared Sub Key(box As Control, k As Keys)
+        GetType(Control).GetMethod("OnKeyDown", NonPublic).Invoke(box, {New KeyEventArgs(k)})
+    End Sub
+
+    Private Shared Function Picker() As Foxtable.WinForm.Form
+        Return Forms("skucz")
+    End Function
+
+    <Fact>
+    Public Sub PickOneProductIntoAPurchaseOrder()
+        OpenProject(data:=ShopData)
+        Dim t = Tables("ozon_Table7")
+        Forms("ozon").Controls("TabControl2").SelectedIndex = 2
+        Dim r = t.AddNew()
+        TypeInto(t, r.Index, "SKU", "杯"c)
+        Assert.True(t.Cols("SKU").DroppedDown)
+        Assert.True(Picker().Opened)
+        Assert.Equal("ozon_Table7", Picker().Controls("TextBox2").Value)
+        Dim list = Tables("skucz_Table1")
+        Assert.Equal(1, list.Count)
+        Assert.Equal("A-1", list.Current("商品编码"))
+        ' Typing refilters; Down moves in the list instead of the sheet; Enter picks.
+        Dim box = t.Grid.DropBox
+        box.Text = ""
+        Assert.Equal(2, list.Count)
+        Key(box, Keys.Down)
+        Assert.Equal(1, list.Position)
+        Key(box, Keys.Enter)
+        Assert.False(Picker().Opened)
+        Assert.Equal("B-2", r("SKU"))
+        Assert.Equal("台灯", r("商品名称"))
+        Assert.Equal(20.0, r("单价"))
+    End Sub
+
+    <Fact>
+    Public Sub PickSeveralProductsIntoBlankRows()
+        OpenProject(data:=ShopData)
+        Dim t = Tables("盘点单")
+        Dim main = CType(BaseMainForm, Foxtable.MainWindow)
+        main.Show()
+        main.ShowTable(t)
+        Dim blank = t.AddNew()
+        TypeInto(t, blank.Index, "SKU", "e"c)
+        Assert.Equal("盘点单", Picker().Controls("TextBox2").Value)
+        Dim check As Foxtable.WinForm.CheckBox = Picker().Controls("CheckBox1")
+        check.Checked = True
+        Dim list = Tables("skucz_Table1")
+        Assert.True(list.ShowCheckBox)
+        ' The search box lists every active product; both are checked.
+        Picker().Controls("TextBox1").Value = Nothing
+        Picker().Controls("查询").PerformClick()
+        Assert.Equal(2, list.Count)
+        For i = 0 To 1
+            OzonFormTests.ClickCell(list, i, "✓")
+        Next
+        Assert.Equal(2, list.GetCheckedRows().Count)
+        Picker().Controls("确定").PerformClick()
+        ' One blank row was there; one more is added, and each gets a product with its details.
+        Assert.Equal(4, t.Count)
+        Assert.Equal("A-1", blank("SKU"))
+        Assert.Equal(11.0, blank("账面数量"))
+        Dim added = t.Rows(3)
+        Assert.Equal("B-2", added("SKU"))
+        Assert.Equal("未调整", added("状态"))
+        Assert.False(Picker().Opened)
+        Assert.False(check.Checked)
+    End Sub
+
+    <Fact>
+    Public Sub CategoryTreeAndMrpTable()
+        OpenProject(data:=ShopData)
+        Dim mrp = Tables("ozon_Table6")
+        mrp.Fill("select sku as 商品编码,商品名称,规格型号,单位,结存数量,采购在途,订单数量,缺货数量,计划数量,可用数量,备注 from 物料分析表", "ozdb", True)
+        Forms("ozon").Controls("TabControl2").SelectedIndex = 1
+        TypeInto(mrp, 1, "商品编码", "x"c)
+        Assert.True(Picker().Opened)
+        ' A category click lists that category's active products.
+        Dim tree As Foxtable.WinForm.TreeView = Picker().Controls("TreeView1")
+        Dim nodes = CType(tree.Base, TreeView).Nodes
+        CType(tree.Base, TreeView).SelectedNode = nodes.Cast(Of TreeNode).First(Function(n) n.Text = "厨房")
+        Dim list = Tables("skucz_Table1")
+        Assert.Equal(1, list.Count)
+        Assert.Equal("马克杯", list.Current("商品名称"))
+        Picker().Controls("取消").PerformClick()
+        Assert.False(Picker().Opened)
+        Assert.False(mrp.Cols("商品编码").DroppedDown)
+        ' A row click of the MRP table shows its picture box, MRP row and quantities.
+        OzonFormTests.ClickCell(mrp, 0, "商品名称")
+        Assert.Equal(mrp.Rows(0)("商品编码"), Tables("ozon_Table3").Rows(0)("sku"))
+        Assert.Equal(mrp.Rows(0)("规格型号"), Forms("ozon").Controls("txt规格型号").Value)
+    End Sub
+End Class

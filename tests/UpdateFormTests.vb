@@ -1,0 +1,100 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>Step 3: the form update: version, registration (unregistered here), shops and users.</summary>
+Public Class UpdateFormTests
+
+    Private Shared Function Upd() As Foxtable.WinForm.Form
+        Dim f = Forms("update")
+        f.Open()
+        Return f
+    End Function
+
+    Private Shared Sub Menu(name As String)
+        Upd().Strips("menu").Items(name).PerformClick()
+    End Sub
+
+    <Fact>
+    Public Sub VersionAndUnregisteredState()
+        Dim dir = OpenProject()
+        Dim f = Upd()
+        Assert.Equal("版本号:V1.0_" & PublishDate().ToString("yy.MM.dd") & ".01", f.Controls("vison").Text)
+        Assert.Equal("未注册版", f.Controls("TextBox3").Value)
+        ' The machine code needs both boxes.
+        f.Controls("生成机器码").PerformClick()
+        Assert.Contains("请输入完整的注册信息", Messages)
+        f.Controls("TextBox1").Value = "王五"
+        f.Controls("TextBox2").Value = "13800000000"
+        f.Controls("生成机器码").PerformClick()
+        Assert.Equal("王五#13800000000#" & ComputerId, f.Controls("TextBox3").Value)
+        ' A key file must be named ozonkey: another is refused and nothing is registered.
+        Dim wrong = Path.Combine(dir, "注册.txt")
+        File.WriteAllText(wrong, "x")
+        FileToOpen = wrong
+        f.Controls("导入密钥").PerformClick()
+        Assert.Contains("注册文件格式不对，请填写注册信息，重新提交给我们！", Messages)
+        Assert.False(File.Exists(dir & "dbbak\ozonkey.txt"))
+        Assert.True(File.Exists(wrong))
+        ' The download link is handed to the system.
+        f.Controls("下载新版").PerformClick()
+        Assert.Contains("Process.Start(""http://www.vendor.example/download"")", Syscmd.Log)
+    End Sub
+
+    <Fact>
+    Public Sub ShopsAddCheckSaveAndCancel()
+        OpenProject()
+        Dim f = Upd()
+        Dim shops = Tables("店铺管理")
+        Menu("Menu_xz")
+        Assert.True(shops.AllowEdit)
+        Assert.Equal(1, shops.Count)
+        Assert.True(f.Strips("menu").Items("Menu_bc").Enabled)
+        ' Saving checks the fields and stays in edit mode while one is missing.
+        Menu("Menu_bc")
+        Assert.Contains("店铺名称不可为空！", Messages)
+        Assert.True(f.Strips("menu").Items("Menu_bc").Enabled)
+        ' No tab change while editing.
+        f.Controls("TabControl2").SelectedIndex = 1
+        Assert.Equal(0, f.Controls("TabControl2").SelectedIndex)
+        Assert.Contains("请保存当前操作的数据后再试！", Messages)
+        shops.Current("ozonname") = "北店"
+        shops.Current("ClientId") = "1001"
+        Menu("Menu_bc")
+        Assert.Contains("店铺密钥不可为空！", Messages)
+        shops.Current("ApiKey") = "key-north"
+        Menu("Menu_bc")
+        Assert.False(shops.AllowEdit)
+        Assert.False(f.Strips("menu").Items("Menu_bc").Enabled)
+        Assert.Equal(1, CInt(Sql("SELECT count(*) FROM 店铺管理 WHERE ApiKey = 'key-north'")))
+        ' Cancel drops what was changed since.
+        Menu("Menu_xg")
+        shops.Current("ozonname") = "改名"
+        Menu("Menu_qx")
+        Assert.Equal("北店", shops.Current("ozonname"))
+        Assert.False(shops.AllowEdit)
+    End Sub
+
+    <Fact>
+    Public Sub UserPasswordIsStoredEncrypted()
+        OpenProject()
+        Dim f = Upd()
+        f.Controls("TabControl2").SelectedIndex = 1
+        Dim users = Tables("用户管理")
+        Menu("Menu_xz")
+        users.Current("用户姓名") = "张三"
+        users.Current("用户密码") = "pass1234"
+        users.Current("公司名称") = "义乌小店"
+        Menu("Menu_bc")
+        Assert.Contains("发运人信息不可为空！", Messages)
+        users.Current("发运人") = "张三"
+        users.Current("发运人电话") = "+79001234567"
+        Menu("Menu_bc")
+        Dim stored = CStr(Sql("SELECT 用户密码 FROM 用户管理"))
+        Assert.NotEqual("pass1234", stored)
+        Assert.Equal("pass1234", DecryptText(stored, "USER_PWD_KEY_PLACEHOLDER", "USER_PWD_SALT_PLACEHOLDER"))
+        ' Saving again keeps it, not encrypted twice.
+        Menu("Menu_xg")
+        Menu("Menu_bc")
+        Assert.Equal(stored, CStr(Sql("SELECT 用户密码 FROM 用户管理")))
+    End Sub
+End Class
