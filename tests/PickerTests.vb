@@ -75,10 +75,9 @@ Public Class PickerTests
         Picker().Controls("确定").PerformClick()
         ' One blank row was there; one more is added, and each gets a product with its details.
         Assert.Equal(4, t.Count)
-        Assert.Equal("A-1", blank("SKU"))
-        Assert.Equal(11.0, blank("账面数量"))
         Dim added = t.Rows(3)
-        Assert.Equal("B-2", added("SKU"))
+        Assert.Equal({"A-1", "B-2"}, {CStr(blank("SKU")), CStr(added("SKU"))}.OrderBy(Function(x) x))
+        Assert.Equal(If(blank("SKU") = "A-1", 11.0, 2.0), blank("账面数量"))
         Assert.Equal("未调整", added("状态"))
         Assert.False(Picker().Opened)
         Assert.False(check.Checked)

@@ -54,6 +54,28 @@ INSERT INTO 盘点单 (盘点日期, 状态, SKU, 商品名称) VALUES
 INSERT INTO 店铺管理 (ozonname, ClientId, ApiKey) VALUES ('北店', '1001', 'key-north'), ('南店', '1002', 'key-south');
 "
 
+    ''' <summary>The shops of the OZON stand-in's sample data, and a shipper.</summary>
+    Public Const OzonShops As String = "
+INSERT INTO 店铺管理 (ozonname, ClientId, ApiKey) VALUES
+ ('北店', '1984561', '5d1e9c0a-3f4b-4c8e-9a21-7b6f0e2d4a11'), ('南店', '2073318', 'c7a04e52-91d8-4b6a-b3f0-2e58d9a1c634');
+INSERT INTO 用户管理 (用户姓名, 发运人, 发运人电话, 公司名称) VALUES ('张三', '张三', '+7 (900) 123-45-67', '义乌小店');
+"
+
+    ''' <summary>Starts the OZON stand-in on a free port with its sample data, and points the program's fixed
+    ''' OZON and exchange-rate addresses at it (the setting FOXTABLE_REDIRECT).</summary>
+    Public Function StartOzonApi() As OzonApi.Server
+        Dim rnd As New Random()
+        For i = 1 To 20
+            Try
+                Dim s = OzonApi.Server.Start(Path.Combine(RepoRoot, "stubs", "OzonApi", "data.json"), rnd.Next(20000, 40000))
+                Environment.SetEnvironmentVariable("FOXTABLE_REDIRECT", "https://api-seller.ozon.ru=" & s.Url & ";https://open.er-api.com=" & s.Url)
+                Return s
+            Catch ex As Net.HttpListenerException
+            End Try
+        Next
+        Throw New InvalidOperationException("no free port")
+    End Function
+
     ''' <summary>Opens the project as the start does (parts, data source, Startup); message boxes get closed and recorded.
     ''' Data, when given, is in the database before the start.</summary>
     Public Function OpenProject(Optional ByVal folder As String = Nothing, Optional ByVal data As String = Nothing) As String

@@ -1422,6 +1422,58 @@ Public Module UserCode
         End If
     End Sub
 
+    ''' <summary>
+    ''' ozon 工具栏（menu）的点击：同步订单、导入订单、订单补全、确认发运、打印面单、刷新状态、物料需求。
+    ''' 参数从窗口上取：日期范围（空则最近 30 天）、履约方式（全部 = FBS 和 FBO）、状态、店铺（全部店铺 = 不指定）、
+    ''' 勾选的订单和当前订单；发运人和电话取【用户管理】。返回的文字弹出提示，然后重新查询。
+    ''' </summary>
+    Sub AMenuItemClick(e As Foxtable.StripItemEventArgs)
+        Dim shop As String = e.Form.Controls("cmb店铺").Value & ""
+        If shop = "全部店铺" Then shop = ""
+        Dim d1 As Object = e.Form.Controls("dtp开始").Value
+        Dim d2 As Object = e.Form.Controls("dtp结束").Value
+        If d1 Is Nothing Then d1 = Date.Today.AddDays(-30)
+        If d2 Is Nothing Then d2 = Date.Now
+        Dim mode As String = e.Form.Controls("cmb履约").Value & ""
+        Dim orders As Table = Tables(e.Form.Name & "_Table1")
+        Dim checkedNos As New List(Of String)
+        For Each r As Row In orders.GetCheckedRows
+            checkedNos.Add(r("发货号"))
+        Next
+        Dim result As String = ""
+        Select Case e.StripItem.Name
+            Case "Menu_tbdd"
+                Dim status As String = e.Form.Controls("cmb状态").Value & ""
+                If status = "全部" Then status = ""
+                For Each m As String In If(mode = "FBS" OrElse mode = "FBO", New String() {mode}, New String() {"FBS", "FBO"})
+                    result = result & m & "：" & Functions.Execute("OZ同步", d1, d2, m, status, shop) & vbCrLf
+                Next
+            Case "Menu_drdd"
+                result = Functions.Execute("OZ订单报告导入", d1, d2, shop, "", mode)
+                If result = "" Then result = Vars("OZ_LastError")
+            Case "Menu_ddbh"
+                result = Functions.Execute("OZ订单回款同步", orders.Name)
+            Case "Menu_fyok"
+                Dim shipper As DataRow = DataTables("用户管理").SQLFind("", "", 0)
+                If shipper Is Nothing Then
+                    result = Functions.Execute("OZ发运单", checkedNos, "打印", 1)
+                Else
+                    result = Functions.Execute("OZ发运单", checkedNos, "打印", 1, shipper("发运人"), shipper("发运人电话"))
+                End If
+            Case "Menu_dy"
+                result = Functions.Execute("BatchPrintLabels", checkedNos, "打印")
+            Case "Menu_sx"
+                If orders.Current Is Nothing Then Exit Sub
+                result = Functions.Execute("UpdateOrderStatus", orders.Current("发货号"), orders.Current("履约方式"))
+            Case "Menu_mrp"
+                Tables(e.Form.Name & "_Table6").Fill("select sku as 商品编码,商品名称,规格型号,单位,结存数量,采购在途,订单数量,缺货数量,计划数量,可用数量,备注 from 物料分析表", "ozdb", True)
+            Case Else
+                Exit Sub
+        End Select
+        If result > "" Then MessageBox.Show(result, "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        e.Form.Controls("Btn_cx").PerformClick
+    End Sub
+
     Sub ALRdLJ3lkrKhZ86l0(e As Foxtable.ControlEventArgs)
         Dim datacode As String = e.Form.Controls("TextBox1").value
         Dim tdata As String

@@ -280,6 +280,7 @@ Namespace Foxtable
         Private ReadOnly OldValues As New Dictionary(Of Tuple(Of System.Data.DataRow, DataColumn), Object)
         Private _cols As DataColCollection
         Friend Quiet As Integer
+        Private TempId As Integer
 
         Friend Sub New(name As String, base As System.Data.DataTable, source As String, stored As Boolean)
             Me.Name = name
@@ -340,6 +341,7 @@ Namespace Foxtable
                     For Each c As DataColumn In fresh.Columns
                         nr(c.ColumnName) = Db.Conv(r(c), Base.Columns(c.ColumnName).DataType)
                     Next
+                    If Base.Columns.Contains("_SortKey") AndAlso nr("_SortKey") Is DBNull.Value Then nr("_SortKey") = nr("_Identify")
                     Base.Rows.Add(nr)
                 Next
                 Base.EndLoadData()
@@ -370,14 +372,22 @@ Namespace Foxtable
             If r.HasVersion(DataRowVersion.Proposed) Then r.EndEdit()
             Select Case r.RowState
                 Case DataRowState.Added
+                    ' The database gives the row its _Identify.
                     Dim names As New List(Of String), vals As New List(Of Object)
                     For Each c As DataColumn In Base.Columns
-                        If r(c) IsNot DBNull.Value Then names.Add("[" & c.ColumnName & "]") : vals.Add(r(c))
+                        If r(c) IsNot DBNull.Value AndAlso c.ColumnName <> "_Identify" Then names.Add("[" & c.ColumnName & "]") : vals.Add(r(c))
                     Next
                     Dim ps = Enumerable.Range(0, vals.Count).Select(Function(i) "@p" & i)
                     Using cmd = Db.Command(Source, "INSERT INTO [" & Name & "] (" & String.Join(",", names) & ") VALUES (" & String.Join(",", ps) & ")", vals.ToArray())
                         cmd.ExecuteNonQuery()
                     End Using
+                    If Base.Columns.Contains("_Identify") Then
+                        Using cmd = Db.Command(Source, "SELECT last_insert_rowid()")
+                            Quiet += 1
+                            r("_Identify") = CInt(cmd.ExecuteScalar())
+                            Quiet -= 1
+                        End Using
+                    End If
                 Case DataRowState.Modified
                     Dim sets As New List(Of String), vals As New List(Of Object)
                     For Each c As DataColumn In Base.Columns
@@ -415,13 +425,15 @@ Namespace Foxtable
             Return Wrap(last)
         End Function
 
+        ''' <summary>A new row gets a temporary _Identify below zero until it is saved, and the next _SortKey;
+        ''' then DataRowAdding runs.</summary>
         Private Sub OnNewRow(sender As Object, e As DataTableNewRowEventArgs)
             If Quiet > 0 Then Return
             If Base.Columns.Contains("_Identify") Then
-                Dim id = NextId()
-                e.Row("_Identify") = id
-                If Base.Columns.Contains("_SortKey") Then e.Row("_SortKey") = id
+                TempId -= 1
+                e.Row("_Identify") = TempId
             End If
+            If Base.Columns.Contains("_SortKey") Then e.Row("_SortKey") = NextSortKey()
             Quiet += 1
             Try
                 Host.Raise(EventsPart, "DataRowAdding", New DataRowEventArgs(Me, Wrap(e.Row)))
@@ -430,19 +442,20 @@ Namespace Foxtable
             End Try
         End Sub
 
-        Private Function NextId() As Integer
-            Dim id As Integer = 0
+        Private Function NextSortKey() As Double
+            Dim k As Double = 0
             If Stored Then
-                Using cmd = Db.Command(Source, "SELECT max([_Identify]) FROM [" & Name & "]")
+                Using cmd = Db.Command(Source, "SELECT max([_SortKey]) FROM [" & Name & "]")
                     Dim v = cmd.ExecuteScalar()
-                    If v IsNot DBNull.Value AndAlso v IsNot Nothing Then id = CInt(v)
+                    If v IsNot DBNull.Value AndAlso v IsNot Nothing Then k = CDbl(v)
                 End Using
             End If
             For Each r As System.Data.DataRow In Base.Rows
-                Dim v = If(r.RowState = DataRowState.Deleted, r("_Identify", DataRowVersion.Original), r("_Identify"))
-                If v IsNot DBNull.Value AndAlso CInt(v) > id Then id = CInt(v)
+                If r.RowState = DataRowState.Deleted Then Continue For
+                Dim v = r("_SortKey")
+                If v IsNot DBNull.Value AndAlso CDbl(v) > k Then k = CDbl(v)
             Next
-            Return id + 1
+            Return Math.Floor(k) + 1
         End Function
 
         Private Sub OnColumnChanging(sender As Object, e As DataColumnChangeEventArgs)

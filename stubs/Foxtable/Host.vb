@@ -238,6 +238,7 @@ Namespace Foxtable
             Closed = False
             OO_00oOO._projectPath = Path.GetFullPath(folder).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
             DefinitionFile = OO_00oOO._projectPath & "project.xml"
+            Redirect.Apply(Environment.GetEnvironmentVariable("FOXTABLE_REDIRECT"))
             Def = XDocument.Load(DefinitionFile).Root
 
             Dim fx = Def.Element("Functions")

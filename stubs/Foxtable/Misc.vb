@@ -179,6 +179,30 @@ Namespace Foxtable
         End Function
     End Class
 
+    ''' <summary>The setting FOXTABLE_REDIRECT ("https://api-seller.ozon.ru=http://127.0.0.1:5080;...", off when unset)
+    ''' sends every request for a fixed outside address to another server, such as the OZON stand-in.</summary>
+    Friend Class Redirect
+        Implements IWebRequestCreate
+        Private Shared ReadOnly Map As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+
+        Friend Shared Sub Apply(setting As String)
+            Map.Clear()
+            For Each pair In (setting & "").Split(";"c)
+                Dim i = pair.IndexOf("="c)
+                If i <= 0 Then Continue For
+                Dim from = pair.Substring(0, i).Trim().TrimEnd("/"c)
+                Map(from) = pair.Substring(i + 1).Trim().TrimEnd("/"c)
+                WebRequest.RegisterPrefix(from, New Redirect())
+            Next
+        End Sub
+
+        Public Function Create(uri As Uri) As WebRequest Implements IWebRequestCreate.Create
+            Dim target As String = Nothing
+            If Map.TryGetValue(uri.GetLeftPart(UriPartial.Authority), target) Then Return WebRequest.CreateDefault(New Uri(target & uri.PathAndQuery))
+            Return WebRequest.CreateDefault(uri)
+        End Function
+    End Class
+
     ''' <summary>Starts a program or opens a file or address (File, then Start()).</summary>
     Public Class Process
         Inherits System.Diagnostics.Process

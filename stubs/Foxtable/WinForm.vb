@@ -611,6 +611,7 @@ Namespace Foxtable.WinForm
         Friend Sub New(f As Form, x As XElement)
             MyBase.New(f, x, New SWF.Panel())
             Table = Host.FormTable(f, x)
+            Table.ShowCheckBox = x.@check = "true"
             Dim g = New Grid(Table)
             Base.Controls.Add(g)
         End Sub
