@@ -102,7 +102,11 @@ INSERT INTO 用户管理 (用户姓名, 发运人, 发运人电话, 公司名称
     Private Sub CloseMessageBoxes(sender As Object, e As EventArgs)
         For Each f In Application.OpenForms.Cast(Of Form).ToList()
             If f.GetType().Name = "DialogForm" Then AnswerFileDialog(f)
-            If Not f.GetType().Name.Contains("MessageBox") Then Continue For
+            If Not f.GetType().Name.Contains("MessageBox") Then
+                ' Any other dialog (an input box) is cancelled.
+                If f.Modal Then f.Close()
+                Continue For
+            End If
             Dim text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(f)
             Messages.Add(CStr(If(text, f.Text)))
             f.Close()

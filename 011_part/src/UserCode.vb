@@ -1593,7 +1593,7 @@ Public Module UserCode
 
     '设置定时刷新标志(该事件在单元格文本改变时触发，此时还不能更新统计值)
     Sub A0R8veOoqKtsESHTW()
-        OO_00oOO.Vars.Var("SysUpdatePrintInfo") = True
+        OO_00oOO.Vars.Var("SysUpdateAggregate") = True
 
     End Sub
 

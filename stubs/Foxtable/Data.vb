@@ -333,8 +333,15 @@ Namespace Foxtable
             Dim fresh = Db.Query(Source, "SELECT * FROM [" & Name & "]" & Db.Where(LoadFilter))
             Quiet += 1
             Try
-                Base.BeginLoadData()
-                Base.Clear()
+                ' Row by row, so the grids showing the table follow each change; their add-row line is
+                ' put back afterwards.
+                Dim adding = Tables.Views(Me).Where(Function(t) t.Grid IsNot Nothing AndAlso t.Grid.AllowUserToAddRows).Select(Function(t) t.Grid).ToList()
+                For Each g In adding
+                    g.AllowUserToAddRows = False
+                Next
+                For i = Base.Rows.Count - 1 To 0 Step -1
+                    Base.Rows.RemoveAt(i)
+                Next
                 Wrappers.Clear()
                 For Each r As System.Data.DataRow In fresh.Rows
                     Dim nr = Base.NewRow()
@@ -344,8 +351,10 @@ Namespace Foxtable
                     If Base.Columns.Contains("_SortKey") AndAlso nr("_SortKey") Is DBNull.Value Then nr("_SortKey") = nr("_Identify")
                     Base.Rows.Add(nr)
                 Next
-                Base.EndLoadData()
                 Base.AcceptChanges()
+                For Each g In adding
+                    g.AllowUserToAddRows = True
+                Next
             Finally
                 Quiet -= 1
             End Try
@@ -469,6 +478,7 @@ Namespace Foxtable
             OldValues.Remove(key)
             If Quiet > 0 OrElse Object.Equals(old, e.Row(e.Column)) Then Return
             RaiseColChanged(Wrap(e.Row), e.Column.ColumnName)
+            Host.CellTextChanged()
         End Sub
 
         Friend Sub RaiseColChanged(r As DataRow, col As String)

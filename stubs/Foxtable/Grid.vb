@@ -84,8 +84,7 @@ Namespace Foxtable
 
         Friend Sub Bind(dt As DataTable)
             _dt = dt
-            ' Rows show in _SortKey order.
-            View = New DataView(dt.Base, _filter, If(dt.Base.Columns.Contains("_SortKey"), "_SortKey", ""), DataViewRowState.CurrentRows)
+            View = New DataView(dt.Base, _filter, "", DataViewRowState.CurrentRows)
             RowWrappers.Clear()
             Checked.Clear()
             _pos = If(View.Count > 0, 0, -1)

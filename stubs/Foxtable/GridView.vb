@@ -31,6 +31,14 @@ Namespace Foxtable
             ApplyColumns()
         End Sub
 
+        ''' <summary>The grid's last line adds a row, once the grid is on screen.</summary>
+        Friend AddRows As Boolean
+
+        Protected Overrides Sub OnHandleCreated(e As EventArgs)
+            MyBase.OnHandleCreated(e)
+            If AddRows Then AllowUserToAddRows = True
+        End Sub
+
         Private ReadOnly Property FormOf As WinForm.Form
             Get
                 Return Host.FormOfTable(Table)
@@ -119,7 +127,8 @@ Namespace Foxtable
         End Property
 
         Friend Sub ShowPosition(i As Integer)
-            If Syncing OrElse i < 0 OrElse i >= Rows.Count Then Return
+            ' The add-row line is never made current from code: that would start a new row.
+            If Syncing OrElse i < 0 OrElse i >= Rows.Count - If(AllowUserToAddRows, 1, 0) Then Return
             Syncing = True
             Try
                 Dim col = If(CurrentCell IsNot Nothing, CurrentCell.ColumnIndex, Columns.Cast(Of SWF.DataGridViewColumn).Where(Function(c) c.Visible).Select(Function(c) c.Index).DefaultIfEmpty(-1).First())
@@ -215,6 +224,14 @@ Namespace Foxtable
                 e.Handled = True
                 e.SuppressKeyPress = True
             End If
+        End Sub
+
+        Protected Overrides Sub OnCellMouseClick(e As SWF.DataGridViewCellMouseEventArgs)
+            MyBase.OnCellMouseClick(e)
+            If e.Button <> SWF.MouseButtons.Right OrElse e.RowIndex < 0 Then Return
+            If e.ColumnIndex >= 0 AndAlso Not Rows(e.RowIndex).Cells(e.ColumnIndex).Selected Then CurrentCell = Rows(e.RowIndex).Cells(e.ColumnIndex)
+            Dim r = If(e.ColumnIndex >= 0, GetCellDisplayRectangle(e.ColumnIndex, e.RowIndex, False), GetRowDisplayRectangle(e.RowIndex, False))
+            Host.ShowContextMenu(Me, e.ColumnIndex < 0, New Drawing.Point(r.X + e.X, r.Y + e.Y))
         End Sub
 
         Protected Overrides Sub OnCellClick(e As SWF.DataGridViewCellEventArgs)

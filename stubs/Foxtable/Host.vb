@@ -277,6 +277,12 @@ Namespace Foxtable
             Next
             If OO_00oOO._tables.List.Count > 0 Then OO_00oOO._currentTable = OO_00oOO._tables.List(0)
 
+            For Each t In Def.Element("Ribbon")?.Elements("Tab")
+                OO_00oOO._ribbonTabs.Tabs.Add(RibbonMenu.RibbonItem.Create(t))
+            Next
+            For Each m In Def.Element("ContextMenus")?.Elements("ContextMenu")
+                OO_00oOO._contextMenus.Menus.Add(RibbonMenu.RibbonItem.Create(m))
+            Next
             OO_00oOO._main = New MainWindow()
             JoinTrayIcon()
             Raise(events, "Startup", Nothing)
@@ -406,6 +412,28 @@ Namespace Foxtable
             Fire(Def?.Element("SystemEvents"), "SelectionChanged", New TableEventArgs(t))
         End Sub
 
+        ''' <summary>The table-wide event when a cell's text changes.</summary>
+        Friend Sub CellTextChanged()
+            Fire(Def?.Element("SystemEvents"), "CellTextChanged", Nothing)
+        End Sub
+
+        ''' <summary>The host's idle tick: the system events' Idle handler, then the status bar.</summary>
+        Friend Sub Idle()
+            Fire(Def?.Element("SystemEvents"), "Idle", Nothing)
+            ShowStatus()
+        End Sub
+
+        ''' <summary>Shows a grid's context menu: "Row" on a row header, "Range" for several cells, else "Cell";
+        ''' its opening handler runs first.</summary>
+        Friend Sub ShowContextMenu(g As Grid, onRowHeader As Boolean, at As Point)
+            If Not OO_00oOO._contextMenus.Menus.Any() Then Return
+            SetCurrentTable(g.Table)
+            Dim name = If(onRowHeader, "Row", If(g.SelectedCells.Count > 1, "Range", "Cell"))
+            Dim m = OO_00oOO._contextMenus.Items(name)
+            m.Opening()
+            CType(m.Base, SWF.ToolStripMenuItem).DropDown.Show(g, at)
+        End Sub
+
         Friend Sub ShowStatus()
             If OO_00oOO._main IsNot Nothing Then OO_00oOO._main.ShowStatus()
         End Sub
@@ -421,6 +449,7 @@ Namespace Foxtable
         Private ReadOnly Msg3 As New SWF.ToolStripStatusLabel With {.Spring = True, .TextAlign = ContentAlignment.MiddleRight}
         Private ReadOnly Progress As New SWF.ToolStripProgressBar With {.Visible = False}
         Friend ReadOnly Ribbon As New SWF.MenuStrip
+        Private ReadOnly Tick As New SWF.Timer With {.Interval = 300}
 
         Friend Sub New()
             Text = If(Host.Def.@name, "Foxtable")
@@ -430,11 +459,16 @@ Namespace Foxtable
             For Each t In OO_00oOO.Tables.ToList()
                 Dim page As New SWF.TabPage(t.Name) With {.Tag = t}
                 ' The grid's last line adds a row.
-                page.Controls.Add(New Grid(t) With {.AllowUserToAddRows = True})
+                page.Controls.Add(New Grid(t) With {.AddRows = True})
                 Pages.TabPages.Add(page)
             Next
             AddHandler Pages.SelectedIndexChanged, Sub(s, e) If Pages.SelectedTab IsNot Nothing Then Host.SetCurrentTable(CType(Pages.SelectedTab.Tag, Table))
             Status.Items.AddRange(New SWF.ToolStripItem() {Msg1, Msg2, Progress, Msg3})
+            For Each t In OO_00oOO._ribbonTabs.Tabs
+                Ribbon.Items.Add(t.Base)
+            Next
+            AddHandler Tick.Tick, Sub(s, e) Host.Idle()
+            Tick.Start()
             Controls.Add(Pages)
             Controls.Add(Ribbon)
             Controls.Add(Status)
@@ -467,6 +501,7 @@ Namespace Foxtable
 
         Protected Overrides Sub OnFormClosing(e As SWF.FormClosingEventArgs)
             MyBase.OnFormClosing(e)
+            Tick.Stop()
             Host.CloseProject()
         End Sub
     End Class

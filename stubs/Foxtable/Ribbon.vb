@@ -35,6 +35,7 @@ Namespace Foxtable.RibbonMenu
         Friend Shared Function Create(x As XElement) As RibbonItem
             Select Case x.Name.LocalName
                 Case "MenuButton" : Return New MenuButton(x)
+                Case "ContextMenu" : Return New ContextMenu(x)
                 Case "ToggleButton" : Return New ToggleButton(x)
                 Case "CheckBox" : Return New CheckBox(x)
                 Case "Separator" : Return New Separator(x)
@@ -133,7 +134,20 @@ Namespace Foxtable.RibbonMenu
         End Sub
 
         Friend Overrides Sub Opening()
-            Host.Fire(Def, "DropDownOpening", New RibbonMenuButtonEventArgs(Me))
+            Host.Fire(Def, "Opening", New RibbonMenuButtonEventArgs(Me))
+        End Sub
+    End Class
+
+    ''' <summary>A grid's context menu ("Range", "Row", "Cell").</summary>
+    Public Class ContextMenu
+        Inherits RibbonItem
+
+        Friend Sub New(x As XElement)
+            MyBase.New(x)
+        End Sub
+
+        Friend Overrides Sub Opening()
+            Host.Fire(Def, "Opening", New ContextMenuEventArgs())
         End Sub
     End Class
 
@@ -149,7 +163,7 @@ Namespace Foxtable.RibbonMenu
         End Function
 
         Friend Overrides Sub Opening()
-            Host.Fire(Def, "DropDownOpening", New RibbonSplitButtonEventArgs(Me))
+            Host.Fire(Def, "Opening", New RibbonSplitButtonEventArgs(Me))
         End Sub
     End Class
 
@@ -158,6 +172,7 @@ Namespace Foxtable.RibbonMenu
 
         Friend Sub New(x As XElement)
             MyBase.New(x)
+            Pressed = x.@pressed = "true"
         End Sub
 
         Public Property Pressed As Boolean
@@ -185,6 +200,7 @@ Namespace Foxtable.RibbonMenu
 
         Friend Sub New(x As XElement)
             MyBase.New(x)
+            Checked = x.@checked = "true"
         End Sub
 
         Public Property Checked As Boolean
@@ -233,6 +249,15 @@ Namespace Foxtable.RibbonMenu
             End Get
             Set(value As Boolean)
                 _delimiter = value
+                Dim menu = Base.Owner
+                If menu Is Nothing Then Return
+                Dim i = menu.Items.IndexOf(Base)
+                Dim line = If(i > 0, TryCast(menu.Items(i - 1), SWF.ToolStripSeparator), Nothing)
+                If value AndAlso line Is Nothing AndAlso i > 0 Then
+                    menu.Items.Insert(i, New SWF.ToolStripSeparator())
+                ElseIf Not value AndAlso line IsNot Nothing AndAlso line.Name = "" Then
+                    menu.Items.Remove(line)
+                End If
             End Set
         End Property
 
@@ -241,7 +266,7 @@ Namespace Foxtable.RibbonMenu
         End Function
 
         Friend Overrides Sub Opening()
-            Host.Fire(Def, "DropDownOpening", New ContextCommandMenuEventArgs(Me))
+            Host.Fire(Def, "Opening", New ContextCommandMenuEventArgs(Me))
         End Sub
     End Class
 

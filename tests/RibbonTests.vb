@@ -1,0 +1,208 @@
+Imports System.IO
+Imports System.Text.RegularExpressions
+Imports Xunit
+Imports Foxtable.RibbonMenu
+
+''' <summary>Step 5: the ribbon, context menus, status bar and table-wide events of part 011.</summary>
+Public Class RibbonTests
+
+    ''' <summary>A ribbon item by name, from any tab.</summary>
+    Private Shared Function Ribbon(name As String) As RibbonItem
+        For Each t In Foxtable.OO_00oOO._ribbonTabs.Tabs
+            Dim f = If(t.Name = name, t, t.Find(name))
+            If f IsNot Nothing Then Return f
+        Next
+        Throw New ArgumentException(name)
+    End Function
+
+    ''' <summary>Makes a main table current, with the given cells selected (row and column indexes of its grid).</summary>
+    Private Shared Function SelectCells(t As Table, r1 As Integer, c1 As String, Optional ByVal r2 As Integer = -1, Optional ByVal c2 As String = Nothing) As Table
+        Dim main = CType(BaseMainForm, Foxtable.MainWindow)
+        main.Show()
+        main.ShowTable(t)
+        Pump()
+        Dim g = t.Grid
+        Dim idx = Function(n As String) g.Columns.Cast(Of DataGridViewColumn).First(Function(x) x.DataPropertyName = n).Index
+        g.CurrentCell = g.Rows(r1).Cells(idx(c1))
+        If c2 IsNot Nothing Then
+            For r = r1 To r2
+                For c = idx(c1) To idx(c2)
+                    g.Rows(r).Cells(c).Selected = True
+                Next
+            Next
+            ' The grid tells of the new selection, as after a drag.
+            GetType(DataGridView).GetMethod("OnSelectionChanged", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(g, {EventArgs.Empty})
+        End If
+        Return t
+    End Function
+
+    <Fact>
+    Public Sub EveryForwardingHandlerReachesItsCommand()
+        OpenProject(data:=ShopData)
+        SelectCells(Tables("采购订单"), 0, "SKU")
+        ' The handlers whose whole body is one host command, read from part 011 itself.
+        Dim src = File.ReadAllText(Path.Combine(RepoRoot, "011_part", "src", "UserCode.vb"))
+        Dim forwarding = Regex.Matches(src, "Sub (\w+)\(ByVal e As Foxtable\.\w+EventArgs\)\s*Syscmd\.(\w+)\.(\[?\w+\]?)\(([^)]*)\)\s*End Sub")
+        Assert.True(forwarding.Count > 260)
+        Dim all As New List(Of RibbonItem)
+        Dim walk As Action(Of RibbonItem) = Nothing
+        walk = Sub(i)
+                   all.Add(i)
+                   For Each c In i.Children
+                       walk(c)
+                   Next
+               End Sub
+        For Each t In Foxtable.OO_00oOO._ribbonTabs.Tabs.Concat(Foxtable.OO_00oOO._contextMenus.Menus)
+            walk(t)
+        Next
+        For Each m As Match In forwarding
+            Dim item = all.Single(Function(i) i.Def.@Click = "011_part." & m.Groups(1).Value)
+            Dim n = Syscmd.Log.Count
+            item.PerformClick()
+            Assert.True(Syscmd.Log.Count > n, m.Groups(1).Value)
+            Assert.StartsWith(m.Groups(2).Value & "." & m.Groups(3).Value.Trim("["c, "]"c) & "(", Syscmd.Log(n))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub RowsAddedAndDeletedFromTheRibbon()
+        OpenProject(data:=ShopData)
+        Dim t = SelectCells(Tables("采购订单"), 0, "SKU")
+        Ribbon("AERUmKROBaGIZwlMQ").PerformClick()
+        Assert.Equal(4, t.Count)
+        Assert.Equal("阿里巴巴", t.Current("供应商"))
+        Assert.Equal(Date.Today.AddDays(3), t.Current("交货日期"))
+        Ribbon("AmPsEVmU9ZCIAd3KI").PerformClick()
+        Assert.Equal(3, t.Count)
+        Assert.Contains("Row.Delete()", Syscmd.Log)
+    End Sub
+
+    <Fact>
+    Public Sub ContextMenusFollowEditStateAndColumns()
+        OpenProject(data:=ShopData)
+        Dim t = SelectCells(Tables("采购订单"), 0, "SKU")
+        Dim row = ContextMenus.Items("Row"), range = ContextMenus.Items("Range"), cell = ContextMenus.Items("Cell")
+        row.Opening()
+        range.Opening()
+        cell.Opening()
+        Assert.True(row.Items("Insert").Visible)
+        Assert.False(row.Items("delete").Visible)
+        Assert.True(range.Items("SerialFill").Visible)
+        ' Items of another application's tables stay hidden.
+        Assert.False(cell.Items("lcywbill").Visible)
+        Assert.False(cell.Items("openmate").Visible)
+        ' A locked table hides the editing items.
+        Ribbon("Asb5AquApq07ynkx8").PerformClick()
+        Assert.False(t.AllowEdit)
+        row.Opening()
+        range.Opening()
+        Assert.False(row.Items("Insert").Visible)
+        Assert.False(range.Items("RepeatFill1").Visible)
+        Ribbon("Asb5AquApq07ynkx8").PerformClick()
+        Assert.True(t.AllowEdit)
+        ' A right click on the grid shows the Cell menu.
+        Dim g = t.Grid
+        GetType(DataGridView).GetMethod("OnCellMouseClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(g,
+            {New DataGridViewCellMouseEventArgs(g.CurrentCell.ColumnIndex, 0, 5, 5, New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))})
+        Assert.True(CType(cell.Base, ToolStripMenuItem).DropDown.Visible)
+        CType(cell.Base, ToolStripMenuItem).DropDown.Close()
+    End Sub
+
+    <Fact>
+    Public Sub FilterMenusFollowTheColumnAndCell()
+        OpenProject(data:=ShopData)
+        Dim menu = Ribbon("FilterByValue"), ctx = ContextMenus.Items("Cell").Items("Filter")
+        SelectCells(Tables("采购订单"), 0, "单价")
+        menu.Opening()
+        ctx.Opening()
+        Assert.Equal("小于 3", menu.Items("Less").Text)
+        Assert.Equal("数值筛选", ctx.Items("ValueFilter").Text)
+        Assert.False(ctx.Items("Period").Visible)
+        SelectCells(Tables("采购订单"), 0, "交货日期")
+        menu.Opening()
+        Assert.Equal("早于 " & Tables("采购订单").Text, menu.Items("Less").Text)
+        Assert.True(menu.Items("Period").Visible)
+        Assert.False(menu.Items("SamePeriod").Items("Hour").Visible)
+        SelectCells(Tables("采购订单"), 0, "供应商")
+        ctx.Opening()
+        Assert.Equal("等于 ""义乌""", ctx.Items("Equal").Text)
+        Assert.False(ctx.Items("Less").Visible)
+        Assert.True(ctx.Items("StringFilter").Visible)
+        Dim dialog = Ribbon("FilterDialog")
+        SelectCells(Tables("采购订单"), 0, "交货日期")
+        dialog.Opening()
+        Assert.Equal("早于...", dialog.Items("Less").Text)
+        ' The state filter menu marks the table's state.
+        Dim state = Ribbon("StateFilter")
+        state.Opening()
+        Assert.True(CType(state.Items("Default"), ToggleButton).Pressed)
+        Assert.False(CType(state.Items("Added"), ToggleButton).Pressed)
+    End Sub
+
+    <Fact>
+    Public Sub StatusBarTotalsOfSelectedNumbers()
+        OpenProject(data:=ShopData)
+        SelectCells(Tables("采购订单"), 0, "数量", 2, "数量")
+        Pump()
+        Assert.True(CBool(Vars("SysUpdateAggregate")))
+        Foxtable.Host.Idle()
+        Assert.Equal("计数:3 累计:10 平均:3.33333333333333 ", RibbonMenu.StatusBar.Message3)
+        Ribbon("Std").PerformClick()
+        CType(Ribbon("Max"), RibbonMenu.CheckBox).Checked = True
+        Foxtable.Host.Idle()
+        Assert.Contains("最大:5 ", RibbonMenu.StatusBar.Message3)
+        Assert.Contains("标准差:1.52752523165195", RibbonMenu.StatusBar.Message3)
+        ' A single cell shows no totals; a changed value refreshes them on the next tick.
+        SelectCells(Tables("采购订单"), 1, "数量")
+        Assert.Equal("", RibbonMenu.StatusBar.Message3)
+        SelectCells(Tables("采购订单"), 0, "数量", 2, "数量")
+        Foxtable.Host.Idle()
+        Tables("采购订单").Rows(0)("数量") = 9
+        Foxtable.Host.Idle()
+        Assert.Contains("累计:14 ", RibbonMenu.StatusBar.Message3)
+        Assert.Equal(RibbonMenu.StatusBar.Message3, CType(BaseMainForm, Foxtable.MainWindow).Controls.OfType(Of StatusStrip).First().Items(3).Text)
+        ' Turning the totals off stops them.
+        Ribbon("Aggregate").Items("Aggregate").PerformClick()
+        SelectCells(Tables("采购订单"), 0, "数量", 2, "数量")
+        RibbonMenu.StatusBar.Message3 = "-"
+        Foxtable.Host.Idle()
+        Assert.Equal("-", RibbonMenu.StatusBar.Message3)
+    End Sub
+
+    <Fact>
+    Public Sub TableAndColumnToggles()
+        OpenProject(data:=ShopData)
+        Dim t = SelectCells(Tables("采购订单"), 0, "单价")
+        Ribbon("AQ6otLBO0d58eubFb").PerformClick()
+        Assert.True(t.ListMode)
+        Assert.True(t.NeedSaveSetting)
+        Ribbon("A78OiYOAXluGzolou").PerformClick()
+        Assert.False(t.DataTable.DataCols("单价").AllowEdit)
+        Assert.False(t.Grid.BeginEdit(False))
+        Ribbon("A78OiYOAXluGzolou").PerformClick()
+        Assert.True(t.DataTable.DataCols("单价").AllowEdit)
+        ' Re-raising DataColChanged for 单价 recomputes every loaded row's amount.
+        Sql("UPDATE 采购订单 SET 金额 = 0")
+        DataTables("采购订单").Load()
+        SelectCells(t, 0, "单价")
+        Ribbon("ArDBmzLPHJ63SdVMw").PerformClick()
+        Assert.Equal({15.0, 40.0, 9.0}, DataTables("采购订单").DataRows.Select(Function(r) CDbl(r("金额"))))
+        Ribbon("A1PfUHbU2QgHHgmhk").PerformClick()
+        Assert.True(MyTimers.Pause)
+    End Sub
+
+    <Fact>
+    Public Sub VersionCodingSchemeAndHelp()
+        OpenProject()
+        Ribbon("AUjvi4ejnn83GYVY9").PerformClick()
+        Dim f = Forms("update")
+        Assert.True(f.Opened)
+        Assert.Equal("软件版本", f.Text)
+        Assert.False(f.Strips("menu").Visible)
+        Assert.Equal(0, f.Controls("TabControl1").SelectedIndex)
+        Ribbon("AkNdHm86EtRfJHrPV").PerformClick()
+        Assert.True(Forms("编码方案").Opened)
+        Ribbon("AJTfmtRkD88MSXKnv").PerformClick()
+        Assert.Contains("ShowAppWindow(""让OZON开店更轻松"", 2)", Syscmd.Log)
+    End Sub
+End Class
