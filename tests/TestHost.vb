@@ -144,8 +144,9 @@ INSERT INTO 用户管理 (用户姓名, 发运人, 发运人电话, 公司名称
 
     ''' <summary>Runs SQL on the project's data source.</summary>
     Public Function Sql(text As String) As Object
-        Dim cmd As New SQLCommand With {.ConnectionName = "ozdb", .CommandText = text}
-        If text.TrimStart().StartsWith("select", StringComparison.OrdinalIgnoreCase) Then Return cmd.ExecuteScalar()
-        Return cmd.ExecuteNonQuery()
+        Using cmd = Foxtable.Db.Command("ozdb", text)
+            If text.TrimStart().StartsWith("select", StringComparison.OrdinalIgnoreCase) Then Return cmd.ExecuteScalar()
+            Return cmd.ExecuteNonQuery()
+        End Using
     End Function
 End Module

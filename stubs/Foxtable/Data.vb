@@ -218,12 +218,6 @@ Namespace Foxtable
         Public Function ExecuteReader(Optional ByVal keepOpen As Boolean = False) As DataTable
             Return New DataTable("", Db.Query(ConnectionName, CommandText), ConnectionName, False)
         End Function
-
-        Public Function ExecuteNonQuery() As Integer
-            Using cmd = Db.Command(ConnectionName, CommandText)
-                Return cmd.ExecuteNonQuery()
-            End Using
-        End Function
     End Class
 
     Public Class ConnectionCollection

@@ -89,10 +89,6 @@ Namespace Foxtable
             End If
         End Sub
 
-        Friend Shadows Sub Refresh()
-            MyBase.Refresh()
-        End Sub
-
         Friend Function ColAt(index As Integer) As Col
             If index < 0 OrElse index >= Columns.Count OrElse Columns(index).Name = "✓" Then Return Nothing
             Dim n = Columns(index).DataPropertyName
@@ -179,6 +175,7 @@ Namespace Foxtable
             MyBase.OnCellEndEdit(e)
             If ListPopup IsNot Nothing Then
                 Controls.Remove(ListPopup)
+                ListPopup.Dispose()
                 ListPopup = Nothing
             End If
             If Editor IsNot Nothing Then
@@ -217,14 +214,19 @@ Namespace Foxtable
 
         Private Sub EditorKeyDown(sender As Object, e As SWF.KeyEventArgs)
             Dim c = ColAt(CurrentCell.ColumnIndex)
-            If c Is Nothing Then Return
+            If c IsNot Nothing Then KeyDownEdit(c, e)
+        End Sub
+
+        ''' <summary>Runs KeyDownEdit; True when the handler cancelled the key, which then goes no further.</summary>
+        Private Function KeyDownEdit(c As Col, e As SWF.KeyEventArgs) As Boolean
             Dim a As New KeyEditEventArgs(Table, c, e.KeyCode)
             Host.Raise(Table.EventsPart, "KeyDownEdit", a)
             If a.Cancel Then
                 e.Handled = True
                 e.SuppressKeyPress = True
             End If
-        End Sub
+            Return a.Cancel
+        End Function
 
         Protected Overrides Sub OnCellMouseClick(e As SWF.DataGridViewCellMouseEventArgs)
             MyBase.OnCellMouseClick(e)
@@ -345,12 +347,8 @@ Namespace Foxtable
         End Sub
 
         Private Sub DropBoxKeyDown(sender As Object, e As SWF.KeyEventArgs)
-            Dim a As New KeyEditEventArgs(Table, DropDownCol, e.KeyCode)
-            Host.Raise(Table.EventsPart, "KeyDownEdit", a)
-            If a.Cancel Then
-                e.Handled = True
-                e.SuppressKeyPress = True
-            ElseIf e.KeyCode = SWF.Keys.Enter Then
+            If KeyDownEdit(DropDownCol, e) Then Return
+            If e.KeyCode = SWF.Keys.Enter Then
                 CloseDropDown(True)
             ElseIf e.KeyCode = SWF.Keys.Escape Then
                 CloseDropDown(False)
@@ -369,11 +367,6 @@ Namespace Foxtable
 
         ''' <summary>Closes the drop-down form; DropDownClosed tells whether a value was picked.</summary>
         Friend Sub CloseDropDown(selected As Boolean)
-            If ListPopup IsNot Nothing Then
-                Controls.Remove(ListPopup)
-                ListPopup.Dispose()
-                ListPopup = Nothing
-            End If
             If DropDownCol Is Nothing Then Return
             Dim f = DropForm
             DropDownCol = Nothing

@@ -74,10 +74,6 @@ Namespace Foxtable.WinForm
             Return c
         End Function
 
-        Friend Function HasControl(name As String) As Boolean
-            Return Ctls.ContainsKey(name)
-        End Function
-
         Public Function Strips(name As String) As Strip
             Return StripMap(name)
         End Function
@@ -113,7 +109,6 @@ Namespace Foxtable.WinForm
             End If
             _opened = False
             Window.Hide()
-            Host.Fire(Def, "AfterClose", New FormEventArgs(Me))
         End Sub
     End Class
 
@@ -593,12 +588,6 @@ Namespace Foxtable.WinForm
         Public ReadOnly Property Text As String
             Get
                 Return Base.Text
-            End Get
-        End Property
-
-        Public ReadOnly Property FullPath As String
-            Get
-                Return Base.FullPath
             End Get
         End Property
     End Class
