@@ -40,11 +40,35 @@ Public Class UpdateFormTests
         Assert.Contains("Process.Start(""http://www.vendor.example/download"")", Syscmd.Log)
     End Sub
 
+    ''' <summary>A user's click on a page's tab of TabControl1 (Mono's TabControl selects on its mouse down).</summary>
+    Private Shared Sub ClickTab(index As Integer)
+        Dim tc = CType(CType(Upd().Controls("TabControl1"), Foxtable.WinForm.Control).Base, TabControl)
+        Dim r = tc.GetTabRect(index)
+        GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tc,
+            {New MouseEventArgs(MouseButtons.Left, 1, r.X + r.Width \ 2, r.Y + r.Height \ 2, 0)})
+    End Sub
+
     <Fact>
-    Public Sub ShopsAddCheckSaveAndCancel()
+    Public Sub KeyPageOnlyThroughTheAdminEntry()
         OpenProject()
+        Dim tabs = Upd().Controls("TabControl1")
+        ClickTab(2)
+        Assert.Equal(0, tabs.SelectedIndex)
+        ' The admin entry without its trigger text changes nothing; the code's own SelectedIndex still gets there.
+        Upd().Controls("Label3").PerformClick()
+        Assert.Equal(0, tabs.SelectedIndex)
+        tabs.SelectedIndex = 2
+        Assert.Equal(2, tabs.SelectedIndex)
+    End Sub
+
+    <Fact>
+    Public Sub ShopsPageShowsItsStripAddCheckSaveAndCancel()
+        OpenProject()
+        Foxtable.OO_00oOO._ribbonTabs.Tabs.Select(Function(t) t.Find("AUjvi4ejnn83GYVY9")).First(Function(i) i IsNot Nothing).PerformClick()
         Dim f = Upd()
         Dim shops = Tables("店铺管理")
+        ClickTab(1)
+        Assert.True(f.Strips("menu").Visible)
         Menu("Menu_xz")
         Assert.True(shops.AllowEdit)
         Assert.Equal(1, shops.Count)
@@ -66,12 +90,16 @@ Public Class UpdateFormTests
         Assert.False(shops.AllowEdit)
         Assert.False(f.Strips("menu").Items("Menu_bc").Enabled)
         Assert.Equal(1, CInt(Sql("SELECT count(*) FROM 店铺管理 WHERE ApiKey = 'key-north'")))
+        Assert.Equal("1001", Vars("OZ_ClientId"))
         ' Cancel drops what was changed since.
         Menu("Menu_xg")
         shops.Current("ozonname") = "改名"
         Menu("Menu_qx")
         Assert.Equal("北店", shops.Current("ozonname"))
         Assert.False(shops.AllowEdit)
+        ' Leaving the page hides the strip.
+        ClickTab(0)
+        Assert.False(f.Strips("menu").Visible)
     End Sub
 
     <Fact>

@@ -1066,6 +1066,12 @@ Public Module UserCode
 
     End Sub
 
+    Sub AShopMenuOnPage(e As Foxtable.ControlEventArgs)
+        Dim tabcrl As WinForm.TabControl = e.Form.Controls("TabControl1")
+        ' The shop and user strip shows only while 店铺与用户 is the current page.
+        e.Form.Strips("menu").Visible = (tabcrl.SelectedIndex = 1)
+    End Sub
+
     Sub AYS85V4a7yysFS8WL(e As Foxtable.ControlEventArgs)
         Dim tabcrl As WinForm.TabControl = e.Form.Controls("TabControl2")
         Dim sc5 As WinForm.SplitContainer = e.Form.Controls("SplitContainer5")

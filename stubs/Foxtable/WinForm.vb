@@ -407,12 +407,14 @@ Namespace Foxtable.WinForm
                                                                                   h(a)
                                                                                   e.Cancel = a.Cancel
                                                                               End Sub)
+            ' A page written hidden="true" takes no user's click or key; SelectedIndex set by the code reaches it.
+            AddHandler tc.Selecting, Sub(s, e) If Not Changing AndAlso e.TabPage IsNot Nothing AndAlso CStr(e.TabPage.Tag) = "hidden" Then e.Cancel = True
         End Sub
 
         Friend Overrides Sub Children(x As XElement)
             Dim tc = CType(Base, SWF.TabControl)
             For Each p In x.Elements("Page")
-                Dim page As New SWF.TabPage(CStr(p.@text))
+                Dim page As New SWF.TabPage(CStr(p.@text)) With {.Tag = If(p.@hidden = "true", "hidden", Nothing)}
                 tc.TabPages.Add(page)
                 For Each c In p.Elements().Reverse()
                     Form.Build(c, page)
