@@ -65,6 +65,23 @@ Public Class OzonApiTests
     End Sub
 
     <Fact>
+    Public Sub AllShopsUpToTheEndDay()
+        Open()
+        Ctl("cmb店铺").Value = "全部店铺"
+        Ctl("cmb履约").Value = "FBS"
+        ' The day 0112233445 (北店) and 0223344557 (南店) were placed.
+        Ctl("dtp结束").Value = #12/14/2026#
+        For Each item In {"Menu_tbdd", "Menu_drdd"}
+            Sql("DELETE FROM OZON订单")
+            DataTables("OZON订单").Load()
+            Menu(item)
+            Assert.Equal("北店", Sql("SELECT 店铺 FROM OZON订单 WHERE 发货号 = '0112233445-0001-1'"))
+            Assert.Equal("南店", Sql("SELECT 店铺 FROM OZON订单 WHERE 发货号 = '0223344557-0001-1'"))
+            Assert.Contains("南店", Messages.Last())
+        Next
+    End Sub
+
+    <Fact>
     Public Sub RefreshOneOrderAndFillFromProducts()
         Open("INSERT INTO OZON订单 (发货号, 店铺, 履约方式, 订单状态) VALUES ('0223344557-0001-1', '南店', 'FBS', '等待备货');
               INSERT INTO 商品档案 (SKU, 商品名称, 规格型号, 单位) VALUES ('MUG-RED-350', '马克杯', '350ml', '个');")
@@ -83,6 +100,7 @@ Public Class OzonApiTests
         r = Order("0223344557-0001-1")
         Assert.Equal("马克杯", r("商品名称"))
         Assert.Equal("个", r("单位"))
+        Assert.Equal("订单状态='等待备货'", Tables("ozon_Table1").Filter)
     End Sub
 
     <Fact>
@@ -150,12 +168,17 @@ Public Class OzonApiTests
         Ctl("cmb状态").Value = "全部"
         Menu("Menu_tbdd")
         Dim t1 = Tables("ozon_Table1")
-        For Each r In t1.Rows.Where(Function(x) x("平台状态") = "awaiting_deliver").ToList()
-            t1.Checked.Add(r.Data.Base)
+        ' Three rows ticked: the two products of 0112233446 and 0112233447; each posting is handed on once.
+        For Each item In {"Menu_dy", "Menu_fyok"}
+            For Each r In t1.Rows.Where(Function(x) x("平台状态") = "awaiting_deliver").ToList()
+                t1.Checked.Add(r.Data.Base)
+            Next
+            Menu(item)
         Next
-        Menu("Menu_fyok")
+        Assert.Contains(Messages, Function(m) m.StartsWith("共勾选 2 单"))
         Dim shipped = Order("0112233447-0001-1")
         Assert.Equal("已发运", shipped("订单状态"))
+        Assert.Equal(2L, Sql("SELECT COUNT(*) FROM OZON订单 WHERE 发货号 = '0112233446-0001-1' AND 订单状态 = '已发运'"))
         Dim label = CStr(shipped("发运单号"))
         Assert.StartsWith("箱标_", label)
         Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(dir & "downmd", label)))

@@ -1424,33 +1424,49 @@ Public Module UserCode
 
     ''' <summary>
     ''' ozon 工具栏（menu）的点击：同步订单、导入订单、订单补全、确认发运、打印面单、刷新状态、物料需求。
-    ''' 参数从窗口上取：日期范围（空则最近 30 天）、履约方式（全部 = FBS 和 FBO）、状态、店铺（全部店铺 = 不指定）、
-    ''' 勾选的订单和当前订单；发运人和电话取【用户管理】。返回的文字弹出提示，然后重新查询。
+    ''' 参数从窗口上取：日期范围（空则最近 30 天；结束日取到当天末）、履约方式（全部 = FBS 和 FBO）、状态、
+    ''' 店铺（全部店铺 = 【店铺管理】里有 ClientId 和 ApiKey 的每家店各跑一次）、勾选的订单（每个发货号一次）和当前订单；
+    ''' 发运人和电话取【用户管理】。返回的文字弹出提示，然后重新查询（订单补全除外：它自己筛到等待备货）。
     ''' </summary>
     Sub AMenuItemClick(e As Foxtable.StripItemEventArgs)
         Dim shop As String = e.Form.Controls("cmb店铺").Value & ""
-        If shop = "全部店铺" Then shop = ""
+        Dim shops As New List(Of String)
+        If shop = "全部店铺" OrElse shop = "" Then
+            For Each s As DataRow In DataTables("店铺管理").DataRows
+                If (s("ClientId") & "").Trim() > "" AndAlso (s("ApiKey") & "").Trim() > "" Then shops.Add(s("ozonname") & "")
+            Next
+            ' No shop with keys: the item runs once without a shop, and the function says why it can't.
+            If shops.Count = 0 Then shops.Add("")
+        Else
+            shops.Add(shop)
+        End If
         Dim d1 As Object = e.Form.Controls("dtp开始").Value
         Dim d2 As Object = e.Form.Controls("dtp结束").Value
         If d1 Is Nothing Then d1 = Date.Today.AddDays(-30)
         If d2 Is Nothing Then d2 = Date.Now
+        d2 = CDate(d2).Date.AddDays(1).AddTicks(-1)
         Dim mode As String = e.Form.Controls("cmb履约").Value & ""
         Dim orders As Table = Tables(e.Form.Name & "_Table1")
         Dim checkedNos As New List(Of String)
         For Each r As Row In orders.GetCheckedRows
-            checkedNos.Add(r("发货号"))
+            If Not checkedNos.Contains(r("发货号")) Then checkedNos.Add(r("发货号"))
         Next
         Dim result As String = ""
         Select Case e.StripItem.Name
             Case "Menu_tbdd"
                 Dim status As String = e.Form.Controls("cmb状态").Value & ""
                 If status = "全部" Then status = ""
-                For Each m As String In If(mode = "FBS" OrElse mode = "FBO", New String() {mode}, New String() {"FBS", "FBO"})
-                    result = result & m & "：" & Functions.Execute("OZ同步", d1, d2, m, status, shop) & vbCrLf
+                For Each s As String In shops
+                    For Each m As String In If(mode = "FBS" OrElse mode = "FBO", New String() {mode}, New String() {"FBS", "FBO"})
+                        result = result & (s & " " & m).Trim() & "：" & Functions.Execute("OZ同步", d1, d2, m, status, s) & vbCrLf
+                    Next
                 Next
             Case "Menu_drdd"
-                result = Functions.Execute("OZ订单报告导入", d1, d2, shop, "", mode)
-                If result = "" Then result = Vars("OZ_LastError")
+                For Each s As String In shops
+                    Dim one As String = Functions.Execute("OZ订单报告导入", d1, d2, s, "", mode)
+                    If one = "" Then one = Vars("OZ_LastError")
+                    result = result & If(s > "", s & "：" & vbCrLf, "") & one & vbCrLf
+                Next
             Case "Menu_ddbh"
                 result = Functions.Execute("OZ订单回款同步", orders.Name)
             Case "Menu_fyok"
@@ -1471,7 +1487,7 @@ Public Module UserCode
                 Exit Sub
         End Select
         If result > "" Then MessageBox.Show(result, "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
-        e.Form.Controls("Btn_cx").PerformClick
+        If e.StripItem.Name <> "Menu_ddbh" Then e.Form.Controls("Btn_cx").PerformClick
     End Sub
 
     Sub ALRdLJ3lkrKhZ86l0(e As Foxtable.ControlEventArgs)

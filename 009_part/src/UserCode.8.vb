@@ -831,7 +831,7 @@ Partial Public Module UserCode
                             ' per-row write errors are swallowed, and rows not found are skipped.
                             ozsheet.StopRedraw()
                             For Each no As String In nums
-                                Dim dr3 As Foxtable.DataRow = ozsheet.Find("[发货号] = '" & no.Replace("'", "''") & "'", "", 0)
+                                For Each dr3 As Foxtable.DataRow In ozsheet.Select("[发货号] = '" & no.Replace("'", "''") & "'")
                                 If dr3 IsNot Nothing Then
                                     Try
                                         dr3("订单状态") = "已发运"
@@ -840,6 +840,7 @@ Partial Public Module UserCode
                                         End If
                                     Catch : End Try
                                 End If
+                                Next
                             Next
                             ozsheet.Save()
                         Catch
