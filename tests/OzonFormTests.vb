@@ -125,10 +125,11 @@ Public Class OzonFormTests
         Ctl("txt关键字").Value = Nothing
         Ctl("cmb状态").Value = "使用中"
         Dim tree As Foxtable.WinForm.TreeView = Ctl("TreeView1")
-        CType(tree.Base, TreeView).SelectedNode = CType(tree.Base, TreeView).Nodes(2)
+        Dim nodes = CType(tree.Base, TreeView).Nodes
+        Click(tree.Base, New Point(nodes(2).Bounds.X + 2, nodes(2).Bounds.Y + 2))
         Assert.Equal(1, Tables("ozon_Table10").Count)
         Assert.Equal("B-2", Tables("ozon_Table10").Rows(0)("SKU"))
-        CType(tree.Base, TreeView).SelectedNode = CType(tree.Base, TreeView).Nodes(0)
+        Click(tree.Base, New Point(nodes(0).Bounds.X + 2, nodes(0).Bounds.Y + 2))
         Assert.Equal(2, Tables("ozon_Table10").Count)
     End Sub
 
@@ -209,10 +210,17 @@ Public Class OzonFormTests
         ClickCell(mrp, 0, "采购在途")
         Dim detail = Tables("ozon_Table4")
         Assert.Equal(2, detail.Count)
-        Assert.Equal(8.0, CDbl(detail.Compute("sum(数量)")))
-        Assert.True(detail.GrandTotal)
+        ' The grand total line under the rows sums 数量, and follows the rows.
+        Dim total = Function() detail.Grid.Totals.Rows(0).Cells(detail.Grid.Columns("数量").Index).Value
+        Pump()
+        Assert.Equal(8.0, total())
+        detail.Rows(0)("数量") = 1
+        Pump()
+        Assert.Equal(4.0, total())
         ClickCell(mrp, 0, "订单数量")
         Assert.Equal(1, detail.Count)
         Assert.Equal("1000-0001-1", detail.Rows(0)("发货号"))
+        Pump()
+        Assert.Equal(2.0, total())
     End Sub
 End Class

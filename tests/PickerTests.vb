@@ -3,21 +3,11 @@ Imports Xunit
 ''' <summary>Step 3: the product picker skucz, dropped down from a SKU cell of 采购订单, 盘点单 and the MRP table.</summary>
 Public Class PickerTests
 
-    Private Shared ReadOnly NonPublic As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
-
-    ''' <summary>Types a character into a cell, as a keystroke does: the edit starts, KeyPressEdit runs.</summary>
+    ''' <summary>Types a character into a cell, as a user does: a click on the cell, then the key.</summary>
     Private Shared Sub TypeInto(t As Table, row As Integer, col As String, ch As Char)
-        Dim g = t.Grid
-        g.FindForm().Show()
-        Dim c = g.Columns.Cast(Of DataGridViewColumn).First(Function(x) String.Equals(x.DataPropertyName, col, StringComparison.OrdinalIgnoreCase))
-        g.CurrentCell = g.Rows(row).Cells(c.Index)
-        g.BeginEdit(False)
-        g.EditingControl.Text = ch
-        GetType(Control).GetMethod("OnKeyPress", NonPublic).Invoke(g.EditingControl, {New KeyPressEventArgs(ch)})
-    End Sub
-
-    Private Shared Sub Key(box As Control, k As Keys)
-        GetType(Control).GetMethod("OnKeyDown", NonPublic).Invoke(box, {New KeyEventArgs(k)})
+        t.Grid.FindForm().Show()
+        Click(t.Grid, row, col)
+        Type(t.Grid, ch)
     End Sub
 
     Private Shared Function Picker() As Foxtable.WinForm.Form
@@ -30,7 +20,7 @@ Public Class PickerTests
         Dim t = Tables("ozon_Table7")
         Forms("ozon").Controls("TabControl2").SelectedIndex = 2
         Dim r = t.AddNew()
-        TypeInto(t, r.Index, "SKU", "杯"c)
+        TypeInto(t, r.Index, "SKU", "m"c)
         Assert.True(t.Cols("SKU").DroppedDown)
         Assert.True(Picker().Opened)
         Assert.Equal("ozon_Table7", Picker().Controls("TextBox2").Value)
@@ -41,9 +31,9 @@ Public Class PickerTests
         Dim box = t.Grid.DropBox
         box.Text = ""
         Assert.Equal(2, list.Count)
-        Key(box, Keys.Down)
+        Press(box, Keys.Down)
         Assert.Equal(1, list.Position)
-        Key(box, Keys.Enter)
+        Press(box, Keys.Enter)
         Assert.False(Picker().Opened)
         Assert.Equal("B-2", r("SKU"))
         Assert.Equal("台灯", r("商品名称"))
@@ -93,8 +83,8 @@ Public Class PickerTests
         Assert.True(Picker().Opened)
         ' A category click lists that category's active products.
         Dim tree As Foxtable.WinForm.TreeView = Picker().Controls("TreeView1")
-        Dim nodes = CType(tree.Base, TreeView).Nodes
-        CType(tree.Base, TreeView).SelectedNode = nodes.Cast(Of TreeNode).First(Function(n) n.Text = "厨房")
+        Dim node = CType(tree.Base, TreeView).Nodes.Cast(Of TreeNode).First(Function(n) n.Text = "厨房")
+        Click(tree.Base, New Point(node.Bounds.X + 2, node.Bounds.Y + 2))
         Dim list = Tables("skucz_Table1")
         Assert.Equal(1, list.Count)
         Assert.Equal("马克杯", list.Current("商品名称"))

@@ -142,6 +142,60 @@ INSERT INTO 用户管理 (用户姓名, 发运人, 发运人电话, 公司名称
         Next
     End Sub
 
+    Private ReadOnly NonPublic As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+
+    ''' <summary>A click at a point of a control, as the mouse makes it: the button goes down, then up.</summary>
+    Public Sub Click(c As Control, at As Point, Optional ByVal button As MouseButtons = MouseButtons.Left)
+        For Each name In {"OnMouseDown", "OnMouseUp"}
+            GetType(Control).GetMethod(name, NonPublic).Invoke(c, {New MouseEventArgs(button, 1, at.X, at.Y, 0)})
+        Next
+    End Sub
+
+    ''' <summary>A click in the middle of a grid's cell.</summary>
+    Public Sub Click(g As DataGridView, row As Integer, col As String)
+        Dim c = g.Columns.Cast(Of DataGridViewColumn).First(Function(x) String.Equals(x.DataPropertyName, col, StringComparison.OrdinalIgnoreCase))
+        Dim r = g.GetCellDisplayRectangle(c.Index, row, False)
+        Click(g, New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2))
+    End Sub
+
+    ''' <summary>A key pressed on the control that has the focus, as Mono's X11 driver hands it on: WM_KEYDOWN (which
+    ''' the control and its parents may take first as a dialog key), then WM_CHAR for a typed character.</summary>
+    Public Sub Press(c As Control, k As Keys, Optional ByVal ch As Char = ChrW(0))
+        For Each msg In {&H100, &H102}
+            If msg = &H102 AndAlso ch = ChrW(0) Then Continue For
+            Dim m = Message.Create(c.Handle, msg, New IntPtr(If(msg = &H100, CInt(k), AscW(ch))), IntPtr.Zero)
+            If Not c.PreProcessMessage(m) Then GetType(Control).GetMethod("WndProc", NonPublic).Invoke(c, New Object() {m})
+        Next
+    End Sub
+
+    ''' <summary>The main window on screen with a table's page brought up by a click on its tab; the table's grid.</summary>
+    Friend Function MainGrid(t As Table) As Foxtable.Grid
+        BaseMainForm.Show()
+        Dim tabs = BaseMainForm.Controls.OfType(Of TabControl).First()
+        Dim r = tabs.GetTabRect(Enumerable.Range(0, tabs.TabCount).First(Function(i) tabs.TabPages(i).Text = t.Name))
+        Click(tabs, New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2))
+        Pump()
+        Return t.Grid
+    End Function
+
+    ''' <summary>A click on an item of the main window's menu bar, by the texts on the way to it.</summary>
+    Public Sub MenuClick(ParamArray path() As String)
+        Dim items = BaseMainForm.MainMenuStrip.Items
+        Dim it As ToolStripMenuItem = Nothing
+        For Each p In path
+            it = items.OfType(Of ToolStripMenuItem).First(Function(x) x.Text = p)
+            items = it.DropDownItems
+        Next
+        it.PerformClick()
+    End Sub
+
+    ''' <summary>Letters and digits typed on a control.</summary>
+    Public Sub Type(c As Control, text As String)
+        For Each ch In text
+            Press(c, CType(AscW(Char.ToUpperInvariant(ch)), Keys), ch)
+        Next
+    End Sub
+
     ''' <summary>Runs SQL on the project's data source.</summary>
     Public Function Sql(text As String) As Object
         Using cmd = Foxtable.Db.Command("ozdb", text)

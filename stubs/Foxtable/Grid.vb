@@ -66,7 +66,7 @@ Namespace Foxtable
         Private ReadOnly RowWrappers As New Dictionary(Of System.Data.DataRow, Row)
         Friend VisibleCols As List(Of KeyValuePair(Of String, Integer))
 
-        Public Property GrandTotal As Boolean
+        Private _grandTotal As Boolean
         Private _rowHeight As Integer = 22
         Private _extendLastCol As Boolean
         Public Property ListMode As Boolean
@@ -226,6 +226,17 @@ Namespace Foxtable
             Set(value As Integer)
                 _rowHeight = value
                 If Grid IsNot Nothing Then Grid.ApplyColumns()
+            End Set
+        End Property
+
+        ''' <summary>A grand total line under the rows, for the columns whose GrandTotal is on.</summary>
+        Public Property GrandTotal As Boolean
+            Get
+                Return _grandTotal
+            End Get
+            Set(value As Boolean)
+                _grandTotal = value
+                If Grid IsNot Nothing Then Grid.ShowTotals()
             End Set
         End Property
 
@@ -545,12 +556,22 @@ Namespace Foxtable
         Public ReadOnly Property Name As String
         Public Property ComboList As String
         Public Property DropForm As String
-        Public Property GrandTotal As Boolean
+        Private _grandTotal As Boolean
 
         Friend Sub New(t As Table, name As String)
             Table = t
             Me.Name = name
         End Sub
+
+        Public Property GrandTotal As Boolean
+            Get
+                Return _grandTotal
+            End Get
+            Set(value As Boolean)
+                _grandTotal = value
+                If Table.Grid IsNot Nothing Then Table.Grid.Invalidate()
+            End Set
+        End Property
 
         Friend ReadOnly Property DataType As Type
             Get

@@ -39,6 +39,30 @@ Namespace Foxtable
             If AddRows Then AllowUserToAddRows = True
         End Sub
 
+        ''' <summary>Entering the add-row line adds nothing (Mono's own pending row would be added twice).</summary>
+        Protected Overrides Sub OnUserAddedRow(e As SWF.DataGridViewRowEventArgs)
+        End Sub
+
+        ''' <summary>Before the add-row line becomes current, the binding goes to the last row: the binding has no
+        ''' row there, and its own move would pull the current cell back to a row.</summary>
+        Protected Overrides Function SetCurrentCellAddressCore(columnIndex As Integer, rowIndex As Integer, setAnchorCellAddress As Boolean, validateCurrentCell As Boolean, throughMouseClick As Boolean) As Boolean
+            If rowIndex >= 0 AndAlso rowIndex = NewRowIndex AndAlso Table.View.Count > 0 Then BindingContext(DataSource).Position = Table.View.Count - 1
+            Return MyBase.SetCurrentCellAddressCore(columnIndex, rowIndex, setAnchorCellAddress, validateCurrentCell, throughMouseClick)
+        End Function
+
+        ''' <summary>An edit started on the add-row line first adds one row to the table (its DataRowAdding runs)
+        ''' and goes to that row.</summary>
+        Public Overrides Function BeginEdit(selectAll As Boolean) As Boolean
+            If CurrentCell IsNot Nothing AndAlso CurrentCell.RowIndex = NewRowIndex AndAlso Not [ReadOnly] Then Table.AddNew()
+            Return MyBase.BeginEdit(selectAll)
+        End Function
+
+        ''' <summary>Auto-made text columns take cells whose emptied text stores Null.</summary>
+        Protected Overrides Sub OnColumnAdded(e As SWF.DataGridViewColumnEventArgs)
+            MyBase.OnColumnAdded(e)
+            If TypeOf e.Column Is SWF.DataGridViewTextBoxColumn Then e.Column.CellTemplate = New NullableCell()
+        End Sub
+
         Private ReadOnly Property FormOf As WinForm.Form
             Get
                 Return Host.FormOfTable(Table)
@@ -209,7 +233,12 @@ Namespace Foxtable
 
         Private Sub EditorKeyPress(sender As Object, e As SWF.KeyPressEventArgs)
             Dim c = ColAt(CurrentCell.ColumnIndex)
-            If c IsNot Nothing Then Host.Raise(Table.EventsPart, "KeyPressEdit", New KeyPressEditEventArgs(Table, c, e.KeyChar))
+            If c Is Nothing Then Return
+            ' The text with the key in it: a drop-down that the handler opens takes it, and the key goes no further.
+            KeyText = If(Char.IsControl(e.KeyChar), Editor.Text, Editor.Text.Remove(Editor.SelectionStart, Editor.SelectionLength).Insert(Editor.SelectionStart, e.KeyChar))
+            Host.Raise(Table.EventsPart, "KeyPressEdit", New KeyPressEditEventArgs(Table, c, e.KeyChar))
+            KeyText = Nothing
+            e.Handled = DropBox IsNot Nothing
         End Sub
 
         Private Sub EditorKeyDown(sender As Object, e As SWF.KeyEventArgs)
@@ -267,12 +296,57 @@ Namespace Foxtable
             a.Finish()
         End Sub
 
+        ' --- the grand total line: under the rows while the table's GrandTotal is on, the sum of each GrandTotal
+        ' column in that column's place; not a row of the data table ---
+
+        Friend Totals As SWF.DataGridView
+
+        Friend Sub ShowTotals()
+            If Table.GrandTotal AndAlso Totals Is Nothing AndAlso Parent IsNot Nothing Then
+                Totals = New SWF.DataGridView With {.Dock = SWF.DockStyle.Bottom, .Height = RowTemplate.Height + 2, .ColumnHeadersVisible = False,
+                    .RowHeadersWidth = RowHeadersWidth, .ReadOnly = True, .Enabled = False, .AllowUserToAddRows = False, .ScrollBars = SWF.ScrollBars.None}
+                Totals.DefaultCellStyle.BackColor = SystemColors.Control
+                Totals.DefaultCellStyle.SelectionBackColor = SystemColors.Control
+                Totals.DefaultCellStyle.SelectionForeColor = ForeColor
+                Parent.Controls.Add(Totals)
+            ElseIf Not Table.GrandTotal AndAlso Totals IsNot Nothing Then
+                Totals.Dispose()
+                Totals = Nothing
+            End If
+            Invalidate()
+        End Sub
+
+        ''' <summary>The grand total line follows the grid's columns and values each time the grid paints.</summary>
+        Protected Overrides Sub OnPaint(e As SWF.PaintEventArgs)
+            MyBase.OnPaint(e)
+            If Totals Is Nothing Then Return
+            Dim cols = Columns.Cast(Of SWF.DataGridViewColumn).OrderBy(Function(c) c.DisplayIndex).ToList()
+            If Not Totals.Columns.Cast(Of SWF.DataGridViewColumn).Select(Function(c) c.Name).SequenceEqual(Columns.Cast(Of SWF.DataGridViewColumn).Select(Function(c) c.Name)) Then
+                Totals.Rows.Clear()
+                Totals.Columns.Clear()
+                For Each c As SWF.DataGridViewColumn In Columns
+                    Totals.Columns.Add(c.Name, "")
+                Next
+                Totals.Rows.Add()
+                Totals.CurrentCell = Nothing
+            End If
+            For Each c In cols
+                Dim t = Totals.Columns(c.Index), col = ColAt(c.Index)
+                t.Width = c.Width
+                t.Visible = c.Visible
+                t.DisplayIndex = c.DisplayIndex
+                Totals.Rows(0).Cells(c.Index).Value = If(col IsNot Nothing AndAlso col.GrandTotal, Table.Compute("Sum([" & col.Name & "])"), Nothing)
+            Next
+            Totals.HorizontalScrollingOffset = HorizontalScrollingOffset
+        End Sub
+
         ' --- drop-downs: a ComboList shows a list under the cell; a DropForm opens that form under a box
         ' that takes the typing (the drop-down box), and writes its value into the cell when asked ---
 
         Friend DropBox As SWF.TextBox
         Private DropRow As DataRow
         Private DropColName As String
+        Private KeyText As String
 
         Friend Property EditText As String
             Get
@@ -317,7 +391,7 @@ Namespace Foxtable
         ''' <summary>Opens the column's DropForm under its cell; the text typed so far moves into the drop-down box.</summary>
         Friend Sub OpenDropDown(c As Col)
             If DropDownCol IsNot Nothing OrElse (c.DropForm & "") = "" OrElse CurrentCell Is Nothing OrElse Table.Current Is Nothing Then Return
-            Dim typed = If(Editor IsNot Nothing, Editor.Text, "")
+            Dim typed = If(Editor IsNot Nothing, If(KeyText, Editor.Text), "")
             If IsCurrentCellInEditMode Then
                 CancelEdit()
                 EndEdit()
@@ -326,7 +400,7 @@ Namespace Foxtable
             DropColName = c.Name
             DropDownCol = c
             Dim r = GetCellDisplayRectangle(CurrentCell.ColumnIndex, CurrentCell.RowIndex, False)
-            DropBox = New SWF.TextBox With {.Bounds = r}
+            DropBox = New DropDownTextBox With {.Bounds = r}
             Controls.Add(DropBox)
             DropBox.BringToFront()
             AddHandler DropBox.TextChanged, Sub(s, e) Host.Raise(Table.EventsPart, "ChangeEdit", New ChangeEditEventArgs(Table, c, DropBox.Text))
@@ -378,7 +452,28 @@ Namespace Foxtable
             DropBox = Nothing
             DropRow = Nothing
             f.Close()
+            ' The keys go back to the grid.
+            Focus()
         End Sub
+    End Class
+
+    ''' <summary>The drop-down box: Enter (pick) and Escape (cancel) reach its KeyDown instead of the grid.</summary>
+    Friend Class DropDownTextBox
+        Inherits SWF.TextBox
+
+        Protected Overrides Function IsInputKey(keyData As SWF.Keys) As Boolean
+            Return keyData = SWF.Keys.Enter OrElse keyData = SWF.Keys.Escape OrElse MyBase.IsInputKey(keyData)
+        End Function
+    End Class
+
+    ''' <summary>A text cell of the grid: emptied text stores Null, as in the host's grid, in text and number columns alike.</summary>
+    Friend Class NullableCell
+        Inherits SWF.DataGridViewTextBoxCell
+
+        Public Overrides Function ParseFormattedValue(formattedValue As Object, cellStyle As SWF.DataGridViewCellStyle, formattedValueTypeConverter As ComponentModel.TypeConverter, valueTypeConverter As ComponentModel.TypeConverter) As Object
+            If TypeOf formattedValue Is String AndAlso CStr(formattedValue) = "" Then Return DBNull.Value
+            Return MyBase.ParseFormattedValue(formattedValue, cellStyle, formattedValueTypeConverter, valueTypeConverter)
+        End Function
     End Class
 
 End Namespace

@@ -502,12 +502,15 @@ Namespace Foxtable.WinForm
 
     Public Class TreeView
         Inherits Control
-        Private Selecting As Boolean
+        Private ByUser As Boolean
 
         Friend Sub New(f As Form, x As XElement)
             MyBase.New(f, x, New SWF.TreeView With {.HideSelection = False})
             Dim tv = CType(Base, SWF.TreeView)
-            Host.Bind(x, "AfterSelect", Sub(h) AddHandler tv.AfterSelect, Sub(s, e) If Not Selecting Then h(New TreeViewEventArgs(f, Me)))
+            ' Only a user's click or key raises AfterSelect; a selection made by code (building, clearing,
+            ' SelectedNode) does not. Mono tells which in BeforeSelect.
+            AddHandler tv.BeforeSelect, Sub(s, e) ByUser = e.Action <> SWF.TreeViewAction.Unknown
+            Host.Bind(x, "AfterSelect", Sub(h) AddHandler tv.AfterSelect, Sub(s, e) If ByUser Then h(New TreeViewEventArgs(f, Me)))
         End Sub
 
         Public ReadOnly Property Nodes As TreeNodeCollection
@@ -542,12 +545,9 @@ Namespace Foxtable.WinForm
                 Return If(n Is Nothing, Nothing, New TreeNode(n))
             End Get
             Set(value As TreeNode)
-                ' A selection made by code does not raise AfterSelect; a user's does. The handle is made
-                ' first, so the selection happens now and not when the window shows.
+                ' The handle is made first, so the selection happens now and not when the window shows.
                 Dim made = Base.Handle
-                Selecting = True
                 CType(Base, SWF.TreeView).SelectedNode = If(value Is Nothing, Nothing, value.Base)
-                Selecting = False
             End Set
         End Property
     End Class
