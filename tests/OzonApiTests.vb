@@ -140,13 +140,12 @@ Public Class OzonApiTests
         Assert.Equal("old", File.ReadAllText(Path.Combine(dir & "downmd", "0112233446-0001-1.pdf")))
         Assert.False(File.Exists(Path.Combine(dir & "downmd", "0112233448-0001-1.pdf")))
 
-        ' Batch preview of checked orders: labels are there; no PDF program here, so the files are listed.
+        ' 打印面单 for a ticked order: its label is fetched; no PDF program here, so the files are listed.
         File.Delete(Path.Combine(dir & "downmd", "0112233446-0001-1.pdf"))
-        Dim t1 = Tables("ozon_Table1")
-        t1.Checked.Add(t1.Rows(1).Data.Base)
-        Dim printed = CStr(Functions.Execute("BatchPrintLabels", Nothing, "预览"))
+        OzonFormTests.ClickCell(Tables("ozon_Table1"), 1, "✓")
+        Menu("Menu_dy")
         Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(dir & "downmd", "0112233446-0001-1.pdf")))
-        Assert.Contains("0112233446-0001-1", printed)
+        Assert.Contains("0112233446-0001-1", Messages.Last())
 
         Dim pics = CStr(Functions.Execute("OZ图片下载", New List(Of String) From {"LAMP-DESK-01", "1620450003"}, False))
         Assert.True(File.Exists(Path.Combine(dir & "photos", "LAMP-DESK-01.jpg")))
@@ -156,7 +155,7 @@ Public Class OzonApiTests
 
         Dim today = "PO" & Date.Today.ToString("yyMMdd")
         Assert.Equal(today & "001", Functions.Execute("OzGetNextDailyNumber", "采购订单", "采购单号", "po"))
-        Sql("INSERT INTO 采购订单 (采购单号) VALUES ('" & today & "007')")
+        Sql("INSERT INTO 采购订单 (采购单号) VALUES (@p0)", today & "007")
         Assert.Equal(today & "008", Functions.Execute("OzGetNextDailyNumber", "采购订单", "采购单号", "PO"))
     End Sub
 
@@ -185,8 +184,7 @@ Public Class OzonApiTests
         Assert.Contains("已发运", File.ReadAllText(dir & "logtxt\OZ发运单结果.txt"))
 
         ' Reprint: from the local file named on the row, else through the API.
-        Dim main = CType(BaseMainForm, Foxtable.MainWindow)
-        main.ShowTable(Tables("OZON订单"))
+        MainGrid(Tables("OZON订单"))
         Tables("OZON订单").Position = Tables("OZON订单").FindRow("发货号 = '0112233447-0001-1'")
         Functions.Execute("AfH8Mgoqcjwq9Oq1v")
         Assert.Contains("文件还在", File.ReadAllText(dir & "logtxt\补打箱标结果.txt"))

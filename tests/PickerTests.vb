@@ -44,9 +44,7 @@ Public Class PickerTests
     Public Sub PickSeveralProductsIntoBlankRows()
         OpenProject(data:=ShopData)
         Dim t = Tables("盘点单")
-        Dim main = CType(BaseMainForm, Foxtable.MainWindow)
-        main.Show()
-        main.ShowTable(t)
+        MainGrid(t)
         Dim blank = t.AddNew()
         TypeInto(t, blank.Index, "SKU", "e"c)
         Assert.Equal("盘点单", Picker().Controls("TextBox2").Value)
@@ -77,8 +75,8 @@ Public Class PickerTests
     Public Sub CategoryTreeAndMrpTable()
         OpenProject(data:=ShopData)
         Dim mrp = Tables("ozon_Table6")
-        mrp.Fill("select sku as 商品编码,商品名称,规格型号,单位,结存数量,采购在途,订单数量,缺货数量,计划数量,可用数量,备注 from 物料分析表", "ozdb", True)
         Forms("ozon").Controls("TabControl2").SelectedIndex = 1
+        Forms("ozon").Strips("menu").Items("Menu_mrp").PerformClick()
         TypeInto(mrp, 1, "商品编码", "x"c)
         Assert.True(Picker().Opened)
         ' A category click lists that category's active products.

@@ -6,11 +6,7 @@ Public Class TableEventTests
 
     ''' <summary>Types a value into a cell of a main table's grid, as a user would; False when the edit is refused.</summary>
     Private Shared Function EditCell(t As Table, row As Integer, col As String, text As String) As Boolean
-        Dim main = CType(BaseMainForm, Foxtable.MainWindow)
-        main.Show()
-        main.ShowTable(t)
-        Pump()
-        Dim g = t.Grid
+        Dim g = MainGrid(t)
         Dim c = g.Columns.Cast(Of DataGridViewColumn).FirstOrDefault(Function(x) String.Equals(x.DataPropertyName, col, StringComparison.OrdinalIgnoreCase))
         If c Is Nothing Then Throw New Exception(t.Name & " cols: " & String.Join(",", g.Columns.Cast(Of DataGridViewColumn).Select(Function(x) x.Name & "/" & x.DataPropertyName)))
         g.CurrentCell = g.Rows(row).Cells(c.Index)
@@ -21,8 +17,13 @@ Public Class TableEventTests
         Return True
     End Function
 
+    ''' <summary>The entries of a grid's open drop-down list.</summary>
+    Private Shared Function ListItems(g As DataGridView) As IEnumerable(Of String)
+        Return g.Controls.OfType(Of ListBox).Single().Items.Cast(Of String)
+    End Function
+
     Private Shared Sub Product(sku As String, name As String)
-        Sql("INSERT INTO 商品档案 (SKU, 商品名称, 规格型号, 单位, 状态) VALUES ('" & sku.Replace("'", "''") & "', '" & name & "', '规格-" & name & "', '个', '使用中')")
+        Sql("INSERT INTO 商品档案 (SKU, 商品名称, 规格型号, 单位, 状态) VALUES (@p0, @p1, @p2, '个', '使用中')", sku, name, "规格-" & name)
     End Sub
 
     <Fact>
@@ -61,12 +62,12 @@ Public Class TableEventTests
         ' Drop-down lists of 订单状态 and 供应商.
         t.Grid.CurrentCell = t.Grid.Rows(i).Cells(t.Grid.Columns.Cast(Of DataGridViewColumn).First(Function(x) x.DataPropertyName = "订单状态").Index)
         t.Grid.BeginEdit(False)
-        Assert.Equal({"未入库", "已入库", "已作废"}, t.Grid.ListItems)
+        Assert.Equal({"未入库", "已入库", "已作废"}, ListItems(t.Grid))
         t.Grid.EndEdit()
         t.Save()
         t.Grid.CurrentCell = t.Grid.Rows(i).Cells(t.Grid.Columns.Cast(Of DataGridViewColumn).First(Function(x) x.DataPropertyName = "供应商").Index)
         t.Grid.BeginEdit(False)
-        Assert.Equal({"义乌", "阿里巴巴"}, t.Grid.ListItems)
+        Assert.Equal({"义乌", "阿里巴巴"}, ListItems(t.Grid))
         t.Grid.EndEdit()
     End Sub
 
@@ -179,11 +180,7 @@ Public Class TableEventTests
         End Using
 
         Dim t = Tables("OZON订单")
-        Dim main = CType(BaseMainForm, Foxtable.MainWindow)
-        main.Show()
-        main.ShowTable(t)
-        Pump()
-        Dim grid = t.Grid
+        Dim grid = MainGrid(t)
         For Each row As DataGridViewRow In grid.Rows
             row.Height = 40
         Next

@@ -196,9 +196,9 @@ INSERT INTO 用户管理 (用户姓名, 发运人, 发运人电话, 公司名称
         Next
     End Sub
 
-    ''' <summary>Runs SQL on the project's data source.</summary>
-    Public Function Sql(text As String) As Object
-        Using cmd = Foxtable.Db.Command("ozdb", text)
+    ''' <summary>Runs SQL on the project's data source, with values as parameters @p0, @p1, ...</summary>
+    Public Function Sql(text As String, ParamArray values() As Object) As Object
+        Using cmd = Foxtable.Db.Command("ozdb", text, values)
             If text.TrimStart().StartsWith("select", StringComparison.OrdinalIgnoreCase) Then Return cmd.ExecuteScalar()
             Return cmd.ExecuteNonQuery()
         End Using
