@@ -74,5 +74,8 @@ Public Class StartTests
         ' What the tray does on a double click.
         GetType(NotifyIcon).GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(nfi, {EventArgs.Empty})
         Assert.True(BaseMainForm.Visible)
+        ' At close the icon goes.
+        BaseMainForm.Close()
+        Assert.False(nfi.Visible)
     End Sub
 End Class

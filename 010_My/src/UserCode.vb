@@ -45,6 +45,12 @@ Public Module UserCode
             TableCaptionVisible = False
         End If
 
+        ' The tray icon of the global code: a double click brings the main window back.
+        nfi.Icon = System.Drawing.SystemIcons.Application
+        nfi.Text = BaseMainForm.Text
+        nfi.Visible = True
+        AddHandler nfi.DoubleClick, AddressOf ICON_DoubleClick
+
         Forms("ozon").Open()
     End Sub
 
@@ -73,6 +79,7 @@ Public Module UserCode
 
             End Try
         Next
+        nfi.Visible = False
 
     End Sub
 

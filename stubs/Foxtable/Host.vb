@@ -284,22 +284,7 @@ Namespace Foxtable
                 OO_00oOO._contextMenus.Menus.Add(RibbonMenu.RibbonItem.Create(m))
             Next
             OO_00oOO._main = New MainWindow()
-            JoinTrayIcon()
             Raise(events, "Startup", Nothing)
-        End Sub
-
-        ''' <summary>The global code's tray icon shows, and a double click brings the main window back.</summary>
-        Private Sub JoinTrayIcon()
-            Dim g = Def.Element("GlobalCode")
-            If g Is Nothing OrElse g.@trayIcon Is Nothing Then Return
-            Dim t = PartType(g.@part)
-            Dim nfi = CType(t.GetField(g.@trayIcon).GetValue(Nothing), SWF.NotifyIcon)
-            Dim h = CType([Delegate].CreateDelegate(GetType(EventHandler), t.GetMethod(g.@trayDoubleClick)), EventHandler)
-            RemoveHandler nfi.DoubleClick, h
-            AddHandler nfi.DoubleClick, h
-            nfi.Icon = SystemIcons.Application
-            nfi.Text = OO_00oOO._main.Text
-            nfi.Visible = True
         End Sub
 
         ''' <summary>Foxtable.exe [project folder]: opens the project and shows the main window until it closes.</summary>
@@ -316,8 +301,6 @@ Namespace Foxtable
             If Closed Then Return
             Closed = True
             Raise(Def.Element("ProjectEvents")?.@part, "BeforeCloseProject", New BeforeCloseProjectEventArgs())
-            Dim g = Def.Element("GlobalCode")
-            If g IsNot Nothing AndAlso g.@trayIcon IsNot Nothing Then CType(PartType(g.@part).GetField(g.@trayIcon).GetValue(Nothing), SWF.NotifyIcon).Visible = False
         End Sub
 
         Friend Sub CloseMain()
