@@ -92,14 +92,18 @@ Public Class OzonFormTests
         Assert.Equal("等待打包", Ctl("cmb状态").Value)
         ' Each tab offers its own statuses.
         Dim cmb As Foxtable.WinForm.ComboBox = Ctl("cmb状态")
-        Dim fire = Sub() Foxtable.Host.Fire(cmb.Def, "DropDown", New Foxtable.ControlEventArgs(Ozon(), cmb))
-        fire()
+        ' A click on a box's arrow drops its list down.
+        Dim drop = Sub(c As Foxtable.WinForm.ComboBox)
+                       Click(c.Base, New Point(c.Width - 5, c.Height \ 2))
+                       CType(c.Base, ComboBox).DroppedDown = False
+                   End Sub
+        drop(cmb)
         Assert.Equal("全部|等待备货|等待打包|已打包|已发运|已签收|已取消|其他", cmb.ComboList)
         Ctl("TabControl2").SelectedIndex = 3
-        fire()
+        drop(cmb)
         Assert.Equal("全部|未调整|已调整", cmb.ComboList)
         Dim shops As Foxtable.WinForm.ComboBox = Ctl("cmb店铺")
-        Foxtable.Host.Fire(shops.Def, "DropDown", New Foxtable.ControlEventArgs(Ozon(), shops))
+        drop(shops)
         Assert.Equal("全部店铺|北店|南店", shops.ComboList)
     End Sub
 

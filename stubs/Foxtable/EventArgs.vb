@@ -260,10 +260,9 @@ Namespace Foxtable
     Public Class ControlEventArgs
         Inherits EventArgs
         Public ReadOnly Property Form As WinForm.Form
-        Public ReadOnly Property Sender As WinForm.Control
 
-        Friend Sub New(f As WinForm.Form, c As WinForm.Control)
-            Form = f : Sender = c
+        Friend Sub New(f As WinForm.Form)
+            Form = f
         End Sub
     End Class
 
@@ -271,8 +270,8 @@ Namespace Foxtable
         Inherits ControlEventArgs
         Public ReadOnly Property KeyCode As SWF.Keys
 
-        Friend Sub New(f As WinForm.Form, c As WinForm.Control, k As SWF.Keys)
-            MyBase.New(f, c)
+        Friend Sub New(f As WinForm.Form, k As SWF.Keys)
+            MyBase.New(f)
             KeyCode = k
         End Sub
     End Class
@@ -280,8 +279,8 @@ Namespace Foxtable
     Public Class TreeViewEventArgs
         Inherits ControlEventArgs
 
-        Friend Sub New(f As WinForm.Form, c As WinForm.Control)
-            MyBase.New(f, c)
+        Friend Sub New(f As WinForm.Form)
+            MyBase.New(f)
         End Sub
     End Class
 
@@ -289,8 +288,8 @@ Namespace Foxtable
         Inherits ControlEventArgs
         Public Property Cancel As Boolean
 
-        Friend Sub New(f As WinForm.Form, c As WinForm.Control)
-            MyBase.New(f, c)
+        Friend Sub New(f As WinForm.Form)
+            MyBase.New(f)
         End Sub
     End Class
 

@@ -135,9 +135,8 @@ Namespace Foxtable.WinForm
                 base.SetBounds(CInt(If(x.@x, "0")), CInt(If(x.@y, "0")), CInt(If(x.@w, "100")), CInt(If(x.@h, "24")))
             End If
             If x.@visible = "false" Then Visible = False
-            Host.Bind(x, "Click", Sub(h) AddHandler base.Click, Sub(s, e) h(New ControlEventArgs(f, Me)))
-            Host.Bind(x, "TextChanged", Sub(h) AddHandler base.TextChanged, Sub(s, e) h(New ControlEventArgs(f, Me)))
-            Host.Bind(x, "KeyDown", Sub(h) AddHandler base.KeyDown, Sub(s, e) h(New ControlKeyEventArgs(f, Me, e.KeyCode)))
+            Host.Bind(x, "Click", Sub(h) AddHandler base.Click, Sub(s, e) h(New ControlEventArgs(f)))
+            Host.Bind(x, "KeyDown", Sub(h) AddHandler base.KeyDown, Sub(s, e) h(New ControlKeyEventArgs(f, e.KeyCode)))
         End Sub
 
         Friend Shared Function Create(f As Form, x As XElement) As Control
@@ -227,7 +226,7 @@ Namespace Foxtable.WinForm
 
         ''' <summary>Runs the control's Click handler, as a click would.</summary>
         Public Overridable Sub PerformClick()
-            Host.Fire(Def, "Click", New ControlEventArgs(Form, Me))
+            Host.Fire(Def, "Click", New ControlEventArgs(Form))
         End Sub
     End Class
 
@@ -269,10 +268,9 @@ Namespace Foxtable.WinForm
 
         Friend Sub New(f As Form, x As XElement)
             MyBase.New(f, x, New SWF.ComboBox())
-            If x.@list IsNot Nothing Then ComboList = x.@list
             Dim cb = CType(Base, SWF.ComboBox)
-            Host.Bind(x, "DropDown", Sub(h) AddHandler cb.DropDown, Sub(s, e) h(New ControlEventArgs(f, Me)))
-            Host.Bind(x, "SelectedIndexChanged", Sub(h) AddHandler cb.SelectionChangeCommitted, Sub(s, e) h(New ControlEventArgs(f, Me)))
+            Host.Bind(x, "DropDown", Sub(h) AddHandler cb.DropDown, Sub(s, e) h(New ControlEventArgs(f)))
+            Host.Bind(x, "SelectedIndexChanged", Sub(h) AddHandler cb.SelectionChangeCommitted, Sub(s, e) h(New ControlEventArgs(f)))
         End Sub
 
         ''' <summary>The items, separated by "|".</summary>
@@ -307,8 +305,6 @@ Namespace Foxtable.WinForm
 
         Friend Sub New(f As Form, x As XElement)
             MyBase.New(f, x, New SWF.DateTimePicker With {.ShowCheckBox = True, .Checked = False, .Format = SWF.DateTimePickerFormat.Short})
-            Dim dp = CType(Base, SWF.DateTimePicker)
-            Host.Bind(x, "ValueChanged", Sub(h) AddHandler dp.ValueChanged, Sub(s, e) h(New ControlEventArgs(f, Me)))
         End Sub
 
         Public Overrides Property Value As Object
@@ -345,7 +341,7 @@ Namespace Foxtable.WinForm
         Friend Sub New(f As Form, x As XElement)
             MyBase.New(f, x, New SWF.CheckBox())
             Dim cb = CType(Base, SWF.CheckBox)
-            Host.Bind(x, "CheckedChanged", Sub(h) AddHandler cb.CheckedChanged, Sub(s, e) h(New ControlEventArgs(f, Me)))
+            Host.Bind(x, "CheckedChanged", Sub(h) AddHandler cb.CheckedChanged, Sub(s, e) h(New ControlEventArgs(f)))
         End Sub
 
         Public Property Checked As Boolean
@@ -400,10 +396,10 @@ Namespace Foxtable.WinForm
         Friend Sub New(f As Form, x As XElement)
             MyBase.New(f, x, New SWF.TabControl())
             Dim tc = CType(Base, SWF.TabControl)
-            Host.Bind(x, "SelectedIndexChanged", Sub(h) AddHandler tc.SelectedIndexChanged, Sub(s, e) h(New ControlEventArgs(f, Me)))
+            Host.Bind(x, "SelectedIndexChanged", Sub(h) AddHandler tc.SelectedIndexChanged, Sub(s, e) h(New ControlEventArgs(f)))
             Host.Bind(x, "TabPageChanging", Sub(h) AddHandler tc.Selecting, Sub(s, e)
                                                                                   If Changing Then Return
-                                                                                  Dim a As New TabPageChangingEventArgs(f, Me)
+                                                                                  Dim a As New TabPageChangingEventArgs(f)
                                                                                   h(a)
                                                                                   e.Cancel = a.Cancel
                                                                               End Sub)
@@ -430,7 +426,7 @@ Namespace Foxtable.WinForm
             Set(value As Integer)
                 Dim tc = CType(Base, SWF.TabControl)
                 If value = tc.SelectedIndex Then Return
-                Dim a As New TabPageChangingEventArgs(Form, Me)
+                Dim a As New TabPageChangingEventArgs(Form)
                 Host.Fire(Def, "TabPageChanging", a)
                 If a.Cancel Then Return
                 Changing = True
@@ -510,7 +506,7 @@ Namespace Foxtable.WinForm
             ' Only a user's click or key raises AfterSelect; a selection made by code (building, clearing,
             ' SelectedNode) does not. Mono tells which in BeforeSelect.
             AddHandler tv.BeforeSelect, Sub(s, e) ByUser = e.Action <> SWF.TreeViewAction.Unknown
-            Host.Bind(x, "AfterSelect", Sub(h) AddHandler tv.AfterSelect, Sub(s, e) If ByUser Then h(New TreeViewEventArgs(f, Me)))
+            Host.Bind(x, "AfterSelect", Sub(h) AddHandler tv.AfterSelect, Sub(s, e) If ByUser Then h(New TreeViewEventArgs(f)))
         End Sub
 
         Public ReadOnly Property Nodes As TreeNodeCollection
