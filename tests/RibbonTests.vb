@@ -65,7 +65,7 @@ Public Class RibbonTests
     End Sub
 
     <Fact>
-    Public Sub RowsAddedAndDeletedFromTheRibbon()
+    Public Sub RowsAddedInsertedAndDeletedFromTheRibbon()
         OpenProject(data:=ShopData)
         Dim t = SelectCells(Tables("采购订单"), 0, "SKU")
         Ribbon("AERUmKROBaGIZwlMQ").PerformClick()
@@ -75,6 +75,12 @@ Public Class RibbonTests
         Ribbon("AmPsEVmU9ZCIAd3KI").PerformClick()
         Assert.Equal(3, t.Count)
         Assert.Contains("Row.Delete()", Syscmd.Log)
+        ' Insert puts a row with the table's defaults before the current one, and the grid shows it there.
+        SelectCells(t, 1, "SKU")
+        Ribbon("AKEPiJ6Xjp4kxXwm8").Base.PerformClick()
+        Assert.Equal(1, t.Grid.CurrentCell.RowIndex)
+        Assert.Equal({"PO-1", "", "PO-2", "PO-3"}, t.Rows.Select(Function(r) CStr(r("采购单号"))))
+        Assert.Equal("阿里巴巴", t.Current("供应商"))
     End Sub
 
     <Fact>
@@ -100,12 +106,52 @@ Public Class RibbonTests
         Assert.False(range.Items("RepeatFill1").Visible)
         Ribbon("Asb5AquApq07ynkx8").PerformClick()
         Assert.True(t.AllowEdit)
-        ' A right click on the grid shows the Cell menu.
-        Dim g = t.Grid
-        GetType(DataGridView).GetMethod("OnCellMouseClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(g,
-            {New DataGridViewCellMouseEventArgs(g.CurrentCell.ColumnIndex, 0, 5, 5, New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))})
-        Assert.True(CType(cell.Base, ToolStripMenuItem).DropDown.Visible)
-        CType(cell.Base, ToolStripMenuItem).DropDown.Close()
+    End Sub
+
+    ''' <summary>A right click as Mono's grid gets it from the mouse: press, click and release in a cell's rectangle.</summary>
+    Private Shared Sub RightClick(g As DataGridView, at As Drawing.Rectangle)
+        Dim e As New MouseEventArgs(MouseButtons.Right, 1, at.X + 5, at.Y + 5, 0)
+        For Each m In {"OnMouseDown", "OnMouseClick", "OnMouseUp"}
+            GetType(DataGridView).GetMethod(m, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(g, {e})
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub RightClickOnACellShowsTheCellMenuWhoseItemsRunTheirCommands()
+        OpenProject(data:=ShopData)
+        Dim t = SelectCells(Tables("采购订单"), 0, "SKU"), g = t.Grid
+        Dim cell = ContextMenus.Items("Cell"), menu = CType(cell.Base, ToolStripMenuItem).DropDown
+        cell.Items("openmate").Visible = True
+        RightClick(g, g.GetCellDisplayRectangle(g.CurrentCell.ColumnIndex, 1, False))
+        ' Its opening handler ran first; the menu shows and paints, and a click on an item runs its command.
+        Assert.False(cell.Items("openmate").Visible)
+        Assert.True(menu.Visible)
+        Assert.Equal(1, t.Position)
+        menu.DrawToBitmap(New Bitmap(menu.Width, menu.Height), New Drawing.Rectangle(0, 0, menu.Width, menu.Height))
+        cell.Items("AM3Jp99shiaxCU2JO").Base.PerformClick()
+        Assert.Equal("Filter.UnFilter()", Syscmd.Log.Last())
+        Assert.False(menu.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub RightClickOnARowHeaderOrInsideASelection()
+        OpenProject(data:=ShopData)
+        Dim t = SelectCells(Tables("采购订单"), 0, "SKU"), g = t.Grid
+        ' A row header shows the Row menu, for that row.
+        RightClick(g, g.GetCellDisplayRectangle(-1, 2, False))
+        Assert.Equal(2, t.Position)
+        Dim row = CType(ContextMenus.Items("Row").Base, ToolStripMenuItem).DropDown
+        Assert.True(row.Visible)
+        row.Close()
+        ' Shift+Right selects a block; a right click inside it keeps it and shows the Range menu, with no edit.
+        GetType(DataGridView).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(g, {New KeyEventArgs(Keys.Right Or Keys.Shift)})
+        Assert.Equal(2, g.SelectedCells.Count)
+        RightClick(g, g.GetCellDisplayRectangle(g.CurrentCell.ColumnIndex, 2, False))
+        Assert.Equal(2, g.SelectedCells.Count)
+        Assert.False(g.IsCurrentCellInEditMode)
+        Dim range = CType(ContextMenus.Items("Range").Base, ToolStripMenuItem).DropDown
+        Assert.True(range.Visible)
+        range.Close()
     End Sub
 
     <Fact>
@@ -137,6 +183,54 @@ Public Class RibbonTests
         state.Opening()
         Assert.True(CType(state.Items("Default"), ToggleButton).Pressed)
         Assert.False(CType(state.Items("Added"), ToggleButton).Pressed)
+    End Sub
+
+    <Fact>
+    Public Sub FilterMenusOnATableWithNoRows()
+        OpenProject(data:=ShopData)
+        Dim main = CType(BaseMainForm, Foxtable.MainWindow)
+        main.Show()
+        main.ShowTable(Tables("库存台账"))
+        Pump()
+        ' The grid keeps a current column, 单据日期, and the handlers take their branch for no current row.
+        Dim byValue = Ribbon("FilterByValue"), dialog = Ribbon("FilterDialog")
+        CType(Ribbon("Filter").Base, ToolStripMenuItem).ShowDropDown()
+        CType(byValue.Base, ToolStripMenuItem).ShowDropDown()
+        Assert.False(byValue.Items("Equal").Visible)
+        Assert.True(byValue.Items("Period").Visible)
+        Assert.Equal("日期筛选", byValue.Items("ValueFilter").Text)
+        CType(byValue.Base, ToolStripMenuItem).HideDropDown()
+        CType(dialog.Base, ToolStripMenuItem).ShowDropDown()
+        Assert.Equal("早于...", dialog.Items("Less").Text)
+        CType(Ribbon("Filter").Base, ToolStripMenuItem).HideDropDown()
+    End Sub
+
+    <Fact>
+    Public Sub StateFilterShowsTheRowsInThatState()
+        OpenProject(data:=ShopData)
+        Dim t = SelectCells(Tables("采购订单"), 0, "SKU"), state = Ribbon("StateFilter"), tab = CType(Ribbon("Filter").Base, ToolStripMenuItem)
+        Ribbon("AmPsEVmU9ZCIAd3KI").PerformClick()
+        t.Rows(0)("数量") = 7
+        Ribbon("AERUmKROBaGIZwlMQ").PerformClick()
+        tab.ShowDropDown()
+        Dim shown = Function(s As String)
+                        state.Items(s).Base.PerformClick()
+                        CType(state.Base, ToolStripMenuItem).ShowDropDown()
+                        CType(state.Base, ToolStripMenuItem).HideDropDown()
+                        Assert.True(CType(state.Items(s), ToggleButton).Pressed)
+                        Return String.Join(",", t.Rows.Select(Function(r) CStr(r("采购单号"))))
+                    End Function
+        Assert.Equal("PO-2", shown("Modified"))
+        Assert.False(CType(state.Items("Default"), ToggleButton).Pressed)
+        Assert.Equal("", shown("Added"))
+        Assert.Equal("PO-3", shown("UnChanged"))
+        ' Original shows the rows as loaded, the deleted one too; the status bar totals their numbers.
+        Assert.Equal("PO-1,PO-2,PO-3", shown("Original"))
+        SelectCells(t, 0, "数量", 2, "数量")
+        Foxtable.Host.Idle()
+        Assert.Contains("累计:10 ", RibbonMenu.StatusBar.Message3)
+        Assert.Equal("PO-2,PO-3,", shown("Default"))
+        tab.HideDropDown()
     End Sub
 
     <Fact>

@@ -174,9 +174,10 @@ Namespace Foxtable
             Return Convert.ChangeType(v, tp, CultureInfo.InvariantCulture)
         End Function
 
-        ''' <summary>A null number reads as 0, a null text as "", a null yes/no as False, a null date as Nothing.</summary>
+        ''' <summary>A null number reads as 0, a null text as "", a null yes/no as False, a null date as Nothing.
+        ''' A deleted row (the Original state filter shows it) reads its original values.</summary>
         Friend Shared Function Read(r As System.Data.DataRow, col As String) As Object
-            Dim v = r(col)
+            Dim v = r(col, If(r.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default))
             If v IsNot DBNull.Value Then Return v
             Dim tp = r.Table.Columns(col).DataType
             If tp Is GetType(String) Then Return ""
@@ -590,7 +591,7 @@ Namespace Foxtable
         End Property
 
         Public Function IsNull(col As String) As Boolean
-            Return Base(col) Is DBNull.Value
+            Return Base(col, If(Base.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default)) Is DBNull.Value
         End Function
 
         Public Sub Save()

@@ -71,10 +71,13 @@ Namespace Foxtable
         Private _extendLastCol As Boolean
         Public Property ListMode As Boolean
         Public Property NeedSaveSetting As Boolean
-        Public Property StateFilter As StateFilterEnum = StateFilterEnum.[Default]
         Public ReadOnly Property CellStyles As New CellStyleCollection
         Friend HeaderRowHeight As Integer = 24
         Private _showCheckBox As Boolean
+        Private _state As StateFilterEnum = StateFilterEnum.[Default]
+        ' The rows each StateFilterEnum value shows, in the enum's order.
+        Private Shared ReadOnly RowStates As DataViewRowState() = {DataViewRowState.CurrentRows, DataViewRowState.Added,
+            DataViewRowState.ModifiedCurrent, DataViewRowState.Unchanged, DataViewRowState.OriginalRows, DataViewRowState.ModifiedOriginal}
 
         Friend Sub New(name As String, dt As DataTable, eventsPart As String)
             Me.Name = name
@@ -84,7 +87,8 @@ Namespace Foxtable
 
         Friend Sub Bind(dt As DataTable)
             _dt = dt
-            View = New DataView(dt.Base, _filter, "", DataViewRowState.CurrentRows)
+            ' Rows show in _SortKey order where the data table has it.
+            View = New DataView(dt.Base, _filter, If(dt.Stored AndAlso dt.Base.Columns.Contains("_SortKey"), "_SortKey", ""), RowStates(_state))
             RowWrappers.Clear()
             Checked.Clear()
             _pos = If(View.Count > 0, 0, -1)
@@ -114,6 +118,18 @@ Namespace Foxtable
             Set(value As String)
                 _filter = If(value, "")
                 View.RowFilter = _filter
+                ClampPosition()
+            End Set
+        End Property
+
+        ''' <summary>Shows only the rows in that state (added, modified, unchanged, ...); Default shows all.</summary>
+        Public Property StateFilter As StateFilterEnum
+            Get
+                Return _state
+            End Get
+            Set(value As StateFilterEnum)
+                _state = value
+                View.RowStateFilter = RowStates(value)
                 ClampPosition()
             End Set
         End Property
@@ -364,7 +380,7 @@ Namespace Foxtable
             For r = Math.Min(r1, r2) To Math.Max(r1, r2)
                 For c = Math.Min(c1, c2) To Math.Max(c1, c2)
                     If r < 0 OrElse r >= Count OrElse c < 0 OrElse c >= Cols.Count Then Continue For
-                    Dim v = View(r).Row(Cols(c).Name)
+                    Dim v = View(r)(Cols(c).Name)
                     If v IsNot DBNull.Value AndAlso IsNumeric(v) AndAlso Not TypeOf v Is String Then vals.Add(CDbl(v))
                 Next
             Next

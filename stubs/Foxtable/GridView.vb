@@ -101,11 +101,18 @@ Namespace Foxtable
             Return Table.RowOf(Table.View(index).Row)
         End Function
 
-        ''' <summary>The current cell's column, as an index of Table.Cols; -1 when none.</summary>
+        ''' <summary>The grid column of the last current cell.</summary>
+        Private LastColumn As Integer = -1
+
+        ''' <summary>The current cell's column, as an index of Table.Cols; -1 when none. With no rows the grid
+        ''' keeps a current column: the last one current, else the first shown.</summary>
         Friend ReadOnly Property CurrentColIndex As Integer
             Get
-                If CurrentCell Is Nothing Then Return -1
-                Dim c = ColAt(CurrentCell.ColumnIndex)
+                Dim i = If(CurrentCell IsNot Nothing, CurrentCell.ColumnIndex, LastColumn)
+                If CurrentCell Is Nothing AndAlso (ColAt(i) Is Nothing OrElse Not Columns(i).Visible) Then
+                    i = Columns.Cast(Of SWF.DataGridViewColumn).Where(Function(x) x.Visible AndAlso ColAt(x.Index) IsNot Nothing).OrderBy(Function(x) x.DisplayIndex).Select(Function(x) x.Index).DefaultIfEmpty(-1).First()
+                End If
+                Dim c = ColAt(i)
                 If c Is Nothing Then Return -1
                 Return Table.ColNames().IndexOf(c.Name)
             End Get
@@ -138,6 +145,7 @@ Namespace Foxtable
         Protected Overrides Sub OnCurrentCellChanged(e As EventArgs)
             MyBase.OnCurrentCellChanged(e)
             If CurrentCell Is Nothing Then Return
+            LastColumn = CurrentCell.ColumnIndex
             If Not Syncing Then
                 Syncing = True
                 Table.Position = CurrentCell.RowIndex
@@ -228,12 +236,23 @@ Namespace Foxtable
             Return a.Cancel
         End Function
 
-        Protected Overrides Sub OnCellMouseClick(e As SWF.DataGridViewCellMouseEventArgs)
-            MyBase.OnCellMouseClick(e)
-            If e.Button <> SWF.MouseButtons.Right OrElse e.RowIndex < 0 Then Return
-            If e.ColumnIndex >= 0 AndAlso Not Rows(e.RowIndex).Cells(e.ColumnIndex).Selected Then CurrentCell = Rows(e.RowIndex).Cells(e.ColumnIndex)
-            Dim r = If(e.ColumnIndex >= 0, GetCellDisplayRectangle(e.ColumnIndex, e.RowIndex, False), GetRowDisplayRectangle(e.RowIndex, False))
-            Host.ShowContextMenu(Me, e.ColumnIndex < 0, New Drawing.Point(r.X + e.X, r.Y + e.Y))
+        ''' <summary>A right press inside the selection keeps it (Mono's own press would make that one cell the
+        ''' selection and may start an edit); on a row header outside the selection it makes that row current.</summary>
+        Protected Overrides Sub OnMouseDown(e As SWF.MouseEventArgs)
+            Dim h = HitTest(e.X, e.Y)
+            If e.Button = SWF.MouseButtons.Right AndAlso h.Type = SWF.DataGridViewHitTestType.Cell AndAlso Rows(h.RowIndex).Cells(h.ColumnIndex).Selected Then
+                EndEdit()
+                Return
+            End If
+            MyBase.OnMouseDown(e)
+            If e.Button = SWF.MouseButtons.Right AndAlso h.Type = SWF.DataGridViewHitTestType.RowHeader AndAlso Not Rows(h.RowIndex).Cells.Cast(Of SWF.DataGridViewCell).Any(Function(c) c.Selected) Then Table.Position = h.RowIndex
+        End Sub
+
+        ''' <summary>A right click on a cell or a row header shows the context menu.</summary>
+        Protected Overrides Sub OnMouseUp(e As SWF.MouseEventArgs)
+            MyBase.OnMouseUp(e)
+            Dim h = HitTest(e.X, e.Y)
+            If e.Button = SWF.MouseButtons.Right AndAlso (h.Type = SWF.DataGridViewHitTestType.Cell OrElse h.Type = SWF.DataGridViewHitTestType.RowHeader) Then Host.ShowContextMenu(Me, h.Type = SWF.DataGridViewHitTestType.RowHeader, e.Location)
         End Sub
 
         Protected Overrides Sub OnCellClick(e As SWF.DataGridViewCellEventArgs)

@@ -431,7 +431,10 @@ Namespace Foxtable
             Dim name = If(onRowHeader, "Row", If(g.SelectedCells.Count > 1, "Range", "Cell"))
             Dim m = OO_00oOO._contextMenus.Items(name)
             m.Opening()
-            CType(m.Base, SWF.ToolStripMenuItem).DropDown.Show(g, at)
+            ' The menu's item belongs to no strip: its drop-down shows on its own, as a context menu does.
+            Dim d = CType(m.Base, SWF.ToolStripMenuItem).DropDown
+            d.OwnerItem = Nothing
+            d.Show(g, at)
         End Sub
 
         Friend Sub ShowStatus()

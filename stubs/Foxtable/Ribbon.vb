@@ -1,6 +1,6 @@
 ' Stand-in for the host program (Foxtable): its ribbon, context menus and status bar (shown as menus
 ' and a status strip in the main window), and its own commands (Syscmd), which this stand-in records
-' by name and arguments; the row commands act on the current table.
+' by name and arguments; the row commands and the state filter act on the current table.
 Imports System.Xml.Linq
 Imports SWF = System.Windows.Forms
 
@@ -329,7 +329,7 @@ Namespace Foxtable
     End Class
 
     ''' <summary>The host's own commands. Each call is recorded by name and arguments (Log, and the status bar);
-    ''' the row commands act on the current table.</summary>
+    ''' the row commands and the state filter act on the current table.</summary>
     Public Class Syscmd
         Public Shared ReadOnly Property Log As New List(Of String)
 
@@ -592,8 +592,10 @@ Namespace Foxtable
             Public Shared Sub FilterByQuarter(quarter As Integer)
                 Record("Filter.FilterByQuarter", quarter)
             End Sub
+            ''' <summary>Sets the current table's state filter.</summary>
             Public Shared Sub StateFilter(state As StateFilterEnum)
                 Record("Filter.StateFilter", state)
+                If OO_00oOO.CurrentTable IsNot Nothing Then OO_00oOO.CurrentTable.StateFilter = state
             End Sub
             Public Shared Sub Advanced()
                 Record("Filter.Advanced")
