@@ -17,11 +17,7 @@ Public Class RibbonTests
 
     ''' <summary>Makes a main table current, with the given cells selected (row and column indexes of its grid).</summary>
     Private Shared Function SelectCells(t As Table, r1 As Integer, c1 As String, Optional ByVal r2 As Integer = -1, Optional ByVal c2 As String = Nothing) As Table
-        Dim main = CType(BaseMainForm, Foxtable.MainWindow)
-        main.Show()
-        main.ShowTable(t)
-        Pump()
-        Dim g = t.Grid
+        Dim g = MainGrid(t)
         Dim idx = Function(n As String) g.Columns.Cast(Of DataGridViewColumn).First(Function(x) x.DataPropertyName = n).Index
         g.CurrentCell = g.Rows(r1).Cells(idx(c1))
         If c2 IsNot Nothing Then
@@ -108,12 +104,9 @@ Public Class RibbonTests
         Assert.True(t.AllowEdit)
     End Sub
 
-    ''' <summary>A right click as Mono's grid gets it from the mouse: press, click and release in a cell's rectangle.</summary>
+    ''' <summary>A right click inside a cell's (or row header's) rectangle.</summary>
     Private Shared Sub RightClick(g As DataGridView, at As Drawing.Rectangle)
-        Dim e As New MouseEventArgs(MouseButtons.Right, 1, at.X + 5, at.Y + 5, 0)
-        For Each m In {"OnMouseDown", "OnMouseClick", "OnMouseUp"}
-            GetType(DataGridView).GetMethod(m, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(g, {e})
-        Next
+        Click(g, New Point(at.X + 5, at.Y + 5), MouseButtons.Right)
     End Sub
 
     <Fact>
@@ -188,10 +181,7 @@ Public Class RibbonTests
     <Fact>
     Public Sub FilterMenusOnATableWithNoRows()
         OpenProject(data:=ShopData)
-        Dim main = CType(BaseMainForm, Foxtable.MainWindow)
-        main.Show()
-        main.ShowTable(Tables("库存台账"))
-        Pump()
+        MainGrid(Tables("库存台账"))
         ' The grid keeps a current column, 单据日期, and the handlers take their branch for no current row.
         Dim byValue = Ribbon("FilterByValue"), dialog = Ribbon("FilterDialog")
         CType(Ribbon("Filter").Base, ToolStripMenuItem).ShowDropDown()

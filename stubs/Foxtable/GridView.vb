@@ -399,14 +399,6 @@ Namespace Foxtable
                                         End Sub
         End Sub
 
-        ''' <summary>The entries of the open ComboList drop-down.</summary>
-        Friend ReadOnly Property ListItems As List(Of String)
-            Get
-                If ListPopup Is Nothing Then Return New List(Of String)
-                Return ListPopup.Items.Cast(Of Object).Select(Function(o) CStr(o)).ToList()
-            End Get
-        End Property
-
         ''' <summary>Opens the column's DropForm under its cell; the text typed so far moves into the drop-down box.</summary>
         Friend Sub OpenDropDown(c As Col)
             If DropDownCol IsNot Nothing OrElse (c.DropForm & "") = "" OrElse CurrentCell Is Nothing OrElse Table.Current Is Nothing Then Return

@@ -461,14 +461,6 @@ Namespace Foxtable
             MainMenuStrip = Ribbon
         End Sub
 
-        ''' <summary>Brings a main table's grid to the front.</summary>
-        Friend Sub ShowTable(t As Table)
-            For Each p As SWF.TabPage In Pages.TabPages
-                If p.Tag Is t Then Pages.SelectedTab = p
-            Next
-            Host.SetCurrentTable(t)
-        End Sub
-
         Friend Sub ShowStatus()
             Msg1.Text = RibbonMenu.StatusBar.Message1
             Msg2.Text = RibbonMenu.StatusBar.Message2

@@ -161,10 +161,6 @@ Namespace Foxtable.RibbonMenu
         Friend Overrides Function ClickArgs() As EventArgs
             Return New RibbonSplitButtonEventArgs(Me)
         End Function
-
-        Friend Overrides Sub Opening()
-            Host.Fire(Def, "Opening", New RibbonSplitButtonEventArgs(Me))
-        End Sub
     End Class
 
     Public Class ToggleButton
