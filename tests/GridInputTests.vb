@@ -20,12 +20,20 @@ Public Class GridInputTests
         Next
         DataTables("库存台账").Save()
         Assert.Equal(2L, Sql("SELECT count(*) FROM 库存台账"))
-        ' On an empty table, the row that 行 > AddNew adds shows, with the table's defaults.
+        ' A key that StartEdit refuses on the add-row line leaves no row.
         t = Tables("采购订单")
         g = MainGrid(t)
+        Click(g, g.NewRowIndex, "数量")
+        Type(g, "5")
+        Assert.Equal(0, t.Count)
+        ' On an empty table, the row that 行 > AddNew adds shows, with the table's defaults.
         MenuClick("行", "AddNew")
         Assert.Equal(2, g.Rows.Count)
         Assert.Equal("阿里巴巴", g.Rows(0).Cells(g.Columns.Cast(Of DataGridViewColumn).First(Function(c) c.DataPropertyName = "供应商").Index).Value)
+        ' Each refused key is told once.
+        Click(g, 0, "数量")
+        Type(g, "5")
+        Assert.Equal(2, Messages.Where(Function(m) m = "请先输入商品编码后再试!").Count())
     End Sub
 
     <Fact>

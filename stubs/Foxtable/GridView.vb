@@ -51,10 +51,14 @@ Namespace Foxtable
         End Function
 
         ''' <summary>An edit started on the add-row line first adds one row to the table (its DataRowAdding runs)
-        ''' and goes to that row.</summary>
+        ''' and goes to that row; a refused edit leaves no row behind.</summary>
         Public Overrides Function BeginEdit(selectAll As Boolean) As Boolean
-            If CurrentCell IsNot Nothing AndAlso CurrentCell.RowIndex = NewRowIndex AndAlso Not [ReadOnly] Then Table.AddNew()
-            Return MyBase.BeginEdit(selectAll)
+            If CurrentCell Is Nothing OrElse CurrentCell.RowIndex <> NewRowIndex OrElse [ReadOnly] Then Return MyBase.BeginEdit(selectAll)
+            Dim r = Table.AddNew()
+            If MyBase.BeginEdit(selectAll) Then Return True
+            r.Data.Base.Delete()
+            Table.Refresh()
+            Return False
         End Function
 
         ''' <summary>Auto-made text columns take cells whose emptied text stores Null.</summary>
@@ -201,7 +205,18 @@ Namespace Foxtable
             Dim a As New RowColEventArgs(Table, r, c)
             Host.Raise(Table.EventsPart, "StartEdit", a)
             e.Cancel = a.Cancel
+            Refused = a.Cancel
         End Sub
+
+        ''' <summary>A key asks once for an edit: Mono asks again for the key's character, which goes no further when
+        ''' StartEdit refused the key (it would run, and tell, twice).</summary>
+        Private Refused As Boolean
+
+        Protected Overrides Function ProcessKeyEventArgs(ByRef m As SWF.Message) As Boolean
+            If m.Msg = &H102 AndAlso Refused Then Return True
+            Refused = False
+            Return MyBase.ProcessKeyEventArgs(m)
+        End Function
 
         Protected Overrides Sub OnCellEndEdit(e As SWF.DataGridViewCellEventArgs)
             MyBase.OnCellEndEdit(e)
