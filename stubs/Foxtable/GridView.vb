@@ -1,6 +1,7 @@
 ' Stand-in for the host program (Foxtable): the grid that shows a Table, a DataGridView raising the
 ' host's grid events (PrepareEdit, StartEdit, AfterEdit, ChangeEdit, KeyPressEdit, KeyDownEdit,
-' DrawCell, Click) on the part that handles the Table, with ComboList and DropForm drop-downs.
+' DrawCell, Click) on the part that handles the Table, with ComboList and DropForm drop-downs and the
+' grand total line.
 Imports System.Data
 Imports SWF = System.Windows.Forms
 
