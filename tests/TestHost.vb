@@ -168,12 +168,17 @@ INSERT INTO 用户管理 (用户姓名, 发运人, 发运人电话, 公司名称
         Next
     End Sub
 
+    ''' <summary>A click on a page's tab.</summary>
+    Public Sub ClickTab(tabs As TabControl, index As Integer)
+        Dim r = tabs.GetTabRect(index)
+        Click(tabs, New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2))
+    End Sub
+
     ''' <summary>The main window on screen with a table's page brought up by a click on its tab; the table's grid.</summary>
     Friend Function MainGrid(t As Table) As Foxtable.Grid
         BaseMainForm.Show()
         Dim tabs = BaseMainForm.Controls.OfType(Of TabControl).First()
-        Dim r = tabs.GetTabRect(Enumerable.Range(0, tabs.TabCount).First(Function(i) tabs.TabPages(i).Text = t.Name))
-        Click(tabs, New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2))
+        ClickTab(tabs, Enumerable.Range(0, tabs.TabCount).First(Function(i) tabs.TabPages(i).Text = t.Name))
         Pump()
         Return t.Grid
     End Function

@@ -40,12 +40,9 @@ Public Class UpdateFormTests
         Assert.Contains("Process.Start(""http://www.vendor.example/download"")", Syscmd.Log)
     End Sub
 
-    ''' <summary>A user's click on a page's tab of TabControl1 (Mono's TabControl selects on its mouse down).</summary>
+    ''' <summary>A user's click on a page's tab of TabControl1.</summary>
     Private Shared Sub ClickTab(index As Integer)
-        Dim tc = CType(CType(Upd().Controls("TabControl1"), Foxtable.WinForm.Control).Base, TabControl)
-        Dim r = tc.GetTabRect(index)
-        GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tc,
-            {New MouseEventArgs(MouseButtons.Left, 1, r.X + r.Width \ 2, r.Y + r.Height \ 2, 0)})
+        TestHost.ClickTab(CType(CType(Upd().Controls("TabControl1"), Foxtable.WinForm.Control).Base, TabControl), index)
     End Sub
 
     <Fact>
