@@ -99,8 +99,16 @@ Public Class UpdateFormTests
         Assert.False(f.Strips("menu").Visible)
     End Sub
 
+    ''' <summary>The stored password is a PBKDF2 hash of that password with the stored salt.</summary>
+    Private Sub AssertHashOf(password As String, stored As String)
+        Dim parts = stored.Split("$"c)
+        Assert.Equal("PBKDF2", parts(0))
+        Dim hash = New Security.Cryptography.Rfc2898DeriveBytes(password, Convert.FromBase64String(parts(1)), 100000, Security.Cryptography.HashAlgorithmName.SHA256).GetBytes(32)
+        Assert.Equal(Convert.ToBase64String(hash), parts(2))
+    End Sub
+
     <Fact>
-    Public Sub UserPasswordIsStoredEncrypted()
+    Public Sub UserPasswordIsStoredHashed()
         OpenProject()
         Dim f = Upd()
         f.Controls("TabControl2").SelectedIndex = 1
@@ -115,11 +123,15 @@ Public Class UpdateFormTests
         users.Current("发运人电话") = "+79001234567"
         Menu("Menu_bc")
         Dim stored = CStr(Sql("SELECT 用户密码 FROM 用户管理"))
-        Assert.NotEqual("pass1234", stored)
-        Assert.Equal("pass1234", DecryptText(stored, "USER_PWD_KEY_PLACEHOLDER", "USER_PWD_SALT_PLACEHOLDER"))
-        ' Saving again keeps it, not encrypted twice.
+        AssertHashOf("pass1234", stored)
+        ' Saving again keeps it, not hashed twice.
         Menu("Menu_xg")
         Menu("Menu_bc")
         Assert.Equal(stored, CStr(Sql("SELECT 用户密码 FROM 用户管理")))
+        ' A password an earlier version stored encrypted is hashed from its plain text.
+        Menu("Menu_xg")
+        users.Current("用户密码") = EncryptText("old1234", "USER_PWD_KEY_PLACEHOLDER", "USER_PWD_SALT_PLACEHOLDER")
+        Menu("Menu_bc")
+        AssertHashOf("old1234", CStr(Sql("SELECT 用户密码 FROM 用户管理")))
     End Sub
 End Class

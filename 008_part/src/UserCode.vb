@@ -384,25 +384,31 @@ Public Module UserCode
 
                             Dim password2 As String
                             Dim password3 As String
-                            ' Tries to decrypt the stored password. A non-empty result that
-                            ' differs from the stored text means it is already encrypted, so it is
-                            ' kept as is. Otherwise the plain text is encrypted. This stops a
-                            ' second save from encrypting twice.
+                            ' The password is stored as a salted hash ("PBKDF2$salt$hash"), which
+                            ' cannot be turned back into the password. A value already in that form
+                            ' is kept as is, so a second save does not hash twice. A password that
+                            ' an earlier version stored encrypted is decrypted first and then hashed.
                             password2 = CType(row1("用户密码"), String)
                             '解码
                             password3 = DecryptText(password2, "USER_PWD_KEY_PLACEHOLDER", "USER_PWD_SALT_PLACEHOLDER")
-                            '加密
-                            password1 = EncryptText(password2, "USER_PWD_KEY_PLACEHOLDER", "USER_PWD_SALT_PLACEHOLDER")
-                            If password3 <> "" AndAlso password3 <> password2 Then
-                                row1("用户密码") = password2
-                            Else
-                                row1("用户密码") = password1
+                            If password3 <> "" AndAlso password3 <> password2 Then password2 = password3
+                            '加盐哈希
+                            password1 = password2
+                            If Not password2.StartsWith("PBKDF2$") Then
+                                Dim salt(15) As Byte
+                                System.Security.Cryptography.RandomNumberGenerator.Create().GetBytes(salt)
+                                Dim hash As Byte() = New System.Security.Cryptography.Rfc2898DeriveBytes(password2, salt, 100000, System.Security.Cryptography.HashAlgorithmName.SHA256).GetBytes(32)
+                                password1 = "PBKDF2$" & Convert.ToBase64String(salt) & "$" & Convert.ToBase64String(hash)
                             End If
+                            row1("用户密码") = password1
 
                             row1.Save()
                         End If
 
-                    Catch
+                    Catch ex As Exception
+                        ' A failed save keeps the edit state on, so the row can be saved again.
+                        MessageBox.Show("保存失败：" & ex.Message, "", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        Exit Sub
                     End Try
                 End If
                 Tables(table1).AllowEdit = False
@@ -1005,7 +1011,7 @@ Public Module UserCode
             ' Multi-select fill. Rows in the target table whose 商品名称 is null count as free slots.
             ' Only the shortfall is added: with 3 checked products and 1 blank row, AddNew(2)
             ' runs. With 2 checked and 5 blank, nothing is added and 3 blanks stay.
-            Dim nullnum As Integer = CInt(Tables(ywname).Compute("count(*)", "商品名称 is null"))
+            Dim nullnum As Integer = CInt(Tables(ywname).Compute("count(_Identify)", "商品名称 is null"))
 
             If selectsum = 0 Then
                 MessageBox.Show("没有选中记录,请检查!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)

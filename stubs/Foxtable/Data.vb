@@ -498,9 +498,8 @@ Namespace Foxtable
             Return ComputeOn(Base, expression, filter)
         End Function
 
-        ''' <summary>An aggregate over the rows that match; Count(*) counts them.</summary>
+        ''' <summary>An aggregate over the rows that match.</summary>
         Friend Shared Function ComputeOn(t As System.Data.DataTable, expression As String, filter As String) As Object
-            If Regex.IsMatch(expression, "^\s*count\s*\(\s*\*\s*\)\s*$", RegexOptions.IgnoreCase) Then Return t.Select(filter).Length
             Return t.Compute(expression, filter)
         End Function
 
