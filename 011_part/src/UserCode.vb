@@ -289,8 +289,8 @@ Public Module UserCode
 
         ' Each soutype sets lkform (form), fldtab (header table), srtab (detail table), idstr
         ' (code column matched against soucode), cbupdate (function run after loading) and
-        ' loadtabname (passed to that function). A soutype that is not listed leaves all of these
-        ' unset. Adding a source type means adding a branch here.
+        ' loadtabname (passed to that function). A soutype that is not listed stops with a message.
+        ' Adding a source type means adding a branch here.
         If tb.Current.Item("soutype") = "销售报价单" Then
             lkform = "ck_sa_bjd"
             fldtab = "sa_bjd"
@@ -317,13 +317,15 @@ Public Module UserCode
             fldtab = "sa_bjd"
             srtab = "sa_bjds"
             idstr = "bjcode"
+            cbupdate = "SxGbcstate"
+            loadtabname = "ck_sa_bjd"
         ElseIf tb.Current.Item("soutype") = "xx_xjbusiness" Then
             lkform = "ck_pu_xjd"
             fldtab = "pu_xjd"
             srtab = "pu_xjds"
             idstr = "xjcode"
             cbupdate = "SxGbcstate"
-            loadtabname = "ck_sa_bjd"
+            loadtabname = "ck_pu_xjd"
         ElseIf tb.Current.Item("soutype") = "xx_pobusiness" Then
             lkform = "ck_pu_pod"
             fldtab = "pu_pod"
@@ -380,7 +382,9 @@ Public Module UserCode
             idstr = "crcode"
             cbupdate = "SxStcstate"
             loadtabname = "ck_st_crksqd"
-
+        Else
+            MessageBox.Show("当前行的来源类型不支持联查！", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return
         End If
         ' The sy_from row must exist for the translated name of lkform, since vnd is used without
         ' a Nothing check.
