@@ -59,7 +59,14 @@ Public Class StartTests
         Dim r = Tables("商品档案").AddNew()
         r("SKU") = "B-2"
         BaseMainForm.Show()
+        ' A table that cannot be saved is reported, and the project stays open with its changes.
+        Sql("ALTER TABLE 商品档案 RENAME TO 商品档案_离线")
         BaseMainForm.Close()
+        Assert.Contains(Messages, Function(m) m.Contains("商品档案"))
+        Assert.True(BaseMainForm.Visible)
+        Sql("ALTER TABLE 商品档案_离线 RENAME TO 商品档案")
+        BaseMainForm.Close()
+        Assert.False(BaseMainForm.Visible)
         OpenProject(dir)
         Assert.Equal(1, DataTables("商品档案").DataRows.Count)
         Assert.Equal("B-2", DataTables("商品档案").DataRows(0)("SKU"))

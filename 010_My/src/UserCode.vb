@@ -63,8 +63,9 @@ Public Module UserCode
     ''' </remarks>
     Public Sub BeforeCloseProject(ByVal e As Foxtable.BeforeCloseProjectEventArgs)
 
-        ' Edits are finished before saving so pending edits are included; each error is swallowed
-        ' so one table cannot stop the rest.
+        ' Edits are finished before saving so pending edits are included; one table's error does
+        ' not stop the rest. A table that could not be saved is reported to the host afterwards,
+        ' which keeps the project open.
         For Each pTable As Foxtable.Table In Tables
             Try
                 pTable.FinishEditing()
@@ -72,13 +73,15 @@ Public Module UserCode
 
             End Try
         Next
+        Dim failed As String = ""
         For Each pDT As Foxtable.DataTable In DataTables
             Try
                 pDT.Save()
             Catch ex As Exception
-
+                failed &= vbCrLf & pDT.Name & "：" & ex.Message
             End Try
         Next
+        If failed <> "" Then Throw New Exception("以下数据表保存失败，修改还没保存：" & failed)
         nfi.Visible = False
 
     End Sub

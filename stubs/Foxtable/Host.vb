@@ -296,16 +296,22 @@ Namespace Foxtable
             SWF.Application.Run(OO_00oOO._main)
         End Sub
 
-        ''' <summary>Runs BeforeCloseProject once, then lets the data source go.</summary>
-        Friend Sub CloseProject()
-            If Closed Then Return
+        ''' <summary>Runs BeforeCloseProject once. When it throws, its message is shown and the project stays open (False).</summary>
+        Friend Function CloseProject() As Boolean
+            If Closed Then Return True
             Closed = True
-            Raise(Def.Element("ProjectEvents")?.@part, "BeforeCloseProject", New BeforeCloseProjectEventArgs())
-        End Sub
+            Try
+                Raise(Def.Element("ProjectEvents")?.@part, "BeforeCloseProject", New BeforeCloseProjectEventArgs())
+            Catch ex As Exception
+                Closed = False
+                SWF.MessageBox.Show(ex.Message, "错误", SWF.MessageBoxButtons.OK, SWF.MessageBoxIcon.Error)
+            End Try
+            Return Closed
+        End Function
 
+        ''' <summary>Closes the main window, which closes the project; without a window shown, the project alone.</summary>
         Friend Sub CloseMain()
-            If OO_00oOO._main IsNot Nothing Then OO_00oOO._main.Close()
-            CloseProject()
+            If OO_00oOO._main IsNot Nothing AndAlso OO_00oOO._main.IsHandleCreated Then OO_00oOO._main.Close() Else CloseProject()
         End Sub
 
         Friend Function PartType(part As String) As Type
@@ -480,7 +486,7 @@ Namespace Foxtable
         Protected Overrides Sub OnFormClosing(e As SWF.FormClosingEventArgs)
             MyBase.OnFormClosing(e)
             Tick.Stop()
-            Host.CloseProject()
+            If Not Host.CloseProject() Then e.Cancel = True : Tick.Start()
         End Sub
     End Class
 
