@@ -135,10 +135,13 @@ Public Class TableEventTests
         r("出库数量") = 4
         r("单价") = 3
         Assert.Equal(12.0, r("金额"))
-        ' The in-quantity wins, and an amount typed by hand is recomputed.
+        ' A changed quantity recomputes it, the in-quantity winning; an amount typed by hand stays.
+        r("出库数量") = 2
+        Assert.Equal(6.0, r("金额"))
         r("入库数量") = 5
-        r("金额") = 1
         Assert.Equal(15.0, r("金额"))
+        r("金额") = 1
+        Assert.Equal(1.0, r("金额"))
     End Sub
 
     <Fact>

@@ -39,7 +39,7 @@ Partial Public Module UserCode
                         End If
                     End If
                 End If
-            Case "单价", "金额"
+            Case "单价", "入库数量", "出库数量"
                 ' In-quantity wins over out-quantity, e.g. in 5 at price 2.5 gives 12.5; with
                 ' neither set, the amount is left as is.
                 If Not e.DataRow.IsNull("入库数量") Then
