@@ -118,11 +118,13 @@ Public Class OzonApiTests
         ' A report saved earlier is read from its file.
         Dim csv = Path.Combine(dir, "report.csv")
         Dim header = String.Join(";", Enumerable.Range(0, 21).Select(Function(i) """c" & i & """"))
-        Dim line = String.Join(";", {"99887766", "99887766-0001-1", "2026-12-10 08:00:00", "", "2026-12-12 10:00:00", "Ожидает сборки", "", "", "", "900", "",
+        Dim line = Function(status As String) String.Join(";", {"99887766", "99887766-0001-1", "2026-12-10 08:00:00", "", "2026-12-12 10:00:00", status, "", "", "", "900", "",
                                      "Чашка", "350 мл", "белый", "1620450001", "MUG-RED-350", "", "", "900", "", "2"}.Select(Function(v) """" & v & """"))
-        File.WriteAllText(csv, header & vbLf & line & vbLf, New Text.UTF8Encoding(True))
+        ' The report repeats the product once for each status the posting went through.
+        File.WriteAllText(csv, header & vbLf & line("Ожидает сборки") & vbLf & line("Ожидает отгрузки") & vbLf, New Text.UTF8Encoding(True))
         Dim report = CStr(Functions.Execute("OZ订单报告导入", #12/1/2026#, #12/31/2026#, "南店", csv, "FBS"))
         Assert.NotEqual("", report)
+        Assert.Single(DataTables("OZON订单").DataRows.Where(Function(x) x("发货号") = "99887766-0001-1"))
         Dim r = Order("99887766-0001-1")
         Assert.Equal("等待备货", r("订单状态"))
         Assert.Equal(2, r("数量"))
@@ -141,15 +143,20 @@ Public Class OzonApiTests
         Assert.False(File.Exists(Path.Combine(dir & "downmd", "0112233448-0001-1.pdf")))
 
         ' 打印面单 for a ticked order: its label is fetched; no PDF program here, so the files are listed.
+        ' With no PDF program remembered (the variable unset), the search for one runs.
         File.Delete(Path.Combine(dir & "downmd", "0112233446-0001-1.pdf"))
         OzonFormTests.ClickCell(Tables("ozon_Table1"), 1, "✓")
+        Vars("OZ_PdfTool") = Nothing
         Menu("Menu_dy")
         Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(dir & "downmd", "0112233446-0001-1.pdf")))
         Assert.Contains("0112233446-0001-1", Messages.Last())
+        Assert.DoesNotContain("整体出错", Messages.Last())
 
-        Dim pics = CStr(Functions.Execute("OZ图片下载", New List(Of String) From {"LAMP-DESK-01", "1620450003"}, False))
+        ' A product the platform returns with no image address is reported.
+        Dim pics = CStr(Functions.Execute("OZ图片下载", New List(Of String) From {"LAMP-DESK-01", "1620450003", "GIFT-CARD-500"}, False))
         Assert.True(File.Exists(Path.Combine(dir & "photos", "LAMP-DESK-01.jpg")))
         Assert.True(File.Exists(Path.Combine(dir & "photos", "1620450003.jpg")))
+        Assert.Contains("GIFT-CARD-500（平台没返回图片地址）", pics)
 
         Assert.Equal(0.08, CDbl(Functions.Execute("OZ卢布汇率")))
 
@@ -167,14 +174,19 @@ Public Class OzonApiTests
         Ctl("cmb状态").Value = "全部"
         Menu("Menu_tbdd")
         Dim t1 = Tables("ozon_Table1")
-        ' Three rows ticked: the two products of 0112233446 and 0112233447; each posting is handed on once.
-        For Each item In {"Menu_dy", "Menu_fyok"}
-            For Each r In t1.Rows.Where(Function(x) x("平台状态") = "awaiting_deliver").ToList()
-                t1.Checked.Add(r.Data.Base)
+        ' The two products of 0112233446 ticked, the posting handed on once; then 0112233447 on the same
+        ' day, which takes a new carriage, not the one approved before.
+        For Each pn In {"0112233446-0001-1", "0112233447-0001-1"}
+            For Each item In {"Menu_dy", "Menu_fyok"}
+                For Each r In t1.Rows.Where(Function(x) x("发货号") = pn AndAlso x("平台状态") = "awaiting_deliver").ToList()
+                    t1.Checked.Add(r.Data.Base)
+                Next
+                Menu(item)
             Next
-            Menu(item)
         Next
-        Assert.Contains(Messages, Function(m) m.StartsWith("共勾选 2 单"))
+        Assert.Contains(Messages, Function(m) m.StartsWith("共勾选 1 单"))
+        Dim onPlatform = Functions.Execute("OZ请求", "/v3/posting/fbs/get", "{""posting_number"":""0112233447-0001-1""}", "fast")
+        Assert.Equal("delivering", CStr(onPlatform("result")("status")))
         Dim shipped = Order("0112233447-0001-1")
         Assert.Equal("已发运", shipped("订单状态"))
         Assert.Equal(2L, Sql("SELECT COUNT(*) FROM OZON订单 WHERE 发货号 = '0112233446-0001-1' AND 订单状态 = '已发运'"))
@@ -238,13 +250,22 @@ Public Class OzonApiTests
             Assert.Equal(True, CBool(ok("ok")))
             Assert.Equal(4, fake.Count)
         End Using
+
+        ' A list that reports more pages but gives no cursor is paged by offset.
+        Using fake As New ScriptedServer({"200:{""postings"":[{""posting_number"":""77-0001-1"",""status"":""awaiting_packaging"",""products"":[]}],""has_next"":true}", "200:{""postings"":[]}"})
+            Vars("OZ_Host") = fake.Url
+            Functions.Execute("OZ同步", #12/1/2026#, #12/31/2026#, "FBS")
+            Assert.Equal(100, CInt(Newtonsoft.Json.Linq.JObject.Parse(fake.Bodies(1))("offset")))
+        End Using
     End Sub
 
-    ''' <summary>An HTTP server answering each request with the next scripted "status:body" (429's body is its Retry-After).</summary>
+    ''' <summary>An HTTP server answering each request with the next scripted "status:body" (429's body is its Retry-After),
+    ''' 404 once the script is done. It keeps the request bodies.</summary>
     Private Class ScriptedServer
         Implements IDisposable
         Private ReadOnly Listener As New HttpListener
         Private ReadOnly Script As Queue(Of String)
+        Public ReadOnly Bodies As New List(Of String)
         Public ReadOnly Url As String
         Public Count As Integer
 
@@ -266,7 +287,8 @@ Public Class OzonApiTests
             End Try
             Listener.BeginGetContext(AddressOf Answer, Nothing)
             Count += 1
-            Dim a = Script.Dequeue()
+            Bodies.Add(New StreamReader(ctx.Request.InputStream).ReadToEnd())
+            Dim a = If(Script.Count > 0, Script.Dequeue(), "404:{}")
             Dim code = CInt(a.Substring(0, a.IndexOf(":"c)))
             Dim body = a.Substring(a.IndexOf(":"c) + 1)
             ctx.Response.StatusCode = code

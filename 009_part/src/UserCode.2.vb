@@ -195,11 +195,11 @@ Partial Public Module UserCode
                         If StQ > "" Then ListFilter("status") = StQ
                         ListBody("filter") = ListFilter
                         ListBody("limit") = Limit
-                        ' A cursor from the last response takes precedence. Otherwise an offset is
-                        ' sent only for the FBO list.
+                        ' A cursor from the last response takes precedence. Otherwise the offset
+                        ' of the next page is sent, for either list.
                         If Cursor > "" Then
                             ListBody("cursor") = Cursor
-                        ElseIf ModeFbs = "FBO" AndAlso Offset > 0 Then
+                        ElseIf Offset > 0 Then
                             ListBody("offset") = Offset
                         End If
                         If WithNested Then

@@ -568,6 +568,9 @@ Partial Public Module UserCode
                 '-----------------------------------逐行写入商品-----------------------------
                 For rowIdx As Int32 = 0 To lstEachID.Count - 1
                     Dim currentRow As String() = lstEachID(rowIdx)
+                    ' The report repeats the products once for each status the posting went
+                    ' through; only the rows of the status read above are its product lines.
+                    If currentRow(5).Trim() <> strState_En_OZON Then Continue For
                     Dim strEachProductName As String = currentRow(11).Trim()
                     Dim strEachModel As String = currentRow(12).Trim()
                     Dim strEachColor As String = currentRow(13).Trim()

@@ -108,10 +108,8 @@ Partial Public Module UserCode
 					If Not force Then
 						skipCount += 1
 						Continue For
-					Else
-						' force：先删除旧文件，再重新下载
-						Try : File.Delete(pdfPath) : Catch : End Try
 					End If
+					' force：旧文件留着，新面单下好后直接覆盖；下不到时旧的还在
 				End If
 
 				'为下一步查状态准备好订单行

@@ -183,7 +183,7 @@ Partial Public Module UserCode
                     Dim EdgeKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\msedge.exe")
                     ' The App Paths key's default value holds the exe path. Appending "" keeps a
                     ' missing value from becoming Nothing.
-                    If Not EdgeKey Is Nothing Then EdgeApp = CStr(EdgeKey.GetValue(Nothing) & "").Trim()
+                    If Not EdgeKey Is Nothing Then EdgeApp = CStr(EdgeKey.GetValue(Nothing) & "").Trim() : EdgeKey.Close()
                 Catch
                 End Try
             End If
@@ -191,7 +191,7 @@ Partial Public Module UserCode
             '只有动作是打印，才找打印工具和选打印机
             If Argv2 = "打印" Then
                 '---- 选可弹打印窗口的 PDF 软件 ----
-                PdfApp = CStr(Foxtable.OO_00oOO.Vars.Var("OZ_PdfTool"))
+                PdfApp = CStr(Foxtable.OO_00oOO.Vars.Var("OZ_PdfTool")) & ""
                 ' A cached tool path whose file has since been removed is discarded, and the
                 ' search runs again.
                 If PdfApp > "" AndAlso Not IO.File.Exists(PdfApp) Then PdfApp = ""

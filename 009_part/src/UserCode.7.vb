@@ -94,6 +94,8 @@ Partial Public Module UserCode
         End If
 
         Dim nDoneCount As Integer = 0
+        ' From here nTotalInput counts the downloads tried, for the progress bar.
+        nTotalInput = 0
 
         Dim sErrorDetails As New List(Of String)
         Dim sNoImgLines As New List(Of String)
@@ -287,7 +289,7 @@ Partial Public Module UserCode
                     sUrl = sUrl.Trim().Trim(""""c).Trim().Trim("'"c).Trim()
 
                     If sUrl = "" Then
-                        If Not sNoImgLines.Contains(Name2Offer(sTargetName)) Then sNoImgLines.Add(Name2Offer(sTargetName) & "（平台没返回图片地址）")
+                        If Not sNoImgLines.Contains(Name2Offer(sTargetName) & "（平台没返回图片地址）") Then sNoImgLines.Add(Name2Offer(sTargetName) & "（平台没返回图片地址）")
                         Continue For
                     End If
 
@@ -314,8 +316,8 @@ Partial Public Module UserCode
 
                     ' 检查图片是否已有本地
                     Dim sLocalPath As String = Path.Combine(TargetFolder, Name2Offer(sTargetName) & sSaveExt)
+                    ' It was counted in nExistsBefore by the first scan.
                     If File.Exists(sLocalPath) Then
-                        nExistsBefore += 1
                         Continue For
                     End If
 
@@ -327,33 +329,33 @@ Partial Public Module UserCode
                         req.Method = "GET"
                         req.Accept = "image/*"
                         req.Timeout = 30000
-                        Dim res As HttpWebResponse = CType(req.GetResponse(), HttpWebResponse)
-                        Dim fsOut As FileStream = File.Create(sLocalPath)
-                        res.GetResponseStream().CopyTo(fsOut)
-                        fsOut.Close()
-                        res.Close()
+                        Using res As HttpWebResponse = CType(req.GetResponse(), HttpWebResponse), fsOut As FileStream = File.Create(sLocalPath)
+                            res.GetResponseStream().CopyTo(fsOut)
+                        End Using
 
                         ' 非 jpg 的图片另存为 jpg
                         If sSaveExt <> ".jpg" Then
                             Try
-                                Dim imgDl As System.Drawing.Image = System.Drawing.Image.FromFile(sLocalPath)
                                 Dim realPath As String = Path.Combine(TargetFolder, Name2Offer(sTargetName) & ".jpg")
-                                imgDl.Save(realPath, System.Drawing.Imaging.ImageFormat.Jpeg)
-                                imgDl.Dispose()
+                                Using imgDl As System.Drawing.Image = System.Drawing.Image.FromFile(sLocalPath)
+                                    imgDl.Save(realPath, System.Drawing.Imaging.ImageFormat.Jpeg)
+                                End Using
                                 File.Delete(sLocalPath)
                                 sLocalPath = realPath
-                            Catch
+                            Catch exJpg As Exception
+                                sErrorDetails.Add(Name2Offer(sTargetName) & "：另存为 jpg 失败：" & exJpg.Message)
                             End Try
                         End If
                         nDoneCount += 1
                     Catch ex As Exception
+                        ' A download cut off midway leaves no partial file to be taken later for
+                        ' an image already there.
+                        If File.Exists(sLocalPath) Then File.Delete(sLocalPath)
                         sErrorDetails.Add(Name2Offer(sTargetName) & "：" & ex.Message & "；地址：" & Left(sUrl, 150))
                     End Try
                     nTotalInput += 1
                     Try
-                        ' nTotalInput already equals the input count after the first scan, so the
-                        ' raw percentage goes past 100 here. The cap keeps the value inside the
-                        ' progress bar's range.
+                        ' The cap keeps the value inside the progress bar's range.
                         Dim nPercent As Integer = CInt(nTotalInput * 100.0 / InputList.Count)
                         If nPercent > 100 Then nPercent = 100
                         RibbonMenu.StatusBar.ProgressBar.Value = nPercent
@@ -376,17 +378,12 @@ Partial Public Module UserCode
         Next
 
         ' This runs in reverse so RemoveAt does not shift entries still to be visited. It drops
-        ' any name a later wave matched, and it compares the text before "（" so suffixed lines are
-        ' matched too.
+        ' the plain line of any name a later wave matched. A line that says the platform returned
+        ' the item with no image address stays.
         For iSL As Integer = sNoImgLines.Count - 1 To 0 Step -1
             Dim sLine As String = sNoImgLines(iSL)
             If dUrlFromImgItem.ContainsKey(sLine) Then
                 sNoImgLines.RemoveAt(iSL)
-            Else
-                Dim iParen As Integer = sLine.IndexOf("（"c)
-                If iParen > 0 AndAlso dUrlFromImgItem.ContainsKey(sLine.Substring(0, iParen)) Then
-                    sNoImgLines.RemoveAt(iSL)
-                End If
             End If
         Next
 

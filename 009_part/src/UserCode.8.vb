@@ -199,6 +199,7 @@ Partial Public Module UserCode
         Dim statusStat As New Dictionary(Of String, Integer)
         Dim failLabels As New List(Of String)
         Dim allOkOrderIds As New List(Of String)
+        Dim unsavedOrderIds As New List(Of String)
 
         ' Set immediately before the Try whose Finally clears it. A return placed between here and
         ' the Try would leave later runs blocked.
@@ -364,11 +365,11 @@ Partial Public Module UserCode
                                         Dim cSt As String = ""
                                         If idTok IsNot Nothing Then Long.TryParse(idTok.ToString, cId2)
                                         If stTok IsNot Nothing Then cSt = stTok.ToString.Trim.ToLower
-                                        ' Takes the first carriage with a positive id and a
-                                        ' non-empty status other than "cancelled". bCarriageIsNew
-                                        ' = True here marks a reused carriage; the summary line
-                                        ' reads it that way.
-                                        If cId2 > 0 AndAlso cSt <> "cancelled" AndAlso cSt <> "" AndAlso targetCarriageId = 0 Then
+                                        ' Takes the first carriage with a positive id that is
+                                        ' still unconfirmed ("new"), as the ledger fallback does.
+                                        ' bCarriageIsNew = True here marks a reused carriage; the
+                                        ' summary line reads it that way.
+                                        If cId2 > 0 AndAlso cSt = "new" AndAlso targetCarriageId = 0 Then
                                             targetCarriageId = cId2
                                             bCarriageIsNew = True
                                         End If
@@ -453,7 +454,7 @@ Partial Public Module UserCode
                             For Each ent In ledger
                                 ledSb.AppendLine(ent.Key & "|" & ent.Value)
                             Next
-                            IO.Directory.CreateDirectory("C:\OZON工具")
+                            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(ledgerFile))
                             File.WriteAllText(ledgerFile, ledSb.ToString, System.Text.Encoding.UTF8)
                         Catch : End Try
                         resultText.AppendLine("  已建货件 " & targetCarriageId & "（= 平台后台那张「未确认」的发货单）")
@@ -599,9 +600,10 @@ Partial Public Module UserCode
                                 Dim listNewSt As String = ""
                                 If listSt IsNot Nothing Then listNewSt = listSt.ToString.Trim.ToLower
                                 ' A non-empty status other than "new" after a failed approve call
-                                ' is treated as approved. An empty status or "new" falls through
-                                ' to the retry without containers_count.
-                                If listNewSt <> "" AndAlso listNewSt <> "new" Then
+                                ' is treated as approved, unless it is a failed one ("cancelled",
+                                ' "error"). Those, an empty status or "new" fall through to the
+                                ' retry without containers_count.
+                                If listNewSt <> "" AndAlso listNewSt <> "new" AndAlso listNewSt <> "cancelled" AndAlso listNewSt <> "error" Then
                                     approved = True : approvedTry = "（接口回了空响应，但货件状态已变成 " & listNewSt & "，算确认成功）"
                                 End If
                             End If
@@ -827,8 +829,9 @@ Partial Public Module UserCode
                     ' 本组订单改成「已发运」，并写回发运单号
                     If ozsheet IsNot Nothing Then
                         Try
-                            ' Redraw is resumed in Finally even if Save throws. Save errors and
-                            ' per-row write errors are swallowed, and rows not found are skipped.
+                            ' Redraw is resumed in Finally even if Save throws. A save error is
+                            ' reported; per-row write errors are swallowed, and rows not found are
+                            ' skipped.
                             ozsheet.StopRedraw()
                             For Each no As String In nums
                                 For Each dr3 As Foxtable.DataRow In ozsheet.Select("[发货号] = '" & no.Replace("'", "''") & "'")
@@ -843,7 +846,9 @@ Partial Public Module UserCode
                                 Next
                             Next
                             ozsheet.Save()
-                        Catch
+                        Catch exSave As Exception
+                            unsavedOrderIds.AddRange(nums)
+                            resultText.AppendLine("  ！本地状态没保存上：" & exSave.Message)
                         Finally
                             Try
                                 ozsheet.ResumeRedraw()
@@ -1061,10 +1066,11 @@ Partial Public Module UserCode
                 resultText.AppendLine("   " & e)
             Next
         End If
-        If allOkOrderIds.Count > 0 Then
+        If allOkOrderIds.Count > unsavedOrderIds.Count Then
             resultText.AppendLine("")
-            resultText.AppendLine("本地这 " & allOkOrderIds.Count & " 单的状态已改成「已发运」；点【同步订单】可以再把平台状态对一遍。")
+            resultText.AppendLine("本地这 " & allOkOrderIds.Count - unsavedOrderIds.Count & " 单的状态已改成「已发运」；点【同步订单】可以再把平台状态对一遍。")
         End If
+        If unsavedOrderIds.Count > 0 Then resultText.AppendLine("本地有 " & unsavedOrderIds.Count & " 单的「已发运」没保存上；点【同步订单】可以按平台状态补回。")
         ' The ordering hint appears only when nothing shipped, nothing failed and something was
         ' skipped.
         If allOkOrderIds.Count = 0 AndAlso err.Count = 0 AndAlso skipped.Count > 0 Then

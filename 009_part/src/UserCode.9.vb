@@ -194,12 +194,13 @@ Partial Public Module UserCode
                                 If Not System.IO.Directory.Exists(本地目录) Then System.IO.Directory.CreateDirectory(本地目录)
                             Catch
                             End Try
-                            箱标路径 = System.IO.Path.Combine(本地目录, 标记(序) & "_" & 自动交接.ToString() & "_" & DateTime.Now.ToString("yyyyMMdd_HHmm") & ".pdf")
+                            Dim 新路径 As String = System.IO.Path.Combine(本地目录, 标记(序) & "_" & 自动交接.ToString() & "_" & DateTime.Now.ToString("yyyyMMdd_HHmm") & ".pdf")
                             ' The file name follows the pattern label_actid_yyyyMMdd_HHmm.pdf, for
                             ' example 外箱标签_12345_<stamp>.pdf. Two downloads of the same act within
                             ' one minute get the same name, and WriteAllBytes overwrites the
-                            ' earlier file.
-                            System.IO.File.WriteAllBytes(箱标路径, 字节内容)
+                            ' earlier file. The path is kept only once the file is written.
+                            System.IO.File.WriteAllBytes(新路径, 字节内容)
+                            箱标路径 = 新路径
                             json补打.AppendLine("★ " & 标记(序) & "直下成功（" & 字节内容.Length & " 字节）：")
                             json补打.AppendLine("   " & 箱标路径)
                         Else
@@ -224,10 +225,11 @@ Partial Public Module UserCode
                                     If Not System.IO.Directory.Exists(本地目录) Then System.IO.Directory.CreateDirectory(本地目录)
                                 Catch
                                 End Try
-                                箱标路径 = System.IO.Path.Combine(本地目录, 标记(序) & "_" & 自动交接.ToString() & "_" & DateTime.Now.ToString("yyyyMMdd_HHmm") & ".pdf")
+                                Dim 新路径 As String = System.IO.Path.Combine(本地目录, 标记(序) & "_" & 自动交接.ToString() & "_" & DateTime.Now.ToString("yyyyMMdd_HHmm") & ".pdf")
                                 ' Invalid base64 makes FromBase64String throw, which is reported
-                                ' as a download failure for this endpoint.
-                                System.IO.File.WriteAllBytes(箱标路径, Convert.FromBase64String(文件base64))
+                                ' as a download failure for this endpoint, and the path stays unset.
+                                System.IO.File.WriteAllBytes(新路径, Convert.FromBase64String(文件base64))
+                                箱标路径 = 新路径
                                 json补打.AppendLine("★ " & 标记(序) & "（base64 包）下载成功：")
                                 json补打.AppendLine("   " & 箱标路径)
                             Else

@@ -34,7 +34,7 @@ Namespace OzonApi
 		End Function
 
 		'---------------- /v2/carriage/delivery/list ----------------
-		' One entry per delivery method of the shop's FBS postings, with its open (not yet approved) carriages.
+		' One entry per delivery method of the shop's FBS postings, with its carriages, open (new) or approved.
 		Private Function DeliveryList(cid As String, body As JObject) As Reply
 			Dim want As Long = L_(body.SelectToken("filter.delivery_method_id"))
 			Dim limit As Integer = CInt(L_(body("limit")))
@@ -46,7 +46,7 @@ Namespace OzonApi
 				seen.Add(mid)
 				Dim carr As New JArray
 				For Each c As JObject In _carriages
-					If S_(c("client_id")) = cid AndAlso L_(c("delivery_method_id")) = mid AndAlso S_(c("status")) = "new" Then
+					If S_(c("client_id")) = cid AndAlso L_(c("delivery_method_id")) = mid Then
 						carr.Add(Obj("id", c("id"), "status", c("status")))
 					End If
 				Next

@@ -190,8 +190,9 @@ Namespace OzonApi
 			Dim items As New JArray
 			For Each pr As JObject In _data("products")
 				If offers.Contains(S_(pr("offer_id"))) OrElse skus.Contains(S_(pr("sku"))) Then
+					' A product with no image colour has no picture: its primary_image is empty.
 					items.Add(Obj("offer_id", pr("offer_id"), "sku", pr("sku"), "name", pr("name"),
-								  "primary_image", baseUrl & "/images/" & Uri.EscapeDataString(S_(pr("offer_id"))) & ".jpg"))
+								  "primary_image", If(S_(pr("image_color")) = "", "", baseUrl & "/images/" & Uri.EscapeDataString(S_(pr("offer_id"))) & ".jpg")))
 				End If
 			Next
 			Return Json(Obj("items", items))
@@ -200,7 +201,7 @@ Namespace OzonApi
 		' A JPEG: a box in the product's colour with its offer_id written on it.
 		Private Function ProductImage(name As String) As Reply
 			Dim pr As JObject = Catalog(If(name.EndsWith(".jpg"), name.Substring(0, name.Length - 4), name), "")
-			If pr Is Nothing Then Return Fail(404, "image not found: " & name)
+			If pr Is Nothing OrElse S_(pr("image_color")) = "" Then Return Fail(404, "image not found: " & name)
 			Using bmp As New Bitmap(300, 300), g As Graphics = Graphics.FromImage(bmp), ms As New MemoryStream
 				Dim col As Color = Color.SteelBlue
 				Try : col = ColorTranslator.FromHtml(S_(pr("image_color"))) : Catch : End Try
