@@ -495,12 +495,7 @@ Namespace Foxtable
         End Function
 
         Public Function Compute(expression As String, Optional ByVal filter As String = "") As Object
-            Return ComputeOn(Base, expression, filter)
-        End Function
-
-        ''' <summary>An aggregate over the rows that match.</summary>
-        Friend Shared Function ComputeOn(t As System.Data.DataTable, expression As String, filter As String) As Object
-            Return t.Compute(expression, filter)
+            Return Base.Compute(expression, filter)
         End Function
 
         ''' <summary>Rows read straight from the data source, apart from the loaded ones.</summary>

@@ -335,7 +335,7 @@ Namespace Foxtable
         End Function
 
         Public Function Compute(expression As String, Optional ByVal filter As String = "") As Object
-            Return DataTable.ComputeOn(View.Table, expression, Within(filter))
+            Return View.Table.Compute(expression, Within(filter))
         End Function
 
         Public Function FindRow(filter As String) As Integer
