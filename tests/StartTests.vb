@@ -75,7 +75,7 @@ Public Class StartTests
     <Fact>
     Public Sub TrayIconShowsTheMainWindow()
         OpenProject()
-        Dim nfi = CType(Foxtable.Host.PartType("001_My").GetField("nfi").GetValue(Nothing), NotifyIcon)
+        Dim nfi = CType(Foxtable.Host.PartType("001_My").GetField("TrayIcon").GetValue(Nothing), NotifyIcon)
         Assert.True(nfi.Visible)
         BaseMainForm.Visible = False
         ' What the tray does on a double click.

@@ -10,13 +10,13 @@ Public Module UserCode
     Public _FyrTel As String
     Public _Gsname As String
     Public mu As System.Threading.Mutex
-    Public nfi As New NotifyIcon
+    Public TrayIcon As New NotifyIcon
     Public cms As New ContextMenuStrip
 
     ''' <summary>
     ''' Matches the EventHandler signature, so it can be attached to a tray icon's DoubleClick.
     ''' </summary>
-    Public Sub ICON_DoubleClick(ByVal sender As Object, ByVal e As EventArgs)
+    Public Sub TrayIcon_DoubleClick(ByVal sender As Object, ByVal e As EventArgs)
         OO_00oOO.BaseMainForm.Visible = True
     End Sub
 End Module

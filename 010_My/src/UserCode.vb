@@ -46,10 +46,10 @@ Public Module UserCode
         End If
 
         ' The tray icon of the global code: a double click brings the main window back.
-        nfi.Icon = System.Drawing.SystemIcons.Application
-        nfi.Text = BaseMainForm.Text
-        nfi.Visible = True
-        AddHandler nfi.DoubleClick, AddressOf ICON_DoubleClick
+        TrayIcon.Icon = System.Drawing.SystemIcons.Application
+        TrayIcon.Text = BaseMainForm.Text
+        TrayIcon.Visible = True
+        AddHandler TrayIcon.DoubleClick, AddressOf TrayIcon_DoubleClick
 
         Forms("ozon").Open()
     End Sub
@@ -82,7 +82,7 @@ Public Module UserCode
             End Try
         Next
         If failed <> "" Then Throw New Exception("以下数据表保存失败，修改还没保存：" & failed)
-        nfi.Visible = False
+        TrayIcon.Visible = False
 
     End Sub
 
