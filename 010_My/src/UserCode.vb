@@ -17,13 +17,13 @@ Public Module UserCode
         If e.Name = "ozdb" Then
             Dim FileZSDB As String = e.ProjectPath & "dbbak\zsdb.txt"
             If FileSys.FileExists(FileZSDB) Then
-                Dim AlipayPath As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & e.ProjectPath & "dbbak\zsdb.txt"
+                Dim zsdbConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & e.ProjectPath & "dbbak\zsdb.txt"
                 Dim flagsuccess As Boolean
                 ' The connection string is set only after a successful test; otherwise the
                 ' configured one stays.
-                flagsuccess = Connections.TryConnect(AlipayPath, sErr)
+                flagsuccess = Connections.TryConnect(zsdbConnection, sErr)
                 If flagsuccess Then
-                    e.ConnectionString = AlipayPath
+                    e.ConnectionString = zsdbConnection
                 Else
                     ' The failing file is kept under a timestamped name, so the next startup no
                     ' longer finds zsdb.txt and skips this attempt.
