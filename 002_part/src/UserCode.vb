@@ -4,7 +4,7 @@ Public Module UserCode
 		Functions.Execute("OZ点行显示", e.Form.Name & "_Table1", "SKU", "数量")
 
 		Dim s As String, split As Foxtable.WinForm.SplitContainer
-		split = CType(e.Form.Controls("SplitContainer5"), Foxtable.WinForm.SplitContainer)
+		split = e.Form.Controls("SplitContainer5")
 		' Skip the load while the lower panel is collapsed.
 		If split.Panel2.Collapsed = False Then
 			s = "来源ID = " & Tables(e.Form.Name & "_Table1").Current("_Identify")
