@@ -12,13 +12,13 @@ Partial Public Module UserCode
                 ' Apostrophes are doubled so a SKU containing one stays inside the SQL literal; a
                 ' null value becomes an empty string.
                 Dim r As DataRow = _
-                    DataTables("商品档案").SQLFind("SKU='" & CStr(e.NewValue & "").Replace("'", "''") & "'", "", 0)
+                    DataTables("商品档案").SQLFind("SKU='" & (e.NewValue & "").Replace("'", "''") & "'", "", 0)
                 If r IsNot Nothing Then
                     e.DataRow("商品名称") = r("商品名称")
                     e.DataRow("规格型号") = r("规格型号")
                     e.DataRow("单位") = r("单位")
                 End If
-                Dim sku_value As String = CType(e.NewValue & "", String).Trim
+                Dim sku_value As String = (e.NewValue & "").Trim
                 If sku_value > "" Then
                     Dim p As Double = 0
                     Dim r2 As DataRow = Nothing
