@@ -11,11 +11,11 @@ Public Module UserCode
             Dim s As String
             ' Appending "" turns a null sku into an empty string, and doubling single quotes keeps
             ' the value inside the SQL literal.
-            s = "SELECT 采购日期,采购单号,数量 FROM 采购订单 WHERE 订单状态 = '未入库' and sku = '" & CStr(OO_00oOO.Tables(e.Form.Name & "_Table3").Current("sku") & "").Replace("'", "''") & "'"
+            s = "SELECT 采购日期,采购单号,数量 FROM 采购订单 WHERE 订单状态 = '未入库' and sku = '" & (OO_00oOO.Tables(e.Form.Name & "_Table3").Current("sku") & "").Replace("'", "''") & "'"
             OO_00oOO.Tables(e.Form.Name & "_Table4").Fill(s, "OZDB", True)
         ElseIf e.Col.Name = "订单数量" Then
             Dim s As String
-            s = "SELECT 下单时间,发货号, 数量 FROM OZON订单 WHERE (订单状态 = '等待打包' or 订单状态 = '已打包' or 订单状态 = '等待备货') and sku = '" & CStr(OO_00oOO.Tables(e.Form.Name & "_Table3").Current("sku") & "").Replace("'", "''") & "'"
+            s = "SELECT 下单时间,发货号, 数量 FROM OZON订单 WHERE (订单状态 = '等待打包' or 订单状态 = '已打包' or 订单状态 = '等待备货') and sku = '" & (OO_00oOO.Tables(e.Form.Name & "_Table3").Current("sku") & "").Replace("'", "''") & "'"
             OO_00oOO.Tables(e.Form.Name & "_Table4").Fill(s, "OZDB", True)
         End If
         OO_00oOO.Tables(e.Form.Name & "_Table4").AutoSizeCols(2)
