@@ -52,7 +52,7 @@ Public Module UserCode
 
     End Sub
 
-    Sub A30tavtJQoqChVzRA(e As Foxtable.ControlEventArgs)
+    Sub Ozon_ShopCombo_DropDown(e As Foxtable.ControlEventArgs)
         Dim cmb店铺 As WinForm.ComboBox = e.Form.Controls("cmb店铺")
         Dim str店铺 As String = ""
         Try
@@ -94,7 +94,7 @@ Public Module UserCode
 
     End Sub
 
-    Sub AidiuEfVs2HkNBPiy(e As Foxtable.ControlEventArgs)
+    Sub Skucz_CategoryButton_Click(e As Foxtable.ControlEventArgs)
         Dim sc2 As WinForm.SplitContainer = e.Form.Controls("SplitContainer2")
 
         Dim btnzk As WinForm.Button = e.Form.Controls("Btn_zk")
@@ -109,7 +109,7 @@ Public Module UserCode
 
     End Sub
 
-    Sub AlMvtJ39SUpVRn2CH(e As Foxtable.FormEventArgs)
+    Sub Ozon_AfterLoad(e As Foxtable.FormEventArgs)
         ' "where 1=2" loads only the column layout, with no rows.
         Dim sql6 As String = "select sku as 商品编码,商品名称,规格型号,单位,结存数量,采购在途,订单数量,缺货数量,计划数量,可用数量,备注 from 物料分析表 where 1=2"
         Tables(e.Form.Name & "_Table6").Fill(sql6, "ozdb", True)
@@ -139,7 +139,7 @@ Public Module UserCode
         DataTables("OZON订单").DataCols("图片").DefaultFolder = ProjectPath & "photos"
     End Sub
 
-    Sub AVcnA4Y3AcHkNNbYV(e As Foxtable.FormEventArgs)
+    Sub Ozon_BeforeLoad(e As Foxtable.FormEventArgs)
         ' zsdb.txt in dbbak decides whether the button reads 登录 or 配置.
         If FileSys.FileExists(ProjectPath & "dbbak\zsdb.txt") Then
             e.Form.Controls("登录").Text = "登录"
@@ -174,7 +174,7 @@ Public Module UserCode
         End If
     End Sub
 
-    Sub AX8s0XV9SHtKoTcYi(e As Foxtable.FormEventArgs)
+    Sub Ozon_SizeChanged(e As Foxtable.FormEventArgs)
         Dim panel As WinForm.Panel = e.Form.Controls("Panel3")
         Dim picture1 As WinForm.PictureBox = e.Form.Controls("PictureBox2")
 
@@ -266,7 +266,7 @@ Public Module UserCode
 
     End Sub
 
-    Sub AWs5QgkASfi8mnRZf(e As Foxtable.StripItemEventArgs)
+    Sub Update_Menu_ItemClick(e As Foxtable.StripItemEventArgs)
         Dim tabcrl As WinForm.TabControl = e.Form.Controls("TabControl2")
         Dim table1 As String
 
@@ -425,7 +425,7 @@ Public Module UserCode
     End Sub
 
 
-    Sub AjQrUHqwXgJTiiKT2(e As Foxtable.FormEventArgs)
+    Sub Skucz_AfterLoad(e As Foxtable.FormEventArgs)
         Dim tables As Table = Foxtable.OO_00oOO.Tables("skucz_Table1")
         Dim sql As String = "select sku as 商品编码,商品名称,规格型号,状态 from 商品档案 where 1=2"
         tables.Fill(sql, "ozdb", True)
@@ -453,11 +453,11 @@ Public Module UserCode
 
     End Sub
 
-    Sub A3mlc1C5n6tE1F3Ay(e As Foxtable.FormEventArgs)
+    Sub Ozon_Shown(e As Foxtable.FormEventArgs)
         e.Form.Controls("Btn_cxk").Visible = True
     End Sub
 
-    Sub AUjQH7fyu5ilbhdZj(e As Foxtable.FormEventArgs)
+    Sub Skucz_DropDownOpened(e As Foxtable.FormEventArgs)
         Dim text As String = e.Form.DropDownBox.Text
 
         Dim table1 As Table = Tables("skucz_Table1")
@@ -474,7 +474,7 @@ Public Module UserCode
         e.Form.DropDownBox.Select()
     End Sub
 
-    Sub AovkZOyJVROSARsr6(e As Foxtable.DropDownClosedEventArgs)
+    Sub Skucz_DropDownClosed(e As Foxtable.DropDownClosedEventArgs)
 
         Dim cc As Integer = 0
         For Each r As Row In Tables("skucz_Table1").GetCheckedRows
@@ -499,7 +499,7 @@ Public Module UserCode
         End If
     End Sub
 
-    Sub AkEtW73dFmxOcQL3q(e As Foxtable.ControlEventArgs)
+    Sub Ozon_DetailButton_Click(e As Foxtable.ControlEventArgs)
         Dim tabcrl As WinForm.TabControl = e.Form.Controls("TabControl2")
 
         ' The side panel can be toggled only on tabs 0, 2 and 3. Tabs 1, 4, 5 and 6 collapse it
@@ -519,13 +519,13 @@ Public Module UserCode
         End If
     End Sub
 
-    Sub An2iMdZd2PtRsCjA2(e As Foxtable.ControlEventArgs)
+    Sub Ozon_FulfilmentCombo_DropDown(e As Foxtable.ControlEventArgs)
         Dim cmb履约 As WinForm.ComboBox = e.Form.Controls("cmb履约")
 
         cmb履约.ComboList = "全部|FBS|FBO"
 
     End Sub
-    Sub Amkf4QCfkVyyoUlmH(e As Foxtable.TreeViewEventArgs)
+    Sub Ozon_CategoryTree_AfterSelect(e As Foxtable.TreeViewEventArgs)
         Dim treeview1 As WinForm.TreeView = e.Form.Controls("TreeView1")
         Dim node As WinForm.TreeNode = treeview1.SelectedNode
         Dim filter1 As String = ""
@@ -560,15 +560,15 @@ Public Module UserCode
         Tables(e.Form.Name & "_Table10").Filter = filter1
     End Sub
 
-    Sub A0bsrZkx2DgUNfA1Z(e As Foxtable.ControlEventArgs)
+    Sub Ozon_ShopCombo_SelectedIndexChanged(e As Foxtable.ControlEventArgs)
         e.Form.Controls("Btn_cx").PerformClick
     End Sub
 
-    Sub AcusWlU6GfRJQ6ns4(e As Foxtable.ControlEventArgs)
+    Sub Ozon_StatusCombo_SelectedIndexChanged(e As Foxtable.ControlEventArgs)
         e.Form.Controls("Btn_cx").PerformClick
     End Sub
 
-    Sub A03BomoH7YLrCNf8a(e As Foxtable.ControlEventArgs)
+    Sub Ozon_StatusCombo_DropDown(e As Foxtable.ControlEventArgs)
         Dim filter1 As WinForm.ComboBox = e.Form.Controls("cmb状态")
         ' Status lists per tab. Tab 0 is orders, 3 is stock counts and 6 is products. All other
         ' tabs share the 未入库/已入库 list.
@@ -584,7 +584,7 @@ Public Module UserCode
 
     End Sub
 
-    Sub APopbYhTIfLQXxzHK(e As Foxtable.ControlEventArgs)
+    Sub Skucz_MultiSelectCheckBox_CheckedChanged(e As Foxtable.ControlEventArgs)
         Dim ckbox As WinForm.CheckBox = e.Form.Controls("CheckBox1")
         If ckbox.Checked Then
             ' Checks are cleared on every toggle so rows ticked earlier do not carry into the next
@@ -596,7 +596,7 @@ Public Module UserCode
         Tables(e.Form.Name & "_Table1").ClearCheckedRows
     End Sub
 
-    Sub ApNy0zVOZzTODeKv4(e As Foxtable.ControlEventArgs)
+    Sub Ozon_QueryButton_Click(e As Foxtable.ControlEventArgs)
         ' Starting from "1=1" lets every clause append with " and " without checking for
         ' emptiness. The later > "" checks are therefore always true.
         Dim filter1 As String = "1=1"
@@ -913,7 +913,7 @@ Public Module UserCode
 
     End Sub
 
-    Sub ADu0BiAgrYNg2OOfn(e As Foxtable.ControlEventArgs)
+    Sub Ozon_CollapseCategoryButton_Click(e As Foxtable.ControlEventArgs)
         '商品档案折叠
         Dim btnzk As WinForm.Button = e.Form.Controls("Btn_cxk")
         Dim sc2 As WinForm.SplitContainer = e.Form.Controls("SplitContainer2")
@@ -926,7 +926,7 @@ Public Module UserCode
         End If
     End Sub
 
-    Sub AdAUMMwxnZ56owFke(e As Foxtable.TreeViewEventArgs)
+    Sub Skucz_CategoryTree_AfterSelect(e As Foxtable.TreeViewEventArgs)
         Dim treeview1 As WinForm.TreeView = e.Form.Controls("TreeView1")
         Dim node As WinForm.TreeNode = treeview1.SelectedNode
         Dim tilter As String
@@ -963,7 +963,7 @@ Public Module UserCode
 
     End Sub
 
-    Sub AVMjhay74nLgNmYW8(e As Foxtable.ControlEventArgs)
+    Sub CloseButton_Click(e As Foxtable.ControlEventArgs)
 
         e.Form.Close
 
@@ -975,7 +975,7 @@ Public Module UserCode
     ''' occurs. On the first call the Static is Date.MinValue, so the interval is huge and the call
     ''' goes through.
     ''' </summary>
-    Sub AinWMPAIDFBCSloDP(e As Foxtable.ControlEventArgs)
+    Sub Skucz_OkButton_Click(e As Foxtable.ControlEventArgs)
         Static datecheck As Date
 
         Dim interval As TimeSpan = Date.Now - datecheck
@@ -1046,21 +1046,21 @@ Public Module UserCode
 
     End Sub
 
-    Sub A8OU1liaffstwLtB1(e As Foxtable.ControlEventArgs)
+    Sub Update_DownloadButton_Click(e As Foxtable.ControlEventArgs)
         Dim startInfo As Foxtable.Process = New Foxtable.Process()
         startInfo.File = "http://www.vendor.example/download"
         startInfo.Start()
 
     End Sub
 
-    Sub Ad2RUxfXTNF464YXZ(e As Foxtable.ControlEventArgs)
+    Sub Ozon_ClearButton_Click(e As Foxtable.ControlEventArgs)
         e.Form.Controls("dtp开始").Value = Nothing
         e.Form.Controls("dtp结束").Value = Nothing
         e.Form.Controls("txt关键字").Value = Nothing
 
     End Sub
 
-    Sub A8WFiC2r3OtHug9uX(e As Foxtable.TabPageChangingEventArgs)
+    Sub Update_ShopUserTabs_TabPageChanging(e As Foxtable.TabPageChangingEventArgs)
         Dim sitem_bc As WinForm.StripItem = e.Form.Strips("menu").Items("Menu_bc")
         ' Save stays enabled only while an add or edit is open, so switching tabs is refused until
         ' the user saves or cancels.
@@ -1072,13 +1072,13 @@ Public Module UserCode
 
     End Sub
 
-    Sub AShopMenuOnPage(e As Foxtable.ControlEventArgs)
+    Sub Update_Tabs_SelectedIndexChanged(e As Foxtable.ControlEventArgs)
         Dim tabcrl As WinForm.TabControl = e.Form.Controls("TabControl1")
         ' The shop and user strip shows only while 店铺与用户 is the current page.
         e.Form.Strips("menu").Visible = (tabcrl.SelectedIndex = 1)
     End Sub
 
-    Sub AYS85V4a7yysFS8WL(e As Foxtable.ControlEventArgs)
+    Sub Ozon_Tabs_SelectedIndexChanged(e As Foxtable.ControlEventArgs)
         Dim tabcrl As WinForm.TabControl = e.Form.Controls("TabControl2")
         Dim sc5 As WinForm.SplitContainer = e.Form.Controls("SplitContainer5")
         If tabcrl.SelectedIndex = 0 Then
@@ -1421,11 +1421,11 @@ Public Module UserCode
 
     End Sub
 
-    Sub AWHgVkt0lzP0SmfnV(e As Foxtable.ControlEventArgs)
+    Sub Ozon_FulfilmentCombo_SelectedIndexChanged(e As Foxtable.ControlEventArgs)
         e.Form.Controls("btn_cx").PerformClick
     End Sub
 
-    Sub AuCeDMU6XmBxHdEM3(e As Foxtable.ControlKeyEventArgs)
+    Sub Ozon_KeywordBox_KeyDown(e As Foxtable.ControlKeyEventArgs)
         ' Enter in the keyword box runs the same query as the button.
         If e.KeyCode = Keys.Return Then
             e.Form.Controls("btn_cx").Select
@@ -1440,7 +1440,7 @@ Public Module UserCode
     ''' 店铺（全部店铺 = 【店铺管理】里有 ClientId 和 ApiKey 的每家店各跑一次）、勾选的订单（每个发货号一次）和当前订单；
     ''' 发运人和电话取【用户管理】。返回的文字弹出提示，然后重新查询（订单补全除外：它自己筛到等待备货）。
     ''' </summary>
-    Sub AMenuItemClick(e As Foxtable.StripItemEventArgs)
+    Sub Ozon_Menu_ItemClick(e As Foxtable.StripItemEventArgs)
         Dim shop As String = e.Form.Controls("cmb店铺").Value & ""
         Dim shops As New List(Of String)
         If shop = "全部店铺" OrElse shop = "" Then
@@ -1502,7 +1502,7 @@ Public Module UserCode
         If e.StripItem.Name <> "Menu_ddbh" Then e.Form.Controls("Btn_cx").PerformClick
     End Sub
 
-    Sub ALRdLJ3lkrKhZ86l0(e As Foxtable.ControlEventArgs)
+    Sub Skucz_QueryButton_Click(e As Foxtable.ControlEventArgs)
         Dim datacode As String = e.Form.Controls("TextBox1").value
         Dim tdata As String
         If datacode IsNot Nothing AndAlso datacode.Contains("*") Then
