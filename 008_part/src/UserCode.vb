@@ -115,14 +115,12 @@ Public Module UserCode
         Tables(e.Form.Name & "_Table6").Fill(sql6, "ozdb", True)
         Tables(e.Form.Name & "_Table6").SetColVisibleWidth("商品编码|100|商品名称|180|规格型号|220|单位|50|结存数量|70|采购在途|70|订单数量|70|缺货数量|70|计划数量|70|可用数量|70|备注|100")
 
-        Dim j As Integer = 0
         ' Assumes the form has _Table1 to _Table10. Table1 alone gets 50-pixel rows and the others
         ' 24.
         For i As Integer = 1 To 10
-            j = j + 1
-            Dim table1 As Foxtable.Table = Tables(e.Form.Name & "_Table" & j)
+            Dim table1 As Foxtable.Table = Tables(e.Form.Name & "_Table" & i)
             table1.SetHeaderRowHeight(24)
-            If j = 1 Then
+            If i = 1 Then
                 table1.DefaultRowHeight = 50
             Else
                 table1.DefaultRowHeight = 24
@@ -268,12 +266,12 @@ Public Module UserCode
 
     Sub Update_Menu_ItemClick(e As Foxtable.StripItemEventArgs)
         Dim tabcrl As WinForm.TabControl = e.Form.Controls("TabControl2")
-        Dim table1 As String
+        Dim tableName As String
 
         If tabcrl.SelectedIndex = 0 Then
-            table1 = "店铺管理"
+            tableName = "店铺管理"
         Else
-            table1 = "用户管理"
+            tableName = "用户管理"
         End If
         Dim sitem_xz As WinForm.StripItem = e.Form.Strips("menu").Items("Menu_xz")
         Dim sitem_xg As WinForm.StripItem = e.Form.Strips("menu").Items("Menu_xg")
@@ -286,29 +284,29 @@ Public Module UserCode
         ' enabled.
         Select Case e.StripItem.Name
             Case "Menu_xz"
-                Tables(table1).AllowEdit = True
-                Tables(table1).AddNew()
+                Tables(tableName).AllowEdit = True
+                Tables(tableName).AddNew()
                 sitem_xz.Enabled = False
                 sitem_xg.Enabled = False
                 sitem_qx.Enabled = True
                 sitem_bc.Enabled = True
             Case "Menu_xg"
-                Tables(table1).AllowEdit = True
+                Tables(tableName).AllowEdit = True
                 sitem_xz.Enabled = False
                 sitem_xg.Enabled = False
                 sitem_qx.Enabled = True
                 sitem_bc.Enabled = True
             Case "Menu_qx"
                 ' Discards every unsaved change in the whole table, not only the current row.
-                DataTables(table1).RejectChanges()
-                Tables(table1).AllowEdit = False
+                DataTables(tableName).RejectChanges()
+                Tables(tableName).AllowEdit = False
                 sitem_xz.Enabled = True
                 sitem_xg.Enabled = True
                 sitem_qx.Enabled = False
                 sitem_bc.Enabled = False
 
             Case "Menu_bc"
-                If table1 = "店铺管理" Then
+                If tableName = "店铺管理" Then
                     Try
                         Dim row1 As Row = Tables("店铺管理").Current
                         If row1 IsNot Nothing Then
@@ -380,27 +378,27 @@ Public Module UserCode
 
                         Dim row1 As Row = Tables("用户管理").Current
                         If row1 IsNot Nothing Then
-                            Dim password1
+                            Dim stored
 
-                            Dim password2 As String
-                            Dim password3 As String
+                            Dim password As String
+                            Dim decrypted As String
                             ' The password is stored as a salted hash ("PBKDF2$salt$hash"), which
                             ' cannot be turned back into the password. A value already in that form
                             ' is kept as is, so a second save does not hash twice. A password that
                             ' an earlier version stored encrypted is decrypted first and then hashed.
-                            password2 = CType(row1("用户密码"), String)
+                            password = row1("用户密码")
                             '解码
-                            password3 = DecryptText(password2, "USER_PWD_KEY_PLACEHOLDER", "USER_PWD_SALT_PLACEHOLDER")
-                            If password3 <> "" AndAlso password3 <> password2 Then password2 = password3
+                            decrypted = DecryptText(password, "USER_PWD_KEY_PLACEHOLDER", "USER_PWD_SALT_PLACEHOLDER")
+                            If decrypted <> "" AndAlso decrypted <> password Then password = decrypted
                             '加盐哈希
-                            password1 = password2
-                            If Not password2.StartsWith("PBKDF2$") Then
+                            stored = password
+                            If Not password.StartsWith("PBKDF2$") Then
                                 Dim salt(15) As Byte
                                 System.Security.Cryptography.RandomNumberGenerator.Create().GetBytes(salt)
-                                Dim hash As Byte() = New System.Security.Cryptography.Rfc2898DeriveBytes(password2, salt, 100000, System.Security.Cryptography.HashAlgorithmName.SHA256).GetBytes(32)
-                                password1 = "PBKDF2$" & Convert.ToBase64String(salt) & "$" & Convert.ToBase64String(hash)
+                                Dim hash As Byte() = New System.Security.Cryptography.Rfc2898DeriveBytes(password, salt, 100000, System.Security.Cryptography.HashAlgorithmName.SHA256).GetBytes(32)
+                                stored = "PBKDF2$" & Convert.ToBase64String(salt) & "$" & Convert.ToBase64String(hash)
                             End If
-                            row1("用户密码") = password1
+                            row1("用户密码") = stored
 
                             row1.Save()
                         End If
@@ -411,14 +409,14 @@ Public Module UserCode
                         Exit Sub
                     End Try
                 End If
-                Tables(table1).AllowEdit = False
+                Tables(tableName).AllowEdit = False
                 sitem_xz.Enabled = True
                 sitem_xg.Enabled = True
                 sitem_qx.Enabled = False
                 sitem_bc.Enabled = False
                 ' The view filter is cleared after saving so the saved row shows whatever the
                 ' earlier filter was.
-                Tables(table1).Filter = ""
+                Tables(tableName).Filter = ""
 
         End Select
 
@@ -426,13 +424,13 @@ Public Module UserCode
 
 
     Sub Skucz_AfterLoad(e As Foxtable.FormEventArgs)
-        Dim tables As Table = Foxtable.OO_00oOO.Tables("skucz_Table1")
+        Dim skuTable As Table = Tables("skucz_Table1")
         Dim sql As String = "select sku as 商品编码,商品名称,规格型号,状态 from 商品档案 where 1=2"
-        tables.Fill(sql, "ozdb", True)
-        tables.SetColVisibleWidth("商品编码|110|商品名称|150|规格型号|180")
-        tables.SetHeaderRowHeight(24)
-        tables.DefaultRowHeight = 24
-        tables.ExtendLastCol = True
+        skuTable.Fill(sql, "ozdb", True)
+        skuTable.SetColVisibleWidth("商品编码|110|商品名称|150|规格型号|180")
+        skuTable.SetHeaderRowHeight(24)
+        skuTable.DefaultRowHeight = 24
+        skuTable.ExtendLastCol = True
 
         Dim sqlg As New SQLCommand()
 
@@ -445,8 +443,6 @@ Public Module UserCode
         tv.Nodes.Insert("全部", 0)
 
         tv.SelectedNode = tv.Nodes(0)
-
-        Dim dg1 As String = e.Form.DropDownBox.Form.Name
 
         ' Remembers which table opened the picker. The confirm handler adds rows to that table.
         e.Form.Controls("TextBox2").Value = e.Form.DropTable.Name
@@ -476,14 +472,14 @@ Public Module UserCode
 
     Sub Skucz_DropDownClosed(e As Foxtable.DropDownClosedEventArgs)
 
-        Dim cc As Integer = 0
+        Dim checkedCount As Integer = 0
         For Each r As Row In Tables("skucz_Table1").GetCheckedRows
-            cc = cc + 1
+            checkedCount = checkedCount + 1
         Next
 
         ' Only single-select writes back on close. When rows are checked, the confirm button
         ' handles them instead.
-        If cc = 0 AndAlso e.Selected Then
+        If checkedCount = 0 AndAlso e.Selected Then
             e.Form.DropDownBox.Text = Nothing
             Dim table1 As Table = Tables("skucz_Table1")
             If Not table1.Current Is Nothing Then
@@ -569,17 +565,17 @@ Public Module UserCode
     End Sub
 
     Sub Ozon_StatusCombo_DropDown(e As Foxtable.ControlEventArgs)
-        Dim filter1 As WinForm.ComboBox = e.Form.Controls("cmb状态")
+        Dim cmb状态 As WinForm.ComboBox = e.Form.Controls("cmb状态")
         ' Status lists per tab. Tab 0 is orders, 3 is stock counts and 6 is products. All other
         ' tabs share the 未入库/已入库 list.
         If e.Form.Controls("TabControl2").SelectedIndex = 0 Then
-            filter1.ComboList = "全部|等待备货|等待打包|已打包|已发运|已签收|已取消|其他"
+            cmb状态.ComboList = "全部|等待备货|等待打包|已打包|已发运|已签收|已取消|其他"
         ElseIf e.Form.Controls("TabControl2").SelectedIndex = 3 Then '盘点
-            filter1.ComboList = "全部|未调整|已调整"
+            cmb状态.ComboList = "全部|未调整|已调整"
         ElseIf e.Form.Controls("TabControl2").SelectedIndex = 6 Then '商品档案
-            filter1.ComboList = "全部|使用中|已停用"
+            cmb状态.ComboList = "全部|使用中|已停用"
         Else
-            filter1.ComboList = "全部|未入库|已入库"
+            cmb状态.ComboList = "全部|未入库|已入库"
         End If
 
     End Sub
@@ -802,25 +798,25 @@ Public Module UserCode
                 ' 30.
                 Dim sql0 As String = "Select Sum(IIf(入库数量 Is Null, 0, 入库数量)) - Sum(IIf(出库数量 Is Null, 0, 出库数量)) As qcqty From 出入库记录 Where 单据日期 < #" & d1 & "# And SKU = '" & CStr(e.Form.Controls("txt关键字").value).Replace("'", "''") & "'"
 
-                Dim qcje As Object
+                Dim openingBalance As Object
 
                 Dim cmd0 As New SQLCommand
                 cmd0.CommandText = sql0
                 cmd0.ConnectionName = "ozdb"
-                qcje = Nothing
+                openingBalance = Nothing
                 Try
-                    qcje = cmd0.ExecuteScalar()
+                    openingBalance = cmd0.ExecuteScalar()
 
                 Catch
-                    qcje = Nothing
+                    openingBalance = Nothing
                 End Try
 
-                If Not qcje Is Nothing AndAlso Not qcje Is DBNull.Value Then
-                    Dim qcdj As Double = 0
+                If Not openingBalance Is Nothing AndAlso Not openingBalance Is DBNull.Value Then
+                    Dim openingQty As Double = 0
                     ' The scalar is converted to a string and parsed back under the same culture.
                     ' A null or failed query skips the opening row entirely.
-                    If Double.TryParse(CType(qcje, String).Trim(), qcdj) Then
-                        If qcdj <> 0.0 Then
+                    If Double.TryParse(CType(openingBalance, String).Trim(), openingQty) Then
+                        If openingQty <> 0.0 Then
 
                             ' The carried-in row is added only when the balance is non-zero and
                             ' the range has at least one movement. A negative balance is also
@@ -831,7 +827,7 @@ Public Module UserCode
                             row1("单据日期") = d1.AddDays(-1)
                             row1("单据类型") = "上期转入"
                             row1("SKU") = e.Form.Controls("txt关键字").value
-                            row1("入库数量") = qcdj
+                            row1("入库数量") = openingQty
                             row1.Save()
 
                         End If
@@ -929,8 +925,7 @@ Public Module UserCode
     Sub Skucz_CategoryTree_AfterSelect(e As Foxtable.TreeViewEventArgs)
         Dim treeview1 As WinForm.TreeView = e.Form.Controls("TreeView1")
         Dim node As WinForm.TreeNode = treeview1.SelectedNode
-        Dim tilter As String
-        Dim cpname As String = node.Text
+        Dim filter As String
         Dim datacode As String = e.Form.Controls("TextBox1").value
 
         Dim tdata As String
@@ -944,13 +939,13 @@ Public Module UserCode
         tdata = Replace(tdata, "'", "''")
         '默认情况下 赋值为全部
         If node.Text = "全部" Then
-            tilter = "状态 ='使用中'"
+            filter = "状态 ='使用中'"
         Else
             ' The 全部 node ignores the search text. Other nodes combine the text with the category.
             ' An empty search becomes like '%%', which matches any non-null value.
-            tilter = "(sku like '%" & tdata & "%' or 商品名称 like '%" & tdata & "%' or 规格型号 like '%" & tdata & "%') and 状态 ='使用中' and 商品分类 = '" & node.Text.Replace("'", "''") & "'"
+            filter = "(sku like '%" & tdata & "%' or 商品名称 like '%" & tdata & "%' or 规格型号 like '%" & tdata & "%') and 状态 ='使用中' and 商品分类 = '" & node.Text.Replace("'", "''") & "'"
         End If
-        Dim sql As String = "select SKU as 商品编码,商品名称,规格型号 from 商品档案 where " & tilter
+        Dim sql As String = "select SKU as 商品编码,商品名称,规格型号 from 商品档案 where " & filter
         Tables(e.Form.Name & "_Table1").Fill(sql, "ozdb", True)
         Tables(e.Form.Name & "_Table1").SetColVisibleWidth("商品编码|110|商品名称|150|规格型号|180")
         Tables(e.Form.Name & "_Table1").SetHeaderRowHeight(24)
@@ -986,8 +981,8 @@ Public Module UserCode
 
         Dim table1 As Table = Tables("skucz_Table1")
         ' Name of the table the drop-down edits. It was stored in TextBox2 when the picker loaded,
-        ' and is used below through Tables(ywname).
-        Dim ywname As String = e.Form.Controls("TextBox2").Value
+        ' and is used below through Tables(targetName).
+        Dim targetName As String = e.Form.Controls("TextBox2").Value
 
         If table1.Count = 0 Then Exit Sub
 
@@ -1011,7 +1006,7 @@ Public Module UserCode
             ' Multi-select fill. Rows in the target table whose 商品名称 is null count as free slots.
             ' Only the shortfall is added: with 3 checked products and 1 blank row, AddNew(2)
             ' runs. With 2 checked and 5 blank, nothing is added and 3 blanks stay.
-            Dim nullnum As Integer = CInt(Tables(ywname).Compute("count(_Identify)", "商品名称 is null"))
+            Dim nullnum As Integer = CInt(Tables(targetName).Compute("count(_Identify)", "商品名称 is null"))
 
             If selectsum = 0 Then
                 MessageBox.Show("没有选中记录,请检查!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -1021,18 +1016,18 @@ Public Module UserCode
             ' When the blank rows already cover the selection, no rows are added.
             If selectsum > nullnum Then
                 Dim rownum As Integer = selectsum - nullnum
-                Tables(ywname).AddNew(rownum)
+                Tables(targetName).AddNew(rownum)
             End If
 
-            Dim number As Integer
+            Dim blankPosition As Integer
             For Each r1 As Row In Tables("skucz_Table1").GetCheckedRows
                 ' Each pass targets the blank row with the smallest _Identify. The loop reaches a
                 ' different row next time only if writing sku leaves 商品名称 filled for this row, so
                 ' the checked products go into blank rows in _Identify order.
-                Dim bh As Integer = Tables(ywname).Compute("min(_Identify)", "商品名称 is null")
-                number = Tables(ywname).FindRow("_Identify = " & bh)
-                Tables(ywname).Position = number
-                Dim r2 As Row = Tables(ywname).Current
+                Dim blankId As Integer = Tables(targetName).Compute("min(_Identify)", "商品名称 is null")
+                blankPosition = Tables(targetName).FindRow("_Identify = " & blankId)
+                Tables(targetName).Position = blankPosition
+                Dim r2 As Row = Tables(targetName).Current
                 r2("sku") = r1("商品编码")
             Next
         End If
@@ -1511,17 +1506,17 @@ Public Module UserCode
             tdata = datacode
         End If
 
-        Dim tilter As String
+        Dim filter As String
 
         ' True for an empty box as well as Nothing, so an empty search lists every active product.
         If tdata = Nothing Then
-            tilter = "状态 = '使用中' "
+            filter = "状态 = '使用中' "
         Else
             tdata = tdata.Replace("'", "''")
-            tilter = "(sku like '%" & tdata & "%' or 商品名称 like '%" & tdata & "%' or 规格型号 like '%" & tdata & "%') and 状态 = '使用中' "
+            filter = "(sku like '%" & tdata & "%' or 商品名称 like '%" & tdata & "%' or 规格型号 like '%" & tdata & "%') and 状态 = '使用中' "
         End If
 
-        Dim sql As String = "select SKU as 商品编码,商品名称,规格型号 from 商品档案 where " & tilter
+        Dim sql As String = "select SKU as 商品编码,商品名称,规格型号 from 商品档案 where " & filter
 
         Tables(e.Form.Name & "_Table1").Fill(sql, "ozdb", True)
 
