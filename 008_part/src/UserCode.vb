@@ -926,24 +926,24 @@ Public Module UserCode
         Dim treeview1 As WinForm.TreeView = e.Form.Controls("TreeView1")
         Dim node As WinForm.TreeNode = treeview1.SelectedNode
         Dim filter As String
-        Dim datacode As String = e.Form.Controls("TextBox1").value
+        Dim searchText As String = e.Form.Controls("TextBox1").value
 
-        Dim tdata As String
-        If datacode IsNot Nothing AndAlso datacode.Contains("*") Then
+        Dim pattern As String
+        If searchText IsNot Nothing AndAlso searchText.Contains("*") Then
             ' "*" is wrapped in brackets so Like treats it as a literal asterisk rather than a
             ' wildcard.
-            tdata = datacode.Replace("*", "[*]")
+            pattern = searchText.Replace("*", "[*]")
         Else
-            tdata = datacode
+            pattern = searchText
         End If
-        tdata = Replace(tdata, "'", "''")
+        pattern = Replace(pattern, "'", "''")
         '默认情况下 赋值为全部
         If node.Text = "全部" Then
             filter = "状态 ='使用中'"
         Else
             ' The 全部 node ignores the search text. Other nodes combine the text with the category.
             ' An empty search becomes like '%%', which matches any non-null value.
-            filter = "(sku like '%" & tdata & "%' or 商品名称 like '%" & tdata & "%' or 规格型号 like '%" & tdata & "%') and 状态 ='使用中' and 商品分类 = '" & node.Text.Replace("'", "''") & "'"
+            filter = "(sku like '%" & pattern & "%' or 商品名称 like '%" & pattern & "%' or 规格型号 like '%" & pattern & "%') and 状态 ='使用中' and 商品分类 = '" & node.Text.Replace("'", "''") & "'"
         End If
         Dim sql As String = "select SKU as 商品编码,商品名称,规格型号 from 商品档案 where " & filter
         Tables(e.Form.Name & "_Table1").Fill(sql, "ozdb", True)
@@ -1498,22 +1498,22 @@ Public Module UserCode
     End Sub
 
     Sub Skucz_QueryButton_Click(e As Foxtable.ControlEventArgs)
-        Dim datacode As String = e.Form.Controls("TextBox1").value
-        Dim tdata As String
-        If datacode IsNot Nothing AndAlso datacode.Contains("*") Then
-            tdata = datacode.Replace("*", "[*]")
+        Dim searchText As String = e.Form.Controls("TextBox1").value
+        Dim pattern As String
+        If searchText IsNot Nothing AndAlso searchText.Contains("*") Then
+            pattern = searchText.Replace("*", "[*]")
         Else
-            tdata = datacode
+            pattern = searchText
         End If
 
         Dim filter As String
 
         ' True for an empty box as well as Nothing, so an empty search lists every active product.
-        If tdata = Nothing Then
+        If pattern = Nothing Then
             filter = "状态 = '使用中' "
         Else
-            tdata = tdata.Replace("'", "''")
-            filter = "(sku like '%" & tdata & "%' or 商品名称 like '%" & tdata & "%' or 规格型号 like '%" & tdata & "%') and 状态 = '使用中' "
+            pattern = pattern.Replace("'", "''")
+            filter = "(sku like '%" & pattern & "%' or 商品名称 like '%" & pattern & "%' or 规格型号 like '%" & pattern & "%') and 状态 = '使用中' "
         End If
 
         Dim sql As String = "select SKU as 商品编码,商品名称,规格型号 from 商品档案 where " & filter
