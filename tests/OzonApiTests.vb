@@ -198,10 +198,10 @@ Public Class OzonApiTests
         ' Reprint: from the local file named on the row, else through the API.
         MainGrid(Tables("OZON订单"))
         Tables("OZON订单").Position = Tables("OZON订单").FindRow("发货号 = '0112233447-0001-1'")
-        Functions.Execute("AfH8Mgoqcjwq9Oq1v")
+        Functions.Execute("OzReprintBoxLabel")
         Assert.Contains("文件还在", File.ReadAllText(dir & "logtxt\补打箱标结果.txt"))
         shipped("发运单号") = Nothing
-        Functions.Execute("AfH8Mgoqcjwq9Oq1v")
+        Functions.Execute("OzReprintBoxLabel")
         Assert.StartsWith("外箱标签_", CStr(shipped("发运单号")))
         Assert.True(File.Exists(Path.Combine(dir & "downmd", CStr(shipped("发运单号")))))
     End Sub

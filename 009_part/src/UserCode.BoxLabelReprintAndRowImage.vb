@@ -11,8 +11,7 @@ Partial Public Module UserCode
     '   第一档(本地)：读行「发运单号」列，在 项目目录\downmd 里找文件——找到就直接打印，不联网；
     '   第二档(联网)：行上没有文件名、或本地没找到 → 用「发货号」查交接单，下载 外箱标签+发运单 pdf，写回文件名；
     ' 打印走 Edge 弹窗(不自动点确定)。无 Edge 则开 SumatraPDF 兜底。
-    ' 子程序/函数：AfH8Mgoqcjwq9Oq1v()
-    Public Function AfH8Mgoqcjwq9Oq1v(ByVal Args() As Object) As Object
+    Public Function OzReprintBoxLabel(ByVal Args() As Object) As Object
         Dim 本地目录 As String = Foxtable.OO_00oOO.ProjectPath & "downmd"
         Dim 报告路径 As String = Foxtable.OO_00oOO.ProjectPath & "logtxt\补打箱标结果.txt"
         Dim json补打 As New Text.StringBuilder()
@@ -372,8 +371,8 @@ Partial Public Module UserCode
         Return ""
     End Function
 
-    ' 获取产品图路径--函数名：AeGFhASjAszRCuOjS
-    Public Function AeGFhASjAszRCuOjS(ByVal Args() As Object) As Object
+    ' 获取产品图路径
+    Public Function OzProductImagePath(ByVal Args() As Object) As Object
         Dim 图片名 As String = ""
         If Args.Length >= 1 AndAlso Args(0) IsNot Nothing Then
             图片名 = CStr(Args(0)).Trim()
@@ -410,8 +409,8 @@ Partial Public Module UserCode
         Return ""
     End Function
 
-    ' 订单详情标签页显示图片--函数名：AP4hRRMF62eSoPL4P
-    Public Function AP4hRRMF62eSoPL4P(ByVal Args() As Object) As Object
+    ' 订单详情标签页显示图片
+    Public Function OzShowOrderRowDetail(ByVal Args() As Object) As Object
         Dim 订单表 As String = ""
         If Args.Length >= 1 AndAlso Args(0) IsNot Nothing Then
             订单表 = CStr(Args(0)).Trim()

@@ -17,7 +17,7 @@ Partial Public Module UserCode
 	' 　　　　　Args(1)      True/False 是否强制重新覆盖下载
 	' 　　　　　Args(2)      True/False 是否显示进度
 	' 返 回 值：面单下载信息
-	Public Function AP4jJXvvg3DJ4GEs1(ByVal ParamArray Args() As Object) As Object
+	Public Function OzDownloadLabels(ByVal ParamArray Args() As Object) As Object
 		Dim lstSN As List(Of String) = CType(Args(0), List(Of String))
 		Dim force As Boolean = False
 		' Unlike the progress flag, a non-boolean value here is not caught and raises to the

@@ -5,7 +5,7 @@ Imports Newtonsoft.Json.Linq
 Partial Public Module UserCode
 
     '=================================================
-    Public Function AZJevoni6cDbwuLbu(ByVal Args() As Object) As Object
+    Public Function OzFillOrderProductInfo(ByVal Args() As Object) As Object
         '批量用商品档案更新OZON订单中的商品名称、规格型号、单位；参数1为更新后需筛选的子表
         Dim WellTable As String = ""
         If Args.Length >= 1 AndAlso Args(0) IsNot Nothing Then WellTable = CType(Args(0), String).Trim()
@@ -125,7 +125,7 @@ Partial Public Module UserCode
         childTable.Filter = "订单状态='等待备货'"
         Return ""
     End Function
-    Public Function AT2PxDfrDSVNEx4UJ(ByVal Args() As Object) As Object
+    Public Function OzStatusLevel(ByVal Args() As Object) As Object
         Dim StatusName As String = ""
         If Args.Length >= 1 AndAlso Args(0) IsNot Nothing Then
             StatusName = CType(Args(0), String).Trim()
@@ -146,7 +146,7 @@ Partial Public Module UserCode
                 Return 0
         End Select
     End Function
-    Public Function Axu7XtaYm69sUheUS(ByVal Args() As Object) As Object
+    Public Function OzBuildOrderIndex(ByVal Args() As Object) As Object
         '参数1：OZON订单
         '参数2：是否按SKU字典
         '参数3：是否按平台SKU字典
@@ -200,7 +200,7 @@ Partial Public Module UserCode
         ' and product key.
         Return New Object() {orderMap, productMap}
     End Function
-    Public Function AIV8Wc1BIf4skuTrB(ByVal Args() As Object) As Object
+    Public Function OzRubToCnyRate(ByVal Args() As Object) As Object
         Try
             Dim http As New Foxtable.HttpClient("https://open.er-api.com/v6/latest/CNY")
             http.Timeout = 5000

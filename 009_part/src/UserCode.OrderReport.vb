@@ -16,7 +16,7 @@ Partial Public Module UserCode
     ''' 这个函数，自己就可以完成所有流程。不需要再执行【OZ订单报告申请】和【OZ订单导入】了。
     ''' 【报告内容】一个 CSV，是订单的历史状态。每个发货号会有其经历的所有状态，逐行显示。有时也会有相同的行重复记录，只读一次。
     ''' </summary>
-    Public Function Al0RdkLjj6IzFlxhU(ByVal Args() As Object) As Object
+    Public Function OzImportOrderReport(ByVal Args() As Object) As Object
         ' Guards re-entry: the DoEvents loops below keep the UI live, so the button can be clicked
         ' again mid-run. The caller gets "" and reads OZ_LastError.
         If CBool(Vars.Var("OZ_Busy")) Then

@@ -9,7 +9,7 @@ Partial Public Module UserCode
     ''' date, the fulfilment mode, and optionally a Chinese status filter, a shop name and a single
     ''' posting number. The result is always a text message, and failures start with "失败：".
     ''' </summary>
-    Public Function AIOrHZd8g2WM3guIN(ByVal Args() As Object) As Object
+    Public Function OzSyncOrders(ByVal Args() As Object) As Object
 
         ' Only one sync may run at a time. This return comes before the busy flag is set, so it
         ' leaves the running task's flag untouched.
