@@ -32,23 +32,23 @@ Partial Public Module UserCode
         Dim strFile As String = ""
         If Args.Length >= 4 AndAlso Args(3) IsNot Nothing Then strFile = CStr(Args(3)).Trim()
         '履约方式筛选（FBS/FBO/空=全部）
-        Dim strStore As String = "全部"
+        Dim strModeFilter As String = "全部"
         If Args.Length >= 5 AndAlso Args(4) IsNot Nothing Then
             Dim strMode As String = UCase(CStr(Args(4)).Trim())
             ' FBS is tested first, so a value holding both goes to FBS. Anything else means both
             ' reports.
             If strMode.Contains("FBS") Then
-                strStore = "FBS"
+                strModeFilter = "FBS"
             ElseIf strMode.Contains("FBO") Then
-                strStore = "FBO"
+                strModeFilter = "FBO"
             End If
         End If
         Dim lstSchema As New List(Of String)
-        If strStore = "全部" Then
+        If strModeFilter = "全部" Then
             lstSchema.Add("fbs")
             lstSchema.Add("fbo")
         Else
-            lstSchema.Add(LCase(strStore))
+            lstSchema.Add(LCase(strModeFilter))
         End If
 
         '----------------------------------------------- 第一步：切换ozon店铺----------------------------------
@@ -86,16 +86,16 @@ Partial Public Module UserCode
 
             '-----------------------------------取csv文件-----------------------------------
 
-            'lstDirect：要读的文件，(0)=文件地址，(1)=履约方式。strDirect：跳过、下载失败等说明
-            Dim lstDirect As New List(Of String())
-            Dim strDirect As String = ""
+            'lstFiles：要读的文件，(0)=文件地址，(1)=履约方式。strNotes：跳过、下载失败等说明
+            Dim lstFiles As New List(Of String())
+            Dim strNotes As String = ""
             ' With a file path, Args(0) and Args(1) are not read. The file is tagged only when a
             ' single fulfilment type was asked for.
             If strFile > "" Then
-                If strStore = "全部" Then
-                    lstDirect.Add(New String() {strFile, ""})
+                If strModeFilter = "全部" Then
+                    lstFiles.Add(New String() {strFile, ""})
                 Else
-                    lstDirect.Add(New String() {strFile, LCase(strStore)})
+                    lstFiles.Add(New String() {strFile, LCase(strModeFilter)})
                 End If
             Else
                 Dim dateFrom As DateTime = CDate(Args(0))
@@ -107,34 +107,34 @@ Partial Public Module UserCode
                 '-----------------------------------向OZON平台请求生成报告-----------------------------------
 
                 '每次只能请求一种履约方式（FBS或FBO）的报告，所以逐个申请。
-                For Each strShopCode As String In lstSchema
-                    Dim shorttype As String = UCase(strShopCode)
+                For Each strSchema As String In lstSchema
+                    Dim shorttype As String = UCase(strSchema)
                     Dim body As New JObject()
                     Dim filter As New JObject()
                     filter("processed_at_from") = strEach_dateFrom
                     filter("processed_at_to") = strEach_DateTo
-                    filter("delivery_schema") = New JArray(strShopCode)
+                    filter("delivery_schema") = New JArray(strSchema)
                     body("filter") = filter
                     body("language") = "DEFAULT"
 
                     Dim str_status As String = ""
                     Dim str_file As String = ""
-                    Dim strEach_Code As String = ""
+                    Dim strReportCode As String = ""
                     Dim intPollTry As Int32 = 0
-                    Dim strReportTry As Int32 = 0
+                    Dim intReportTry As Int32 = 0
                     Dim lastError As String = ""
 
                     ' Up to three create requests. A retry, after a 60-second wait, happens only
                     ' when the report comes back "failed" or "success" with no file link. A failed
                     ' create call or a missing code ends the loop at once, and so do 30 unanswered
                     ' status checks.
-                    Do While strReportTry < 3
-                        strReportTry += 1
+                    Do While intReportTry < 3
+                        intReportTry += 1
 
                         '第一次申请，直接申请；否则，等60秒再申请
-                        If strReportTry > 1 Then
+                        If intReportTry > 1 Then
                             Try
-                                RibbonMenu.StatusBar.Message1 = shorttype & "：平台生成报告失败，等 60 秒后自动重试（第 " & CStr(strReportTry) & "/3 次申请）…"
+                                RibbonMenu.StatusBar.Message1 = shorttype & "：平台生成报告失败，等 60 秒后自动重试（第 " & CStr(intReportTry) & "/3 次申请）…"
                                 Application.DoEvents() : RibbonMenu.StatusBar.Refresh()
                             Catch
                             End Try
@@ -164,7 +164,7 @@ Partial Public Module UserCode
                             lastError = "服务器原话：" & Left(resp1.ToString(), 200)
                             Exit Do
                         End If
-                        strEach_Code = tokenCode.ToString()
+                        strReportCode = tokenCode.ToString()
 
                         '---------------------------------- 等报告生成好：每 10 秒询问一次，最多 30 次-----------------------------
                         str_status = ""
@@ -179,7 +179,7 @@ Partial Public Module UserCode
                             Try
                                 RibbonMenu.StatusBar.ProgressBar.Value = 5 + CInt(intPollTry * 45 / 30)
                                 RibbonMenu.StatusBar.Message2 = CStr(CInt(intPollTry * 45 / 30)) & "%"
-                                RibbonMenu.StatusBar.Message1 = "第 2/4 步：" & shorttype & " 报告生成中（第 " & CStr(intPollTry) & "/30 次询问，第 " & CStr(strReportTry) & "/3 次申请）"
+                                RibbonMenu.StatusBar.Message1 = "第 2/4 步：" & shorttype & " 报告生成中（第 " & CStr(intPollTry) & "/30 次询问，第 " & CStr(intReportTry) & "/3 次申请）"
                                 Application.DoEvents() : RibbonMenu.StatusBar.Refresh()
                             Catch
                             End Try
@@ -194,7 +194,7 @@ Partial Public Module UserCode
                             End While
 
                             Dim bodyInfo As New JObject()
-                            bodyInfo("code") = strEach_Code
+                            bodyInfo("code") = strReportCode
                             Dim resp2 As JObject = Functions.Execute("OZ请求", "/v1/report/info", bodyInfo, "fast")
                             ' An empty reply doesn't stop polling. It just uses up one of the 30
                             ' checks.
@@ -220,16 +220,16 @@ Partial Public Module UserCode
                         If strReport_errormessage > "" Then
                             lastError = strReport_errormessage
                         ElseIf str_status <> "success" Then
-                            lastError = "报告还没生成好（已等 " & CStr(intPollTry * 10) & " 秒，状态=" & str_status & "），报告编号 " & strEach_Code
-                            If strEach_Code = "" Then lastError = "拿不到报告编号：" & CStr(Vars.Var("OZ_LastError"))
+                            lastError = "报告还没生成好（已等 " & CStr(intPollTry * 10) & " 秒，状态=" & str_status & "），报告编号 " & strReportCode
+                            If strReportCode = "" Then lastError = "拿不到报告编号：" & CStr(Vars.Var("OZ_LastError"))
                             Exit Do
                         End If
                     Loop
 
                     ' A skipped fulfilment type doesn't stop the other one from being requested.
                     If str_status <> "success" OrElse str_file = "" Then
-                        If strDirect > "" Then strDirect &= vbCrLf
-                        strDirect &= "【" & shorttype & "】导入跳过：" & lastError
+                        If strNotes > "" Then strNotes &= vbCrLf
+                        strNotes &= "【" & shorttype & "】导入跳过：" & lastError
                     Else
 
                         '-----------------------------------下载csv文件保存到本地-----------------------------
@@ -243,7 +243,7 @@ Partial Public Module UserCode
 
                         ' The schema and a second-resolution timestamp keep the FBS and FBO
                         ' downloads in separate files.
-                        Dim strLocalPath As String = IO.Path.Combine(IO.Path.GetTempPath(), "ozon_postings_" & strShopCode & "_" & DateTime.Now.ToString("yyyyMMdd_HHmmss") & ".csv")
+                        Dim strLocalPath As String = IO.Path.Combine(IO.Path.GetTempPath(), "ozon_postings_" & strSchema & "_" & DateTime.Now.ToString("yyyyMMdd_HHmmss") & ".csv")
 
                         Try
                             'OZON 服务器有时会超时
@@ -255,10 +255,10 @@ Partial Public Module UserCode
                             httpResp.GetResponseStream().CopyTo(fs)
                             fs.Close()
                             httpResp.Close()
-                            lstDirect.Add(New String() {strLocalPath, strShopCode})
+                            lstFiles.Add(New String() {strLocalPath, strSchema})
                         Catch exDl As Exception
-                            If strDirect > "" Then strDirect &= vbCrLf
-                            strDirect &= "【" & shorttype & "】下载失败：" & exDl.Message & vbCrLf &
+                            If strNotes > "" Then strNotes &= vbCrLf
+                            strNotes &= "【" & shorttype & "】下载失败：" & exDl.Message & vbCrLf &
                                 "下载地址：" & str_file & vbCrLf &
                                 "（可以把这个地址复制到浏览器手动下载，再把这个函数第 4 个参数填成文件路径来导入）"
                         End Try
@@ -267,8 +267,8 @@ Partial Public Module UserCode
 
                 ' Stops only when nothing was obtained. One successful report is enough to
                 ' continue.
-                If lstDirect.Count = 0 Then
-                    Vars.Var("OZ_LastError") = "报告（" & strStore & "）没申请成功：" & vbCrLf & strDirect
+                If lstFiles.Count = 0 Then
+                    Vars.Var("OZ_LastError") = "报告（" & strModeFilter & "）没申请成功：" & vbCrLf & strNotes
                     Return ""
                 End If
             End If
@@ -277,21 +277,21 @@ Partial Public Module UserCode
 
             '先把每个发货号的行都收齐（按文件顺序保存），再按发货号分组。
             '每个发货号在报告里可能有好几行（每个状态一行）。
-            'li1：发货号分组 → 行 → 列
-            Dim li1 As New List(Of List(Of String()))
-            '发货号 → li1 中的索引
-            Dim dict1 As New Dictionary(Of String, Integer)
-            Dim strLastStore As New Dictionary(Of String, String) '发货号 → 履约方式
+            'lstPostings：发货号分组 → 行 → 列
+            Dim lstPostings As New List(Of List(Of String()))
+            '发货号 → lstPostings 中的索引
+            Dim dicPostingIdx As New Dictionary(Of String, Integer)
+            Dim dicPostingSchema As New Dictionary(Of String, String) '发货号 → 履约方式
             Dim itemCount As Integer = 0 '读到的csv行数
             Dim dicSeenRows As New Dictionary(Of String, Boolean) '重复行，只读一次
-            For Each i1 As String() In lstDirect  'i1(0)=文件地址. i1(1)=履约方式
+            For Each i1 As String() In lstFiles  'i1(0)=文件地址. i1(1)=履约方式
                 Dim strFilePath As String
-                Dim strEach_Code As String = ""
+                Dim strFileSchema As String = ""
                 strFilePath = i1(0)
-                strEach_Code = i1(1)
+                strFileSchema = i1(1)
                 If Not IO.File.Exists(strFilePath) Then
-                    If strDirect > "" Then strDirect &= vbCrLf
-                    strDirect &= "找不到文件（已跳过）：" & strFilePath
+                    If strNotes > "" Then strNotes &= vbCrLf
+                    strNotes &= "找不到文件（已跳过）：" & strFilePath
                     Continue For
                 End If
                 '-----------------------------------打开文件-----------------------------
@@ -350,29 +350,29 @@ Partial Public Module UserCode
                     dicSeenRows(strRowKey) = True
 
                     Dim idxPosting As Integer
-                    If dict1.ContainsKey(strPosting) Then
-                        idxPosting = dict1(strPosting)
+                    If dicPostingIdx.ContainsKey(strPosting) Then
+                        idxPosting = dicPostingIdx(strPosting)
                     Else
-                        idxPosting = li1.Count
-                        dict1(strPosting) = idxPosting
+                        idxPosting = lstPostings.Count
+                        dicPostingIdx(strPosting) = idxPosting
                         ' The fulfilment type is taken from the file where the posting first
                         ' appeared. Later files don't change it.
-                        strLastStore(strPosting) = strEach_Code
-                        li1.Add(New List(Of String())) '发货号第一次出现时，才添加分组
+                        dicPostingSchema(strPosting) = strFileSchema
+                        lstPostings.Add(New List(Of String())) '发货号第一次出现时，才添加分组
                     End If
-                    li1(idxPosting).Add(lstSpearate.ToArray())
+                    lstPostings(idxPosting).Add(lstSpearate.ToArray())
                     itemCount += 1
                 Next
             Next
 
-            If li1.Count = 0 Then
+            If lstPostings.Count = 0 Then
                 Vars.Var("OZ_LastError") = "CSV 里没有读到有效数据行（每行至少要 21 列）。请确认导出的是订单报告。"
                 Return ""
             End If
 
             '格式自检：取第一行数据，确认真的像"订单报告"。
             '判断第 2 列（发货号）是否包含 "-"，第 3 列是否符合日期格式
-            Dim firstRow As String() = li1(0)(0)
+            Dim firstRow As String() = lstPostings(0)(0)
             Dim idnum As String = firstRow(1).Trim()
             Dim dateStr As String = firstRow(2).Trim()
             Dim ts As DateTime
@@ -433,10 +433,10 @@ Partial Public Module UserCode
             End Try
 
             dt2.StopRedraw()
-            Dim intAddStore As Int32 = 0
-            Dim intSkipUseExist As Int32 = 0
-            Dim intExistStore As Int32 = 0
-            Dim lstNewStore As New List(Of String)
+            Dim intAdded As Int32 = 0
+            Dim intUpdated As Int32 = 0
+            Dim intSkipped As Int32 = 0
+            Dim lstNewPostings As New List(Of String)
             Dim dicStatus_Mapped As New Dictionary(Of String, Integer)
             Dim lstProductId As New List(Of String)
             Dim dtimeNow As DateTime = DateTime.Now
@@ -446,12 +446,12 @@ Partial Public Module UserCode
             Dim dicProductSKU As New Dictionary(Of String, Int32) '本单内同一商品出现的次数
 
             '逐单
-            For Each lstEachID As List(Of String()) In li1
+            For Each lstEachID As List(Of String()) In lstPostings
                 _idx2 += 1
                 Try
-                    RibbonMenu.StatusBar.ProgressBar.Value = 60 + CInt(_idx2 * 35 / li1.Count)
-                    RibbonMenu.StatusBar.Message2 = CStr(60 + CInt(_idx2 * 35 / li1.Count)) & "%"
-                    RibbonMenu.StatusBar.Message1 = "第 4/4 步：正在写入  " & _idx2 & " / " & li1.Count & " 单"
+                    RibbonMenu.StatusBar.ProgressBar.Value = 60 + CInt(_idx2 * 35 / lstPostings.Count)
+                    RibbonMenu.StatusBar.Message2 = CStr(60 + CInt(_idx2 * 35 / lstPostings.Count)) & "%"
+                    RibbonMenu.StatusBar.Message1 = "第 4/4 步：正在写入  " & _idx2 & " / " & lstPostings.Count & " 单"
                     Application.DoEvents() : RibbonMenu.StatusBar.Refresh()
                 Catch
                 End Try
@@ -508,12 +508,12 @@ Partial Public Module UserCode
                 If lstIDRows.Count = 0 Then
                     '后台已有，不动
                     If dicChecked.ContainsKey(strID) Then
-                        intExistStore += 1
+                        intSkipped += 1
                         Continue For
                     End If
                     '新单已发运、已签收或已取消，不再新增
                     If strStatus_zipped = "已发运" OrElse strStatus_zipped = "已签收" OrElse strStatus_zipped = "已取消" Then
-                        intExistStore += 1
+                        intSkipped += 1
                         Continue For
                     End If
                 End If
@@ -522,11 +522,11 @@ Partial Public Module UserCode
                 dicProductSKU.Clear()
 
                 '第9列：订单金额
-                Dim dBriefID As Double = 0
-                Double.TryParse(lstRow(9).Trim(), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, dBriefID)
+                Dim dOrderAmount As Double = 0
+                Double.TryParse(lstRow(9).Trim(), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, dOrderAmount)
 
-                Dim strShopCode1 As String = "" '报告对应的履约方式
-                If strLastStore.ContainsKey(strID) Then strShopCode1 = UCase(strLastStore(strID))
+                Dim strReportMode As String = "" '报告对应的履约方式
+                If dicPostingSchema.ContainsKey(strID) Then strReportMode = UCase(dicPostingSchema(strID))
 
                 Dim deliveryMode As String = ""
                 Try
@@ -536,16 +536,16 @@ Partial Public Module UserCode
                 Catch
                 End Try
 
-                Dim strShipmentLocation As String = ""
+                Dim strModeToWrite As String = ""
                 ' Fulfilment is written only while the table has none for this posting. The
                 ' report's type wins. A brand-new posting without a type, as with a given file and
                 ' no filter, defaults to FBS. An existing posting without a type is left blank.
                 If deliveryMode = "" Then
                     '表里还没有履约方式，按报告的履约方式填写
-                    If strShopCode1 > "" Then
-                        strShipmentLocation = strShopCode1
+                    If strReportMode > "" Then
+                        strModeToWrite = strReportMode
                     ElseIf lstIDRows.Count = 0 Then
-                        strShipmentLocation = "FBS"
+                        strModeToWrite = "FBS"
                     End If
                 End If
 
@@ -557,12 +557,12 @@ Partial Public Module UserCode
                 Dim dateLast As DateTime = DateTime.MinValue
                 If DateTime.TryParseExact(lstRow(4).Trim(), "yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, dDateLast) Then dateLast = dDateLast
 
-                Dim strShopCode As String = ""
+                Dim strShopName As String = ""
                 ' The current shop name from OZ_店名 comes first. The argument is used only when
                 ' that is empty.
                 If hasShop Then '店铺名（非必填）
-                    strShopCode = CStr(Vars.Var("OZ_店名"))
-                    If strShopCode = "" Then strShopCode = strShop
+                    strShopName = CStr(Vars.Var("OZ_店名"))
+                    If strShopName = "" Then strShopName = strShop
                 End If
 
                 '-----------------------------------逐行写入商品-----------------------------
@@ -640,10 +640,10 @@ Partial Public Module UserCode
                         ' can find it.
                         lstIDRows.Add(dr_i)
                         productTypeCreated = True
-                        intAddStore += 1
-                        If Not lstNewStore.Contains(strID) Then lstNewStore.Add(strID)
+                        intAdded += 1
+                        If Not lstNewPostings.Contains(strID) Then lstNewPostings.Add(strID)
                     Else
-                        intSkipUseExist += 1
+                        intUpdated += 1
                     End If
                     ' Points the key at the row actually used, including the fallback or new row.
                     dicKey2(_key) = dr_i
@@ -655,7 +655,7 @@ Partial Public Module UserCode
                     ' fallback only for single-row postings. E.g. price 1200, quantity 3 gives
                     ' unit 400. With rateCNY 0.09 that is unit 36.00 and amount 108.00.
                     Dim dAmount As Double = dPrice '金额
-                    If dAmount <= 0 AndAlso lstEachID.Count = 1 AndAlso dBriefID > 0 Then dAmount = dBriefID
+                    If dAmount <= 0 AndAlso lstEachID.Count = 1 AndAlso dOrderAmount > 0 Then dAmount = dOrderAmount
                     Dim dUnitPrice As Double = 0 '单价
                     If dPrice > 0 AndAlso quantity > 0 Then
                         dUnitPrice = Math.Round(dPrice / quantity, 2)
@@ -697,15 +697,15 @@ Partial Public Module UserCode
                         If dr_i("订单状态") IsNot Nothing Then strExistStatus = dr_i("订单状态").ToString().Trim()
                     Catch
                     End Try
-                    Dim intNewLevel As Int32 = CInt(Functions.Execute("OZ状态级别", strExistStatus))
-                    Dim intRowLevel As Int32 = CInt(Functions.Execute("OZ状态级别", strStatus_zipped))
+                    Dim intExistLevel As Int32 = CInt(Functions.Execute("OZ状态级别", strExistStatus))
+                    Dim intNewLevel As Int32 = CInt(Functions.Execute("OZ状态级别", strStatus_zipped))
                     If strExistStatus <> "已取消" Then
-                        If strStatus_zipped = "已取消" OrElse intRowLevel >= intNewLevel Then
+                        If strStatus_zipped = "已取消" OrElse intNewLevel >= intExistLevel Then
                             dr_i("订单状态") = strStatus_zipped
                         End If
                     End If
-                    If strShipmentLocation > "" Then
-                        dr_i("履约方式") = strShipmentLocation
+                    If strModeToWrite > "" Then
+                        dr_i("履约方式") = strModeToWrite
                     End If
                     If dateCreated <> DateTime.MinValue Then dr_i("下单时间") = dateCreated
                     If dateLast <> DateTime.MinValue Then dr_i("发货截止") = dateLast
@@ -714,7 +714,7 @@ Partial Public Module UserCode
                     dr_i("币种") = "CNY"
                     dr_i("同步时间") = dtimeNow
                     If productTypeCreated Then dr_i("备注") = "报告导入 " & dtimeNow.ToString("yyyy-MM-dd HH:mm")
-                    If strShopCode > "" Then dr_i("店铺") = strShopCode
+                    If strShopName > "" Then dr_i("店铺") = strShopName
                 Next
             Next
 
@@ -726,7 +726,7 @@ Partial Public Module UserCode
             '供下一个函数 OZ订单回款同步 使用，只取本次新增的订单。
             Try
                 ' The posting numbers added in this run, joined by "|", e.g. "A-1|B-2".
-                Vars.Var("OZ_本次新增单号") = String.Join("|", lstNewStore.ToArray())
+                Vars.Var("OZ_本次新增单号") = String.Join("|", lstNewPostings.ToArray())
             Catch
             End Try
 
@@ -738,10 +738,10 @@ Partial Public Module UserCode
                 Try
                     Dim lr As DataRow = t_Log.AddNew(1)
                     lr("同步时间") = dtimeNow
-                    If strStore = "全部" Then
+                    If strModeFilter = "全部" Then
                         lr("履约方式") = "FBS+FBO"
                     Else
-                        lr("履约方式") = strStore
+                        lr("履约方式") = strModeFilter
                     End If
                     ' Dates are logged only when they were passed, even though a file import
                     ' doesn't use them.
@@ -751,7 +751,7 @@ Partial Public Module UserCode
                     lr("耗时秒") = Math.Round((DateTime.Now - CDate(Vars.Var("OZ_TaskStart"))).TotalSeconds, 1)
                     lr("结果") = "成功"
                     Dim strFileHint As String = ""
-                    For Each lu As String() In lstDirect
+                    For Each lu As String() In lstFiles
                         If strFileHint > "" Then strFileHint &= " + "
                         strFileHint &= lu(0)
                     Next
@@ -765,8 +765,8 @@ Partial Public Module UserCode
             End If
 
             Dim sbFiles As New StringBuilder()
-            sbFiles.AppendLine("报告文件（本次履约方式：" & strStore & "）：")
-            For Each lu1 As String() In lstDirect
+            sbFiles.AppendLine("报告文件（本次履约方式：" & strModeFilter & "）：")
+            For Each lu1 As String() In lstFiles
                 sbFiles.AppendLine("   " & lu1(0)) ' 列出csv文件
             Next
 

@@ -21,8 +21,8 @@ Partial Public Module UserCode
         Dim D1 As Date = CDate(Args(0))
         Dim D2 As Date = CDate(Args(1))
         ' Any mode other than FBO, including blank, is treated as FBS.
-        Dim ModeFbs As String = UCase(CStr(Args(2)).Trim)
-        If ModeFbs <> "FBO" Then ModeFbs = "FBS"
+        Dim FulfilMode As String = UCase(CStr(Args(2)).Trim)
+        If FulfilMode <> "FBO" Then FulfilMode = "FBS"
         Dim StatusFilter As String = ""
         If Args.Length >= 4 AndAlso Not Args(3) Is Nothing Then StatusFilter = CStr(Args(3)).Trim
         Dim TargetShop As String = ""
@@ -77,7 +77,7 @@ Partial Public Module UserCode
                 ' FBS and FBO use different single-posting endpoints. The FBO request still
                 ' carries financial_data here, unlike the FBO list call below.
                 Dim SinPath As String = "/v3/posting/fbs/get"
-                If ModeFbs = "FBO" Then SinPath = "/v2/posting/fbo/get"
+                If FulfilMode = "FBO" Then SinPath = "/v2/posting/fbo/get"
                 Dim SinResp As JObject = Functions.Execute("OZ请求", SinPath, SinBody, "fast")
                 If SinResp Is Nothing Then Return "失败：" & CStr(Vars.Var("OZ_LastError"))
                 Dim SinResult As JObject = TryCast(SinResp("result"), JObject)
@@ -117,26 +117,26 @@ Partial Public Module UserCode
                             TbWin.LoadFilter = ""
                             TbWin.Load(True)
                         End If
-                        Dim Cnt0 As Integer = 0
+                        Dim RowCount As Integer = 0
                         Dim MinUnfin As Date = Date.MaxValue
                         Dim HasUnfin As Boolean = False
                         For Each ShowRow As DataRow In TbWin.DataRows
-                            Cnt0 += 1
+                            RowCount += 1
                             Dim StV As Object = ShowRow("订单状态")
                             Dim StS As String = ""
                             If Not StV Is Nothing AndAlso Not TypeOf StV Is DBNull Then StS = StV.ToString.Trim
                             ' 只有已签收/已取消才算“彻底结束”；其余（待发货/已下单/已发运/其他）都可能中途变状态
                             If StS = "已签收" OrElse StS = "已取消" Then Continue For
-                            Dim IdV As Object = ShowRow("下单时间")
-                            If IdV Is Nothing OrElse TypeOf IdV Is DBNull Then Continue For
+                            Dim OrderTimeV As Object = ShowRow("下单时间")
+                            If OrderTimeV Is Nothing OrElse TypeOf OrderTimeV Is DBNull Then Continue For
                             Dim OD As Date
                             ' Rows whose order time is missing or unparseable are ignored when
                             ' looking for the oldest unfinished order.
-                            If Not Date.TryParse(CStr(IdV), OD) Then Continue For
+                            If Not Date.TryParse(CStr(OrderTimeV), OD) Then Continue For
                             If OD < MinUnfin Then MinUnfin = OD
                             HasUnfin = True
                         Next
-                        If Cnt0 = 0 Then
+                        If RowCount = 0 Then
                             WinStart = D1
                             WindowStartS = "90 天（整表为空，首次同步按最大范围）"
                         ElseIf HasUnfin Then
@@ -170,7 +170,7 @@ Partial Public Module UserCode
                 End Try
 
                 Dim ListPath As String = "/v4/posting/fbs/list"
-                If ModeFbs = "FBO" Then ListPath = "/v3/posting/fbo/list"
+                If FulfilMode = "FBO" Then ListPath = "/v3/posting/fbo/list"
 
                 For Each StQ As String In StatusesToQuery
                     Dim Offset As Integer = 0
@@ -205,7 +205,7 @@ Partial Public Module UserCode
                         If WithNested Then
                             Dim ListWith As New JObject
                             ListWith("analytics_data") = True
-                            If ModeFbs <> "FBO" Then ListWith("financial_data") = True   'fbo/list 不要 financial_data
+                            If FulfilMode <> "FBO" Then ListWith("financial_data") = True   'fbo/list 不要 financial_data
                             ListBody("with") = ListWith
                         End If
 
@@ -323,15 +323,15 @@ Partial Public Module UserCode
             Dim IdxR As Object() = CType(Functions.Execute("OZ订单索引", Tb, HasSkuCol, HasSellerCol, HasNameCol), Object())
             Dim IdxDict As Dictionary(Of String, List(Of DataRow)) = CType(IdxR(0), Dictionary(Of String, List(Of DataRow)))
             Dim KeyDict As Dictionary(Of String, DataRow) = CType(IdxR(1), Dictionary(Of String, DataRow))
-            ' Despite its name, this holds every posting number in the backend table, not only
+            ' This holds every posting number in the backend table, not only
             ' cancelled ones. A posting listed here with no loaded rows is skipped rather than
             ' re-added.
-            Dim CancelledPn As Dictionary(Of String, Boolean) = New Dictionary(Of String, Boolean)   '发货号->后台表里已有（整表历史一直留着，不删）
+            Dim KnownPn As Dictionary(Of String, Boolean) = New Dictionary(Of String, Boolean)   '发货号->后台表里已有（整表历史一直留着，不删）
             Try
                 For Each CV As String In Tb.SQLGetValues("发货号", "", "")
                     If Not CV Is Nothing AndAlso CV.Trim() > "" Then
                         Dim CK As String = CV.Trim()
-                        If Not CancelledPn.ContainsKey(CK) Then CancelledPn(CK) = True
+                        If Not KnownPn.ContainsKey(CK) Then KnownPn(CK) = True
                     End If
                 Next
             Catch
@@ -390,7 +390,7 @@ Partial Public Module UserCode
                 ' Postings that already have rows are always updated. A new posting is skipped if
                 ' the backend already has it, or if it is already shipped, delivered or cancelled.
                 If RowsInPn.Count = 0 Then
-                    If CancelledPn.ContainsKey(Pn) Then SkipCount += 1 : Continue For   '发货号已在后台表里 → 跳过
+                    If KnownPn.ContainsKey(Pn) Then SkipCount += 1 : Continue For   '发货号已在后台表里 → 跳过
                     If NewZh = "已发运" OrElse NewZh = "已签收" OrElse NewZh = "已取消" Then SkipCount += 1 : Continue For   '运输中及以后的新单不进表
                 End If
 
@@ -398,8 +398,8 @@ Partial Public Module UserCode
 
                 ' --- 按OZON履约单号(posting_number)去匹配订单行 ---（一个发货号=一个订单，可含多件商品）
                 ' 一个 posting 一个发货方式/承运商/仓库/日期，提到循环外
-                Dim DelMethodNime As String = If(P("order_number") Is Nothing, "", P("order_number").ToString())
-                Dim PostingOder As String = If(P("order_id") Is Nothing, "", P("order_id").ToString())
+                Dim OrderNumber As String = If(P("order_number") Is Nothing, "", P("order_number").ToString())
+                Dim OrderId As String = If(P("order_id") Is Nothing, "", P("order_id").ToString())
                 Dim TrackNo As String = If(P("tracking_number") Is Nothing, "", P("tracking_number").ToString())
 
                 Dim DelMethod As String = ""
@@ -425,13 +425,13 @@ Partial Public Module UserCode
                     Date.TryParse(RawDateS, System.Globalization.CultureInfo.InvariantCulture, Stl1, OrderDate)
                     If OrderDate <> Nothing Then OrderDate = OrderDate.AddHours(CInt(Vars.Var("OZ_TZOffset")))
                 End If
-                Dim ShipDateS As Date = Nothing   ' 发货截止
+                Dim ShipDeadline As Date = Nothing   ' 发货截止
                 Dim RawSdlS As String = ""
                 If Not P("shipment_date") Is Nothing Then RawSdlS = P("shipment_date").ToString()
                 If RawSdlS > "" Then
                     Dim Stl2 As System.Globalization.DateTimeStyles = System.Globalization.DateTimeStyles.AdjustToUniversal Or System.Globalization.DateTimeStyles.AssumeUniversal
-                    Date.TryParse(RawSdlS, System.Globalization.CultureInfo.InvariantCulture, Stl2, ShipDateS)
-                    If ShipDateS <> Nothing Then ShipDateS = ShipDateS.AddHours(CInt(Vars.Var("OZ_TZOffset")))
+                    Date.TryParse(RawSdlS, System.Globalization.CultureInfo.InvariantCulture, Stl2, ShipDeadline)
+                    If ShipDeadline <> Nothing Then ShipDeadline = ShipDeadline.AddHours(CInt(Vars.Var("OZ_TZOffset")))
                 End If
 
                 Dim Cust As String = ""
@@ -607,8 +607,8 @@ Partial Public Module UserCode
                     R("商品摘要") = ItemSummary   ' 本行商品摘要一定得是本行的，不是聚合的
 
                     R("发货号") = Pn
-                    R("订单号") = DelMethodNime   ' order_number
-                    R("订单ID") = PostingOder
+                    R("订单号") = OrderNumber   ' order_number
+                    R("订单ID") = OrderId
                     R("平台状态") = CodeRaw
                     R("状态说明") = StDesc
                     ' 订单状态：只已取消/已签收是终态；其余状态卖家后台会随时变，所以跟接口走，只拦"硬倒退"。
@@ -624,13 +624,13 @@ Partial Public Module UserCode
                     ' A stored 已取消 never changes. Otherwise 已取消 always wins, and any other status
                     ' is written only if its level is not lower than the stored one.
                     If Not ExistLvl = "已取消" AndAlso (NewZh = "已取消" OrElse NewL >= ExistL) Then R("订单状态") = NewZh
-                    R("履约方式") = ModeFbs
+                    R("履约方式") = FulfilMode
                     R("跟踪号") = TrackNo
                     R("发货方式") = DelMethod
                     R("承运商") = Provider
                     R("仓库") = Warehouse
                     If OrderDate <> Nothing Then R("下单时间") = OrderDate
-                    If ShipDateS <> Nothing Then R("发货截止") = ShipDateS
+                    If ShipDeadline <> Nothing Then R("发货截止") = ShipDeadline
                     R("收件人") = Cust
                     R("电话") = Phone
                     R("城市") = City
@@ -655,7 +655,7 @@ Partial Public Module UserCode
                     LogR("同步时间") = Date.Now
                     LogR("开始日期") = D1
                     LogR("结束日期") = D2
-                    LogR("履约方式") = ModeFbs
+                    LogR("履约方式") = FulfilMode
                     LogR("状态筛选") = StatusFilter
                     LogR("拉取条数") = ApiPostings.Count
                     ' Elapsed time is measured from the start time recorded when the busy flag was
