@@ -256,21 +256,21 @@ Partial Public Module UserCode
             End If
             ' ---- 第三步：打印，标准 Edge 弹窗 ----
             ' 用户在 Edge 打印窗里自己选纸、点打印
-            Dim 命令行 As String = ""
+            Dim Edge路径 As String = ""
             Dim 清单 As New List(Of String)
             清单.Add("C:\Program Files (x86)\Microsoft\Edge\Application\msedge.exe")
             清单.Add("C:\Program Files\Microsoft\Edge\Application\msedge.exe")
             For Each 路径 As String In 清单
                 If System.IO.File.Exists(路径) Then
-                    命令行 = 路径
+                    Edge路径 = 路径
                     Exit For
                 End If
             Next
-            If 命令行 > "" Then
+            If Edge路径 > "" Then
                 Try
                     ' 用 Edge 新窗口打开文件
                     Dim 窗口拉起 As New System.Diagnostics.ProcessStartInfo()
-                    窗口拉起.FileName = 命令行
+                    窗口拉起.FileName = Edge路径
                     窗口拉起.Arguments = "--new-window """ & 箱标路径 & """"
                     窗口拉起.UseShellExecute = False
                     System.Diagnostics.Process.Start(窗口拉起)   ' 不等待，光开窗
@@ -352,10 +352,10 @@ Partial Public Module UserCode
 收尾:
         json补打.AppendLine("========== 结束 ==========")
 
-        ' 写档 is true when no file was obtained or no print window was opened. Only then does
+        ' 显示报告 is true when no file was obtained or no print window was opened. Only then does
         ' notepad open and the full report get returned. On success the report is still written to
         ' disk, but the function returns "".
-        Dim 写档 As Boolean = (箱标路径 = "" OrElse 已弹打印窗 = False)
+        Dim 显示报告 As Boolean = (箱标路径 = "" OrElse 已弹打印窗 = False)
         Try
             Dim 档目录 As String = System.IO.Path.GetDirectoryName(报告路径)
             If 档目录 > "" AndAlso Not System.IO.Directory.Exists(档目录) Then
@@ -363,11 +363,11 @@ Partial Public Module UserCode
             End If
             ' The report is overwritten in UTF-8 on every run, whichever path led to 收尾.
             System.IO.File.WriteAllText(报告路径, json补打.ToString(), Text.Encoding.UTF8)
-            If 写档 Then System.Diagnostics.Process.Start("notepad.exe", 报告路径)
+            If 显示报告 Then System.Diagnostics.Process.Start("notepad.exe", 报告路径)
         Catch
         End Try
 
-        If 写档 Then Return json补打.ToString()
+        If 显示报告 Then Return json补打.ToString()
         Return ""
     End Function
 
@@ -415,10 +415,10 @@ Partial Public Module UserCode
         If Args.Length >= 1 AndAlso Args(0) IsNot Nothing Then
             订单表 = CStr(Args(0)).Trim()
         End If
-        Dim lrsku改名 As String = "SKU"
+        Dim SKU列 As String = "SKU"
         ' The SKU column defaults to "SKU" when the second argument is missing or blank.
         If Args.Length >= 2 AndAlso Args(1) IsNot Nothing AndAlso CStr(Args(1)).Trim() > "" Then
-            lrsku改名 = CStr(Args(1)).Trim()
+            SKU列 = CStr(Args(1)).Trim()
         End If
         Dim 数量列 As String = ""
         If Args.Length >= 3 AndAlso Args(2) IsNot Nothing Then
@@ -443,7 +443,7 @@ Partial Public Module UserCode
             前缀 = 订单表.Substring(0, 下划线)
         End If
         ' Appending "" turns a DBNull cell into an empty string before CStr.
-        Dim SKU As String = CStr(订单dt.Current(lrsku改名) & "").Trim()
+        Dim SKU As String = CStr(订单dt.Current(SKU列) & "").Trim()
         Dim 图片盒 As Foxtable.WinForm.PictureBox = Foxtable.OO_00oOO.Forms(前缀).Controls("PictureBox1")
         ' 把标签页显示的图片改成当前订单表行中选中的sku
         图片盒.ImageFile = Foxtable.OO_00oOO.Functions.Execute("OZ图片路径", SKU)

@@ -30,13 +30,13 @@ Partial Public Module UserCode
             OrderList = CType(Args(0), List(Of String))
         End If
         ' 动作：传空或者没传，默认'打印'
-        Dim Argv2 As String = "打印"
-        If Args.Length >= 2 AndAlso Args(1) IsNot Nothing Then Argv2 = CStr(Args(1)).Trim()
+        Dim PrintAction As String = "打印"
+        If Args.Length >= 2 AndAlso Args(1) IsNot Nothing Then PrintAction = CStr(Args(1)).Trim()
         ' A blank or all-space action becomes "打印". Only "预览" picks the open-only path.
-        If Argv2 = "" Then Argv2 = "打印"
+        If PrintAction = "" Then PrintAction = "打印"
         ' 打印机名字：传了就用传的
-        Dim Argv3 As String = ""
-        If Args.Length >= 3 AndAlso Args(2) IsNot Nothing Then Argv3 = CStr(Args(2)).Trim()
+        Dim PrinterArg As String = ""
+        If Args.Length >= 3 AndAlso Args(2) IsNot Nothing Then PrinterArg = CStr(Args(2)).Trim()
 
         '---- 收集要处理的订单编号 ----
         ' 没传就从表格里把「勾选行」的「发货号」拿出来
@@ -81,7 +81,7 @@ Partial Public Module UserCode
                         Try
                             ' A missing column or an empty value leaves Num as "", and the row is
                             ' skipped.
-                            Num = CType(CheckRow("发货号"), Object).ToString().Trim()
+                            Num = CheckRow("发货号").ToString().Trim()
                         Catch
                         End Try
                         ' Duplicates are dropped, keeping the first occurrence, so each order is
@@ -100,8 +100,7 @@ Partial Public Module UserCode
         End If
 
         '---- 准备本地面单目录 downmd ----
-        Dim MdPath As String = Foxtable.OO_00oOO.ProjectPath & "downmd"
-        Dim LabelDir As String = MdPath
+        Dim LabelDir As String = Foxtable.OO_00oOO.ProjectPath & "downmd"
         Try
             ' A failure to create the folder is swallowed. Every order then fails the file-exists
             ' checks and lands in Failed rather than stopping the run.
@@ -158,7 +157,7 @@ Partial Public Module UserCode
                     ' before the per-order pass.
                     Foxtable.RibbonMenu.StatusBar.ProgressBar.Visible = True
                     Foxtable.RibbonMenu.StatusBar.ProgressBar.Value = 0
-                    Foxtable.RibbonMenu.StatusBar.Message1 = "正在" & Argv2 & "面单…"
+                    Foxtable.RibbonMenu.StatusBar.Message1 = "正在" & PrintAction & "面单…"
                     Foxtable.RibbonMenu.StatusBar.Message2 = "0%"
                     System.Windows.Forms.Application.DoEvents()
                     Foxtable.RibbonMenu.StatusBar.Refresh()
@@ -170,7 +169,7 @@ Partial Public Module UserCode
             Dim PdfApp As String = ""      '可弹打印窗口的 PDF 软件，没有就留空
             Dim PdfMod As String = ""      'PdfApp 的文件名小写，用来判断该怎么调用
             Dim EdgeApp As String = ""     'Edge 的路径（用其 PDF 查看器预览和打印）
-            Dim PrinterName As String = Argv3
+            Dim PrinterName As String = PrinterArg
 
             Dim EdgeCandidates As New List(Of String)
             EdgeCandidates.Add("C:\Program Files (x86)\Microsoft\Edge\Application\msedge.exe")
@@ -189,7 +188,7 @@ Partial Public Module UserCode
             End If
 
             '只有动作是打印，才找打印工具和选打印机
-            If Argv2 = "打印" Then
+            If PrintAction = "打印" Then
                 '---- 选可弹打印窗口的 PDF 软件 ----
                 PdfApp = CStr(Foxtable.OO_00oOO.Vars.Var("OZ_PdfTool")) & ""
                 ' A cached tool path whose file has since been removed is discarded, and the
@@ -254,7 +253,7 @@ Partial Public Module UserCode
                     ' gives 33 and 3 of 3 gives 100.
                     Foxtable.RibbonMenu.StatusBar.ProgressBar.Value = CInt(Idx * 100 / OrderList.Count)
                     Foxtable.RibbonMenu.StatusBar.Message2 = CInt(Idx * 100 / OrderList.Count) & "%"
-                    Foxtable.RibbonMenu.StatusBar.Message1 = "正在" & Argv2 & "面单  " & Idx & " / " & OrderList.Count
+                    Foxtable.RibbonMenu.StatusBar.Message1 = "正在" & PrintAction & "面单  " & Idx & " / " & OrderList.Count
                     System.Windows.Forms.Application.DoEvents()
                     Foxtable.RibbonMenu.StatusBar.Refresh()
                 Catch
@@ -271,7 +270,7 @@ Partial Public Module UserCode
                     Continue For
                 End If
 
-                If Argv2 = "预览" Then
+                If PrintAction = "预览" Then
                     '只在电脑上开 PDF，不打印
                     Try
                         If EdgeApp > "" Then
@@ -296,7 +295,7 @@ Partial Public Module UserCode
             Next
 
             '---- 统一弹窗打印 ----
-            If Argv2 = "打印" AndAlso ToPrint.Count > 0 Then
+            If PrintAction = "打印" AndAlso ToPrint.Count > 0 Then
                 Try
                     Foxtable.RibbonMenu.StatusBar.Message1 = "正在打开打印窗口，请在窗口里选纸张尺寸…"
                     Foxtable.RibbonMenu.StatusBar.Message2 = ""
@@ -467,7 +466,7 @@ Partial Public Module UserCode
 
         '---- 汇总结果 ----
         Dim Sb As New System.Text.StringBuilder()
-        If Argv2 = "预览" Then
+        If PrintAction = "预览" Then
             ' An empty return means every preview opened.
             If Failed.Count = 0 Then Return ""
             Sb.AppendLine("共勾选 " & OrderList.Count & " 单，有 " & Failed.Count & " 单没有面单文件：")

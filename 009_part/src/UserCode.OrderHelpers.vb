@@ -7,12 +7,12 @@ Partial Public Module UserCode
     '=================================================
     Public Function OzFillOrderProductInfo(ByVal Args() As Object) As Object
         '批量用商品档案更新OZON订单中的商品名称、规格型号、单位；参数1为更新后需筛选的子表
-        Dim WellTable As String = ""
-        If Args.Length >= 1 AndAlso Args(0) IsNot Nothing Then WellTable = CType(Args(0), String).Trim()
-        If WellTable = "" OrElse Not Foxtable.OO_00oOO.DataTables.Contains("OZON订单") Then Return ""
+        Dim childTableName As String = ""
+        If Args.Length >= 1 AndAlso Args(0) IsNot Nothing Then childTableName = CType(Args(0), String).Trim()
+        If childTableName = "" OrElse Not Foxtable.OO_00oOO.DataTables.Contains("OZON订单") Then Return ""
         Dim childTable As Foxtable.Table = Nothing
         Try
-            childTable = Foxtable.OO_00oOO.Tables(WellTable)
+            childTable = Foxtable.OO_00oOO.Tables(childTableName)
         Catch
             Return ""
         End Try
@@ -43,18 +43,18 @@ Partial Public Module UserCode
         End If
 
         Dim orderShipSet As New Dictionary(Of String, Boolean)()
-        Dim strArgs As String = ""
+        Dim newPostings As String = ""
         Try
             If Foxtable.OO_00oOO.Vars.Var("OZ_本次新增单号") IsNot Nothing Then
-                strArgs = CType(Foxtable.OO_00oOO.Vars.Var("OZ_本次新增单号"), String)
+                newPostings = CType(Foxtable.OO_00oOO.Vars.Var("OZ_本次新增单号"), String)
             End If
         Catch
         End Try
 
-        If strArgs > "" Then
+        If newPostings > "" Then
             ' The new shipment numbers come as one "|"-separated string. Blanks and duplicates are
             ' dropped.
-            For Each str As String In strArgs.Split("|"c)
+            For Each str As String In newPostings.Split("|"c)
                 Dim _one As String = str.Trim()
                 If _one > "" AndAlso Not orderShipSet.ContainsKey(_one) Then orderShipSet(_one) = True
             Next
@@ -213,11 +213,11 @@ Partial Public Module UserCode
             If rubRate <= 0 Then Return 0.082
             ' The API gives roubles per yuan, so the inverse is yuan per rouble. For example, RUB
             ' 12.5 gives 0.08.
-            Dim todayData As Double = Math.Round(1.0 / rubRate, 4)
+            Dim cnyPerRub As Double = Math.Round(1.0 / rubRate, 4)
             ' Results outside 0.03 to 0.3 are treated as bad data. They, like every other failure
             ' here, return the fallback 0.082.
-            If todayData < 0.03 OrElse todayData > 0.3 Then Return 0.082
-            Return todayData
+            If cnyPerRub < 0.03 OrElse cnyPerRub > 0.3 Then Return 0.082
+            Return cnyPerRub
         Catch
             Return 0.082
         End Try

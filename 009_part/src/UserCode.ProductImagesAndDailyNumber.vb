@@ -28,9 +28,7 @@ Partial Public Module UserCode
         '-------------------- ① 收集输入图片文件名 --------------------
         If Inputs Is Nothing OrElse Inputs.Count = 0 Then Return "没有需要下载的图片。"
 
-        Dim tQueue As String = Foxtable.ProjectPath & "photos"
-
-        Dim TargetFolder As String = tQueue
+        Dim TargetFolder As String = Foxtable.ProjectPath & "photos"
         Try
             If Not Directory.Exists(TargetFolder) Then
                 Directory.CreateDirectory(TargetFolder)
@@ -99,7 +97,7 @@ Partial Public Module UserCode
 
         Dim sErrorDetails As New List(Of String)
         Dim sNoImgLines As New List(Of String)
-        Dim dUrlFromImgItem As New Dictionary(Of String, Boolean)
+        Dim dReturnedNames As New Dictionary(Of String, Boolean)
 
         ' Ids that parse as Long are treated as sku. All others are sent as offer_id.
         Dim PrimaryPending As New List(Of String)
@@ -122,19 +120,19 @@ Partial Public Module UserCode
             CInt(Math.Ceiling(AlternatePending.Count / nBatchSize))
         If nBatchTotal = 0 Then nBatchTotal = 1
 
-        Dim dUrlMap As New Dictionary(Of String, Boolean)
+        Dim dFailedNames As New Dictionary(Of String, Boolean)
         Dim AltQueryPending As New List(Of String)
 
         ' Three waves run in order: 0 queries non-numeric ids as offer_id, 1 queries numeric ids
         ' as sku, 2 re-queries as offer_id the numeric ids that no returned item has matched yet.
         ' Wave 2 builds its list only now, because it depends on what waves 0 and 1 recorded in
-        ' dUrlFromImgItem.
+        ' dReturnedNames.
         For nWave As Integer = 0 To 2
             If nWave = 2 Then
                 AltQueryPending = New List(Of String)
                 For Each offerFlat As String In InputList
                     Dim flatNumericId As Long = 0
-                    If Long.TryParse(offerFlat, flatNumericId) AndAlso Not dUrlFromImgItem.ContainsKey(Name2Offer(offerFlat)) AndAlso Not AltQueryPending.Contains(offerFlat) Then
+                    If Long.TryParse(offerFlat, flatNumericId) AndAlso Not dReturnedNames.ContainsKey(Name2Offer(offerFlat)) AndAlso Not AltQueryPending.Contains(offerFlat) Then
                         AltQueryPending.Add(offerFlat)
                     End If
                 Next
@@ -207,10 +205,10 @@ Partial Public Module UserCode
                     End Try
                     sErrorDetails.Add("（第 " & nApiCalled & " 批共 " & BatchIdsThisRound.Count & " 个）查询失败：" & sLastErr)
                     For Each offerInFail As String In BatchIdsThisRound
-                        ' Names in a failed batch go into dUrlMap so the final sweep does not also
+                        ' Names in a failed batch go into dFailedNames so the final sweep does not also
                         ' list them as having no image. The failure is already counted in
                         ' sErrorDetails.
-                        If Not dUrlMap.ContainsKey(Name2Offer(offerInFail)) Then dUrlMap(Name2Offer(offerInFail)) = True
+                        If Not dFailedNames.ContainsKey(Name2Offer(offerInFail)) Then dFailedNames(Name2Offer(offerInFail)) = True
                     Next
                     Continue While
                 End If
@@ -250,11 +248,11 @@ Partial Public Module UserCode
                     If sTargetName = "" AndAlso sSku > "" AndAlso Name2Offer.ContainsKey(sSku) Then sTargetName = sSku
                     If sTargetName = "" Then Continue For
 
-                    ' dUrlFromImgItem marks every name the platform returned an item for, even one
+                    ' dReturnedNames marks every name the platform returned an item for, even one
                     ' with no image URL. It drives the wave 2 selection and the final cleanup of
                     ' the no-image list.
-                    If sOffer > "" AndAlso Name2Offer.ContainsKey(sOffer) AndAlso Not dUrlFromImgItem.ContainsKey(Name2Offer(sOffer)) Then dUrlFromImgItem(Name2Offer(sOffer)) = True
-                    If sSku > "" AndAlso Name2Offer.ContainsKey(sSku) AndAlso Not dUrlFromImgItem.ContainsKey(Name2Offer(sSku)) Then dUrlFromImgItem(Name2Offer(sSku)) = True
+                    If sOffer > "" AndAlso Name2Offer.ContainsKey(sOffer) AndAlso Not dReturnedNames.ContainsKey(Name2Offer(sOffer)) Then dReturnedNames(Name2Offer(sOffer)) = True
+                    If sSku > "" AndAlso Name2Offer.ContainsKey(sSku) AndAlso Not dReturnedNames.ContainsKey(Name2Offer(sSku)) Then dReturnedNames(Name2Offer(sSku)) = True
 
                     Dim sUrl As String = ""
                     Dim tImgToken As JToken = objItem("primary_image")
@@ -372,7 +370,7 @@ Partial Public Module UserCode
         ' Names never returned, never failed and not yet listed are reported as having no image.
         For Each offerSweep As String In InputList
             Dim nameSweep As String = Name2Offer(offerSweep)
-            If Not dUrlFromImgItem.ContainsKey(nameSweep) AndAlso Not dUrlMap.ContainsKey(nameSweep) AndAlso Not sNoImgLines.Contains(nameSweep) Then
+            If Not dReturnedNames.ContainsKey(nameSweep) AndAlso Not dFailedNames.ContainsKey(nameSweep) AndAlso Not sNoImgLines.Contains(nameSweep) Then
                 sNoImgLines.Add(nameSweep)
             End If
         Next
@@ -382,7 +380,7 @@ Partial Public Module UserCode
         ' the item with no image address stays.
         For iSL As Integer = sNoImgLines.Count - 1 To 0 Step -1
             Dim sLine As String = sNoImgLines(iSL)
-            If dUrlFromImgItem.ContainsKey(sLine) Then
+            If dReturnedNames.ContainsKey(sLine) Then
                 sNoImgLines.RemoveAt(iSL)
             End If
         Next
@@ -429,12 +427,12 @@ Partial Public Module UserCode
         If args.Length < 3 Then
             x = ""
         Else
-            Dim refnums As String = (args(0) & "").Trim()
+            Dim tableName As String = (args(0) & "").Trim()
             Dim numcol As String = (args(1) & "").Trim()
             Dim numpre As String = (args(2) & "").Trim().ToUpper()
-            If refnums = "" OrElse numcol = "" OrElse numpre = "" Then
+            If tableName = "" OrElse numcol = "" OrElse numpre = "" Then
                 x = ""
-            ElseIf Not DataTables.Contains(refnums) Then
+            ElseIf Not DataTables.Contains(tableName) Then
                 x = ""
             Else
                 Dim rows As List(Of Foxtable.DataRow)
@@ -444,10 +442,10 @@ Partial Public Module UserCode
                 Dim dmin As String
                 Dim dmax As String
                 Dim refnum As Integer
-                Dim dtstr As Integer
+                Dim seqNo As Integer
                 Dim rw As Foxtable.DataRow
                 Dim tmpstr As String
-                t = DataTables(refnums)
+                t = DataTables(tableName)
                 dmin = numpre & DateTime.Today.ToString("yyMMdd")
                 ' String range [prefix+today, prefix+tomorrow) selects today's numbers. AddDays
                 ' handles month and year ends.
@@ -464,11 +462,11 @@ Partial Public Module UserCode
                 For Each rw In rows
                     tmpstr = (rw(numcol) & "").Trim()
                     If tmpstr.Length > dmin.Length Then
-                        dtstr = 0
+                        seqNo = 0
                         ' Only a numeric suffix after prefix+date counts; other values are
                         ' ignored.
-                        If Int32.TryParse(tmpstr.Substring(dmin.Length), dtstr) AndAlso dtstr > refnum Then
-                            refnum = dtstr
+                        If Int32.TryParse(tmpstr.Substring(dmin.Length), seqNo) AndAlso seqNo > refnum Then
+                            refnum = seqNo
                         End If
                     End If
                 Next

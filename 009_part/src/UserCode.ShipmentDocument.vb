@@ -197,7 +197,7 @@ Partial Public Module UserCode
         Dim err As New List(Of String)
         Dim skipped As New List(Of String)
         Dim statusStat As New Dictionary(Of String, Integer)
-        Dim failLabels As New List(Of String)
+        Dim printQueue As New List(Of String)
         Dim allOkOrderIds As New List(Of String)
         Dim unsavedOrderIds As New List(Of String)
 
@@ -229,9 +229,9 @@ Partial Public Module UserCode
                 End If
 
                 resultText.AppendLine("---------- 店铺：" & shopKey & "（" & shopRows.Count & " 单）----------")
-                Dim shopGoodsNums As New List(Of String)
-                Dim shopGoodsMap As New Dictionary(Of String, List(Of String))
-                Dim shopGoodsWeight As New Dictionary(Of String, String)
+                Dim methodIds As New List(Of String)
+                Dim methodOrders As New Dictionary(Of String, List(Of String))
+                Dim methodNames As New Dictionary(Of String, String)
 
                 For Each no As String In shopRows
                     doneCount += 1
@@ -296,27 +296,27 @@ Partial Public Module UserCode
                             If mnm IsNot Nothing Then mthName = mnm.ToString.Trim
                         End If
                         ' Orders without a method id go to err. The rest are grouped by method id,
-                        ' with shopGoodsNums keeping the first-seen order of groups.
+                        ' with methodIds keeping the first-seen order of groups.
                         If mthId = "" Then
                             err.Add(no & "  这单没有配送方式 id，无法建发运单。")
                         Else
-                            If Not shopGoodsMap.ContainsKey(mthId) Then
-                                shopGoodsMap(mthId) = New List(Of String)
-                                shopGoodsWeight(mthId) = mthName
-                                shopGoodsNums.Add(mthId)
+                            If Not methodOrders.ContainsKey(mthId) Then
+                                methodOrders(mthId) = New List(Of String)
+                                methodNames(mthId) = mthName
+                                methodIds.Add(mthId)
                             End If
-                            shopGoodsMap(mthId).Add(no)
+                            methodOrders(mthId).Add(no)
                         End If
                     End If
                 Next
 
                 ' ---- 货件映射：工作台列表优先 → 台账 → 新建 ----
-                For Each m2 In shopGoodsNums
-                    Dim nums As List(Of String) = shopGoodsMap(m2)
+                For Each m2 In methodIds
+                    Dim nums As List(Of String) = methodOrders(m2)
                     ' A non-numeric method id leaves meId at 0, and that 0 is what gets sent in
                     ' the list and create requests.
                     Dim meId As Long = 0 : Long.TryParse(m2, meId)
-                    Dim mName As String = shopGoodsWeight(m2)
+                    Dim mName As String = methodNames(m2)
                     If mName = "" Then mName = m2
 
                     Try
@@ -324,7 +324,7 @@ Partial Public Module UserCode
                         Application.DoEvents() : RibbonMenu.StatusBar.Refresh()
                     Catch : End Try
                     Dim targetCarriageId As Long = 0
-                    Dim bCarriageIsNew As Boolean = False
+                    Dim bCarriageReused As Boolean = False
                     ' -1 means the workbench gave no posting counts for this method.
                     Dim oldPostingCount As Integer = -1
                     ' 工作台里本配送方式下第一张没取消的货件直接拿来用
@@ -345,15 +345,15 @@ Partial Public Module UserCode
                                 If meItem Is Nothing Then Continue For
                                 Dim midTok As Newtonsoft.Json.Linq.JToken = meItem("delivery_method_id")
                                 If midTok Is Nothing OrElse midTok.ToString.Trim <> m2 Then Continue For
-                                Dim muhCount As Integer = 0
-                                Dim ohCount As Integer = 0
+                                Dim mandatoryCount As Integer = 0
+                                Dim optionalCount As Integer = 0
                                 Dim mpcTok As Newtonsoft.Json.Linq.JToken = meItem("mandatory_packaged_count")
                                 Dim opcTok As Newtonsoft.Json.Linq.JToken = meItem("optional_packaged_count")
-                                If mpcTok IsNot Nothing Then Integer.TryParse(mpcTok.ToString(), muhCount)
-                                If opcTok IsNot Nothing Then Integer.TryParse(opcTok.ToString(), ohCount)
+                                If mpcTok IsNot Nothing Then Integer.TryParse(mpcTok.ToString(), mandatoryCount)
+                                If opcTok IsNot Nothing Then Integer.TryParse(opcTok.ToString(), optionalCount)
                                 ' The count is taken only when at least one of the two fields is
                                 ' present; a missing field counts as 0.
-                                If mpcTok IsNot Nothing OrElse opcTok IsNot Nothing Then oldPostingCount = muhCount + ohCount
+                                If mpcTok IsNot Nothing OrElse opcTok IsNot Nothing Then oldPostingCount = mandatoryCount + optionalCount
                                 Dim carrs As Newtonsoft.Json.Linq.JArray = TryCast(meItem("carriages"), Newtonsoft.Json.Linq.JArray)
                                 If carrs IsNot Nothing Then
                                     For Each cTok As Newtonsoft.Json.Linq.JToken In carrs
@@ -367,11 +367,11 @@ Partial Public Module UserCode
                                         If stTok IsNot Nothing Then cSt = stTok.ToString.Trim.ToLower
                                         ' Takes the first carriage with a positive id that is
                                         ' still unconfirmed ("new"), as the ledger fallback does.
-                                        ' bCarriageIsNew = True here marks a reused carriage; the
+                                        ' bCarriageReused = True here marks a reused carriage; the
                                         ' summary line reads it that way.
                                         If cId2 > 0 AndAlso cSt = "new" AndAlso targetCarriageId = 0 Then
                                             targetCarriageId = cId2
-                                            bCarriageIsNew = True
+                                            bCarriageReused = True
                                         End If
                                     Next
                                 End If
@@ -410,7 +410,7 @@ Partial Public Module UserCode
                                     If infmidVal IsNot Nothing AndAlso infmidVal.ToString.Trim <> m2 Then sameMethod = False
                                     If curSt = "new" AndAlso sameMethod <> False Then
                                         targetCarriageId = cid
-                                        bCarriageIsNew = True
+                                        bCarriageReused = True
                                         resultText.AppendLine("  （复用台账里建好但没确认的货件 " & targetCarriageId & "）")
                                     Else
                                         resultText.AppendLine("  （台账里的货件 " & cnum & " 状态已是 " & If(curSt = "", "未知", curSt) & "，不再复用）")
@@ -649,7 +649,7 @@ Partial Public Module UserCode
                     Catch : End Try
 
                     ' ---- 每 5 秒问一次发运单状态，最多 30 次 ----
-                    Dim anyStat2 As String = ""
+                    Dim actStatus As String = ""
                     Dim anySucc As Integer = 0
                     ' At most 30 rounds of about 5 seconds each, roughly 150 seconds plus request
                     ' time. The UI is pumped every 300 ms so the window stays responsive.
@@ -671,12 +671,12 @@ Partial Public Module UserCode
                             Dim anyActInt As Newtonsoft.Json.Linq.JObject = TryCast(anyOrdGet("result"), Newtonsoft.Json.Linq.JObject)
                             If anyActInt IsNot Nothing Then
                                 Dim anySt As Newtonsoft.Json.Linq.JToken = anyActInt("status")
-                                If anySt IsNot Nothing Then anyStat2 = anySt.ToString.Trim
+                                If anySt IsNot Nothing Then actStatus = anySt.ToString.Trim
                             End If
                         End If
                         ' A round whose request fails keeps the status from the previous round.
-                        If anyStat2 = "ready" Then Exit Do
-                        If anyStat2 = "error" OrElse anyStat2 = "cancelled" Then Exit Do
+                        If actStatus = "ready" Then Exit Do
+                        If actStatus = "error" OrElse actStatus = "cancelled" Then Exit Do
                     Loop
 
                     Dim reportPath As String = ""         ' 发运单
@@ -686,12 +686,12 @@ Partial Public Module UserCode
                     ' Documents are fetched only on "ready". On any other final status the approve
                     ' has already happened, so the orders are still marked shipped below and only
                     ' the download note is added.
-                    If anyStat2 = "ready" Then
+                    If actStatus = "ready" Then
                         Dim clientIdNow As String = CStr(Vars("OZ_ClientId"))
                         Dim apiKeyNow As String = CStr(Vars("OZ_ApiKey"))
                         Dim hostNow As String = CStr(Vars("OZ_Host"))
                         ' 交接单号：在今天的交接单列表里找本配送方式下没取消的那张
-                        Dim anyAct As Long = 0
+                        Dim handoverActId As Long = 0
                         Try
                             Dim lact As New Newtonsoft.Json.Linq.JObject
                             lact("limit") = 20
@@ -716,20 +716,20 @@ Partial Public Module UserCode
                                         If aStt IsNot Nothing Then aStt2 = aStt.ToString.Trim.ToLower
                                         If aMid.ToString.Trim = m2 AndAlso aStt2 <> "cancelled" Then
                                             Dim aActNum As Long = 0
-                                            If Long.TryParse(actId.ToString, aActNum) AndAlso aActNum > 0 Then anyAct = aActNum : Exit For
+                                            If Long.TryParse(actId.ToString, aActNum) AndAlso aActNum > 0 Then handoverActId = aActNum : Exit For
                                         End If
                                     Next
                                 End If
                             End If
                         Catch : End Try
-                        If anyAct > 0 Then resultText.AppendLine("  交接单号：" & anyAct)
+                        If handoverActId > 0 Then resultText.AppendLine("  交接单号：" & handoverActId)
 
                         ' 先外箱标签后发运单；交接单号优先，货件号兜底
                         Dim pDocT(3) As String : Dim pDocI(3) As String : Dim pDocL(3) As String
                         Dim pDocN As Integer = 0
-                        If anyAct > 0 Then pDocT(pDocN) = "/v2/posting/fbs/act/get-container-labels" : pDocI(pDocN) = CStr(anyAct) : pDocL(pDocN) = "箱标" : pDocN += 1
+                        If handoverActId > 0 Then pDocT(pDocN) = "/v2/posting/fbs/act/get-container-labels" : pDocI(pDocN) = CStr(handoverActId) : pDocL(pDocN) = "箱标" : pDocN += 1
                         pDocT(pDocN) = "/v2/posting/fbs/act/get-container-labels" : pDocI(pDocN) = CStr(targetCarriageId) : pDocL(pDocN) = "箱标" : pDocN += 1
-                        If anyAct > 0 Then pDocT(pDocN) = "/v2/posting/fbs/act/get-pdf" : pDocI(pDocN) = CStr(anyAct) : pDocL(pDocN) = "发运单" : pDocN += 1
+                        If handoverActId > 0 Then pDocT(pDocN) = "/v2/posting/fbs/act/get-pdf" : pDocI(pDocN) = CStr(handoverActId) : pDocL(pDocN) = "发运单" : pDocN += 1
                         pDocT(pDocN) = "/v2/posting/fbs/act/get-pdf" : pDocI(pDocN) = CStr(targetCarriageId) : pDocL(pDocN) = "发运单" : pDocN += 1
                         For pKind As Integer = 0 To pDocN - 1
                             ' Once a file of a kind is saved, the remaining slots of that kind are
@@ -819,7 +819,7 @@ Partial Public Module UserCode
                             anyDl &= " 发运单和箱标都没下到，可到平台【发货 → 交接单】手动打印。"
                         End If
                     Else
-                        anyDl &= " 发运单没生成好（状态=" & anyStat2 & "），过几分钟到平台【发货 → 交接单】里还能打印，不影响发运。"
+                        anyDl &= " 发运单没生成好（状态=" & actStatus & "），过几分钟到平台【发货 → 交接单】里还能打印，不影响发运。"
                     End If
 
                     ' docPath 决定「发运单号」列写回哪个 PDF 文件名，箱标优先于发运单
@@ -865,11 +865,11 @@ Partial Public Module UserCode
                     ' One file per carriage is queued for printing: the label if present,
                     ' otherwise the report.
                     If containerTagPath > "" Then
-                        failLabels.Add(containerTagPath)
+                        printQueue.Add(containerTagPath)
                     ElseIf reportPath > "" Then
-                        failLabels.Add(reportPath)
+                        printQueue.Add(reportPath)
                     End If
-                    resultText.AppendLine("  ★ 已发运：" & nums.Count & " 单（货件号 " & targetCarriageId & "，按 " & packageCount & " 个包裹" & If(bCarriageIsNew, "，复用上次未确认的货件", "") & "）")
+                    resultText.AppendLine("  ★ 已发运：" & nums.Count & " 单（货件号 " & targetCarriageId & "，按 " & packageCount & " 个包裹" & If(bCarriageReused, "，复用上次未确认的货件", "") & "）")
                     resultText.AppendLine("     发运单：" & If(reportPath > "", reportPath, "（没下到）"))
                     resultText.AppendLine("     外箱标签：" & If(containerTagPath > "", containerTagPath, "（没有）"))
                     If bShipNo AndAlso docPath > "" Then resultText.AppendLine("     已把「" & System.IO.Path.GetFileName(docPath) & "」写进订单表「发运单号」列（补打箱标就用它）")
@@ -891,7 +891,7 @@ Partial Public Module UserCode
             Vars("OZ_Busy") = False
         End Try
 
-        If failLabels.Count > 0 Then
+        If printQueue.Count > 0 Then
             resultText.AppendLine("") : resultText.AppendLine("---------- 打印外箱标签 ----------")
             ' 找 Edge
             Dim edgeExe As String = ""
@@ -909,8 +909,8 @@ Partial Public Module UserCode
                 Catch : End Try
             End If
             ' 多张外箱标签用 qpdf 合并成一个 PDF 再打印，合并不成就只打第一张
-            Dim printFiles As String = failLabels(0)
-            If failLabels.Count > 1 Then
+            Dim printFiles As String = printQueue(0)
+            If printQueue.Count > 1 Then
                 Try
                     ' Earlier merged files in downDir are deleted so only the current merge
                     ' remains.
@@ -921,7 +921,7 @@ Partial Public Module UserCode
                     Dim mergePath As String = System.IO.Path.Combine(downDir, "箱标合并_" & DateTime.Now.ToString("yyyyMMdd_HHmmss") & ".pdf")
                     ' qpdf is called as "--empty --pages <files> -- <output>", each path quoted.
                     Dim mergeArgs As String = "--empty --pages"
-                    For Each f In failLabels : mergeArgs &= " """ & f & """" : Next
+                    For Each f In printQueue : mergeArgs &= " """ & f & """" : Next
                     mergeArgs &= " -- """ & mergePath & """"
                     Try
                         Dim psmInfo As New ProcessStartInfo
@@ -949,8 +949,8 @@ Partial Public Module UserCode
                     End If
                     ' A merge took place exactly when the chosen file differs from the first
                     ' label.
-                    If printFiles <> failLabels(0) Then
-                        resultText.AppendLine("  已把 " & failLabels.Count & " 张标签合并打开预览：" & System.IO.Path.GetFileName(printFiles))
+                    If printFiles <> printQueue(0) Then
+                        resultText.AppendLine("  已把 " & printQueue.Count & " 张标签合并打开预览：" & System.IO.Path.GetFileName(printFiles))
                     Else
                         resultText.AppendLine("  已打开：" & System.IO.Path.GetFileName(printFiles))
                     End If
@@ -970,8 +970,8 @@ Partial Public Module UserCode
                         System.Threading.Thread.Sleep(100) : Application.DoEvents()
                     Loop
                     Try : SendKeys.SendWait("^p") : Catch : End Try
-                    If printFiles <> failLabels(0) Then
-                        resultText.AppendLine("  已把 " & failLabels.Count & " 张标签合并弹出打印窗口：选好纸张尺寸，一次打印。")
+                    If printFiles <> printQueue(0) Then
+                        resultText.AppendLine("  已把 " & printQueue.Count & " 张标签合并弹出打印窗口：选好纸张尺寸，一次打印。")
                     Else
                         resultText.AppendLine("  已弹出打印窗口：选好纸张尺寸再点【打印】。")
                     End If
@@ -1002,7 +1002,7 @@ Partial Public Module UserCode
                     resultText.AppendLine("  这台电脑上没找到 Edge 和能自动打印的 PDF 软件，已帮你把文件打开，手动点打印即可：")
                     ' Every queued file is opened individually, and the download folder is opened
                     ' in Explorer.
-                    For Each p2 In failLabels
+                    For Each p2 In printQueue
                         Try : Process.Start(p2) : Catch : End Try
                         resultText.AppendLine("   " & System.IO.Path.GetFileName(p2))
                     Next
@@ -1015,7 +1015,7 @@ Partial Public Module UserCode
                         ' SumatraPDF gets all files in one call; the wait is capped at 180
                         ' seconds.
                         pdfArgs.Append("-print-dialog -exit-when-done")
-                        For Each p2 In failLabels : pdfArgs.Append(" """ & p2 & """") : Next
+                        For Each p2 In printQueue : pdfArgs.Append(" """ & p2 & """") : Next
                         Try
                             Dim pInfo3 As New System.Diagnostics.ProcessStartInfo
                             pInfo3.FileName = pdfTool : pInfo3.Arguments = pdfArgs.ToString() : pInfo3.UseShellExecute = False : pInfo3.CreateNoWindow = True
@@ -1027,11 +1027,11 @@ Partial Public Module UserCode
                                     Threading.Thread.Sleep(300) : Application.DoEvents()
                                 Loop
                             End If
-                            resultText.AppendLine("  已弹出打印窗口（共 " & failLabels.Count & " 个文件）：选好纸张尺寸再点【打印】。")
+                            resultText.AppendLine("  已弹出打印窗口（共 " & printQueue.Count & " 个文件）：选好纸张尺寸再点【打印】。")
                         Catch ex As Exception : resultText.AppendLine("  打印出错：" & ex.Message) : End Try
                     Else
                         ' Acrobat Reader / Foxit：/p 命令行参数让阅读器直接打开打印对话框
-                        For Each p2 In failLabels
+                        For Each p2 In printQueue
                             Try
                                 Dim pInfo4 As New System.Diagnostics.ProcessStartInfo
                                 pInfo4.FileName = pdfTool : pInfo4.Arguments = "/p """ & p2 & """" : pInfo4.UseShellExecute = False : pInfo4.CreateNoWindow = True
