@@ -61,7 +61,7 @@ Public Class UpdateFormTests
     <Fact>
     Public Sub ShopsPageShowsItsStripAddCheckSaveAndCancel()
         OpenProject()
-        Foxtable.OO_00oOO._ribbonTabs.Tabs.Select(Function(t) t.Find("AUjvi4ejnn83GYVY9")).First(Function(i) i IsNot Nothing).PerformClick()
+        Foxtable.OO_00oOO._ribbonTabs.Tabs.Select(Function(t) t.Find("ProjectSoftwareVersion")).First(Function(i) i IsNot Nothing).PerformClick()
         Dim f = Upd()
         Dim shops = Tables("店铺管理")
         ClickTab(1)

@@ -27,44 +27,44 @@ Public Module UserCode
     Sub AvWac7l0CkrHaxE6E(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.SameHour()
     End Sub
-    Sub A0V8lPbhu23FkEjY6(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnUnFreeze_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Column.UnFreeze()
     End Sub
     Sub AT178fQjx0DsJ0P3D(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Row.MoveUp()
     End Sub
-    Sub At53nu9ZiZcHozTYG(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub RelationFilter_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.RelationFilter()
     End Sub
-    Sub AYw43FclctZimSQYM(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterByMonth12_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.FilterByMonth(12)
     End Sub
-    Sub Av5DX1dvpbJ0t28kS(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectImport_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.Import()
     End Sub
-    Sub ALY4HKOTHQAgkS6tO(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnAlignCenter_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Column.ChangeTextAlign(Foxtable.TextAlignEnum.Center)
     End Sub
-    Sub Amn8qJetpXIRBesEo(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+    Sub StateFilterAdded_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
         Syscmd.Filter.StateFilter(Foxtable.StateFilterEnum.Added)
     End Sub
-    Sub A7Sb2Fk6O5qwTpXLe(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableQuickMerge_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.QuickMerge()
     End Sub
-    Sub AzcAVvl8eDL7jeB0y(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnAlignRight_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Column.ChangeTextAlign(Foxtable.TextAlignEnum.Right)
     End Sub
-    Sub A8RcjtJYRWTk2Rhkq(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterLess_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.LessThan(False)
     End Sub
-    Sub AmrOpKZpp6h5WJnah(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub EditSerialFill_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Edit.SerialFill()
 
     End Sub
-    Sub APdqU0aFXlkxj5zon(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub OuterTableManager_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.OuterTableManager()
     End Sub
     Sub AT2zGOZSX7aC0nnJX(ByVal e As Foxtable.ContextCommandEventArgs)
@@ -72,7 +72,7 @@ Public Module UserCode
         Syscmd.Filter.FilterByQuarter(2)
 
     End Sub
-    Sub AtESUZ3dtjPSrLHcG(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterNotStartsWith_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.NotStartsWith()
     End Sub
     Sub AI49eQe2Ewc2eSY94(ByVal e As Foxtable.ContextCommandEventArgs)
@@ -80,19 +80,19 @@ Public Module UserCode
         Syscmd.Filter.FilterByQuarter(4)
 
     End Sub
-    Sub AbZdcrC40QwEidokn(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub RowUnLock_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Row.UnLock()
     End Sub
-    Sub AvFdCjK9uxUa3bbdg(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectQuickExport_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.QuickExport()
     End Sub
-    Sub AKR69SKIXmxfExGqj(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnHide_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Column.Hide()
     End Sub
-    Sub Aa1x9F1JplLQ95FHC(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterMoreOrEqual_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.NotLessThan(False)
     End Sub
@@ -102,26 +102,26 @@ Public Module UserCode
 
 
     End Sub
-    Sub AoxzptCCqSCiq5GRH(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub RowLock_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Row.Lock()
     End Sub
-    Sub AJTfmtRkD88MSXKnv(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectHelp_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         ' Help opens from help.chm in the project folder at the index.htm topic, before the app
         ' window is shown.
         Help.ShowHelp(Nothing, OO_00oOO.ProjectPath & "help.chm", HelpNavigator.Topic, "index.htm")
         OO_00oOO.ShowAppWindow("让OZON开店更轻松", 2)
     End Sub
-    Sub A12b5sd594obXB08D(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableLoad_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Table.Load()
     End Sub
-    Sub Ac48L6PEdI7Kqj5tZ(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableMoveRight_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Table.MoveRight()
     End Sub
-    Sub AqWCtpcezndvsSeqH(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub InsertExpressionColumn_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Column.InsertExpressionColumn()
     End Sub
@@ -129,15 +129,15 @@ Public Module UserCode
 
         Syscmd.Filter.NotNull()
     End Sub
-    Sub AZz5mz9iERfzGbsjN(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub EditDelete_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Edit.Delete()
     End Sub
-    Sub A2zLJ15xEzMN0brY0(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterByMonth2_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.FilterByMonth(2)
     End Sub
-    Sub AmPsEVmU9ZCIAd3KI(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub RowDelete_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Row.Delete()
     End Sub
@@ -145,15 +145,15 @@ Public Module UserCode
 
         Syscmd.Filter.SameMinute()
     End Sub
-    Sub AZv8LbsZgJOs9FFh2(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnModify_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Column.Modify()
     End Sub
-    Sub ArbTrZfgIbeANwyYh(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectExportToExcel_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.ExportToExcel()
     End Sub
-    Sub AvHOPtfKTAbRE6cLO(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+    Sub Aggregate_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
 
         ' Raises CurrentCellChanged on the current table so the code that reacts to cell changes
         ' runs again with the new ribbon setting.
@@ -163,7 +163,7 @@ Public Module UserCode
     ''' Relabels the comparison items for date or numeric columns. Other types keep whatever text
     ''' was set before. Needs a current table with a selected column.
     ''' </summary>
-    Sub AZV4PiqANKhMWczsO(ByVal e As Foxtable.RibbonMenuButtonEventArgs)
+    Sub FilterDialog_Opening(ByVal e As Foxtable.RibbonMenuButtonEventArgs)
         Dim table As Table = OO_00oOO.CurrentTable
         Dim menubtn As RibbonMenu.MenuButton = e.MenuButton
         Dim col As Col = table.Cols(table.ColSel)
@@ -185,12 +185,12 @@ Public Module UserCode
     End Sub
 
 
-    Sub AhG9huuBW1YwtAp2Q(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub SortAscending_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Sort.Ascending()
 
     End Sub
-    Sub Ai2gDXUZ85RJ3ZDAx(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub RowAddNews_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Row.AddNews(-1)
     End Sub
@@ -198,7 +198,7 @@ Public Module UserCode
 
         Syscmd.Filter.Between()
     End Sub
-    Sub AS4cd5xJca4oXf5lq(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectBackup_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.Backup("", False)
     End Sub
@@ -207,31 +207,31 @@ Public Module UserCode
         Syscmd.Sort.Descending()
     End Sub
 
-    Sub AguieGWy6L23lAZnb(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnWidth_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Column.Width()
     End Sub
-    Sub ABabeXa5ZiDw2l0nI(ByVal e As Foxtable.RibbonSplitButtonEventArgs)
+    Sub InsertDataColumn_Click(ByVal e As Foxtable.RibbonSplitButtonEventArgs)
 
         Syscmd.Column.InsertDataColumn()
     End Sub
-    Sub AWG0eV0E938f5v6LA(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterFalse_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.FilterBoolean(False)
     End Sub
-    Sub ADc49Yks6KRsBC4lr(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectModifyOuterDataSource_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.ModifyOuterDataSource()
     End Sub
-    Sub ANyVySJm8QP7b5PYy(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterSameWeek_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.SameWeek()
     End Sub
-    Sub Ad4rWDdHqvOq5D4Io(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub RowHeight_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Row.Height()
     End Sub
-    Sub AQ3CQI7ZQbw2EQeiM(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub RowMoveDown_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Row.MoveDown()
     End Sub
@@ -239,11 +239,11 @@ Public Module UserCode
 
         Syscmd.Filter.Unequal(True)
     End Sub
-    Sub AULHTt5PZyUDuRDmu(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableModiStructure_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Table.ModiStructure()
     End Sub
-    Sub AVJoDE6zX2AyGes4e(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectModifyProperty_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.ModifyProperty()
     End Sub
@@ -251,11 +251,11 @@ Public Module UserCode
 
         Syscmd.Filter.SameDay()
     End Sub
-    Sub AzB5kt1KCzKM40kWk(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterExpression_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.Expression()
     End Sub
-    Sub AsLmDMVGMVnr3S19l(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectVersion_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.Version()
     End Sub
@@ -436,26 +436,26 @@ Public Module UserCode
         frmz = OO_00oOO.Forms(lkform)
         OO_00oOO.Functions.Execute("BtnQxsz", frmz)
     End Sub
-    Sub AQShIoBUirbuRv0el(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectNewExcelTemplate_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.NewExcelTemplate()
     End Sub
-    Sub AYwtVcgl9W5dQ6Vt9(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterTrue_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.FilterBoolean(True)
     End Sub
-    Sub AfhOD0ziZF2z87Cds(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub HideSelectedRows_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Row.HideSelectedRows()
     End Sub
-    Sub AJHWZVJOtvF1wkpkl(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnHide2_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Column.Hide()
     End Sub
-    Sub An3mxiBLVedknddAq(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub EditRepeatFill_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Edit.RepeatFill()
     End Sub
-    Sub AJwNCyLWEpu3FnHMl(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableSetLoadTree_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         OO_00oOO.MainTable.SetLoadTree()
     End Sub
@@ -463,11 +463,11 @@ Public Module UserCode
 
         Syscmd.Sort.UnSort()
     End Sub
-    Sub Af2hjLz6IVIisb2Py(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnFreeze_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Column.Freeze()
     End Sub
-    Sub Au0N2UtDdukGkdx7z(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectSetFileWatcher_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.SetFileWatcher()
     End Sub
@@ -475,23 +475,23 @@ Public Module UserCode
 
         Syscmd.Filter.NotLessThan(False)
     End Sub
-    Sub AwPXecCKqW9c5pQ0L(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnUnHide_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Column.UnHide()
     End Sub
-    Sub AQjyIB3oRRMufKFBu(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub RowMoveUp_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Row.MoveUp()
     End Sub
-    Sub AhqyIjGp8ZkgmFGbQ(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterStartsWith_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.StartsWith()
     End Sub
-    Sub AIaXunQm7Ccux8AiY(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnMoveRight_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Column.MoveRight()
     End Sub
-    Sub A7iShSehCDXsTg1AC(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterByQuarter2_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.FilterByQuarter(2)
     End Sub
@@ -499,11 +499,11 @@ Public Module UserCode
 
         Syscmd.Filter.StartsWith()
     End Sub
-    Sub AiWWMZK6o3ryZteBb(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectFunctionManager_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.FunctionManager()
     End Sub
-    Sub Ar6xzeOk145MNDuo2(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub SortDescending_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Sort.Descending()
 
@@ -512,7 +512,7 @@ Public Module UserCode
     ''' The Print and DirectPrint handlers differ only in their two flags. Each does nothing when no
     ''' table is current.
     ''' </summary>
-    Sub A9sPLgE7NLJ3Gl2tI(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TablePrint_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         If OO_00oOO.CurrentTable IsNot Nothing Then
             OO_00oOO.CurrentTable.Print(False, False)
         End If
@@ -520,15 +520,15 @@ Public Module UserCode
     Sub A3BMNjCouXQS6c7NW(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.MoreThan(True)
     End Sub
-    Sub Ax0tGOqFz69Zlz33V(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableCodeReportManager_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Table.CodeReportManager()
     End Sub
-    Sub AFMeE85FnCfd6qxA3(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnEditExpression_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Column.EditExpression()
     End Sub
-    Sub A51256WOfGREVsnSy(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectEditMyTimers_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.EditMyTimers()
     End Sub
@@ -541,19 +541,19 @@ Public Module UserCode
 
         Syscmd.Filter.Contains()
     End Sub
-    Sub AtvIP29e5nys9S6wg(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterLike_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.Like()
     End Sub
-    Sub Avf2cD0UxaOVedc6X(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableQueryManager_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Table.QueryManager()
     End Sub
-    Sub AMkGu7Mbkg3e79XKj(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectInitialize_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.Initialize()
     End Sub
-    Sub AxPKIjS1tSSU25cOY(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableOpenFilterTree_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         OO_00oOO.MainTable.OpenFilterTree()
     End Sub
@@ -561,23 +561,23 @@ Public Module UserCode
 
         Syscmd.Filter.Null()
     End Sub
-    Sub AXJ9XtbrRtVxLOL2B(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterNull_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.Null()
     End Sub
 
-    Sub A9LOz7j57orqxbLIJ(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterShowUniqueValues_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.ShowUnqiueValues()
     End Sub
-    Sub ApBIAWnTw0qKeL7H8(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterDialogNotEqual_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.Unequal(True)
     End Sub
     ''' <summary>
     ''' Makes the state-filter toggles match the current table's StateFilter.
     ''' </summary>
-    Sub APRL0W2AqWwbvuEIs(ByVal e As Foxtable.RibbonMenuButtonEventArgs)
+    Sub StateFilter_Opening(ByVal e As Foxtable.RibbonMenuButtonEventArgs)
         Dim menu As RibbonMenu.MenuButton = e.MenuButton
         Dim state As StateFilterEnum
 
@@ -604,13 +604,13 @@ Public Module UserCode
 
         Syscmd.Filter.UnFilter()
     End Sub
-    Sub AtQzmRFQuQMMseNOi(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableDirectPrint_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         If OO_00oOO.CurrentTable IsNot Nothing Then
             OO_00oOO.CurrentTable.DirectPrint(False, False)
         End If
 
     End Sub
-    Sub ADRro3ZnBCaRN6ZDu(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnUnHide2_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Column.UnHide()
     End Sub
@@ -618,11 +618,11 @@ Public Module UserCode
 
         Syscmd.Filter.EndsWith()
     End Sub
-    Sub Ap2UP8RaRsXWyoqT1(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterNotBetween_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.NotBetween()
     End Sub
-    Sub Ar3GYkzW2u46dk4ol(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectRedirect_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.Redirect()
     End Sub
@@ -636,111 +636,111 @@ Public Module UserCode
 
 
     End Sub
-    Sub AWRH4yWME3gOg1qYl(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectImportFromXML_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.ImportFromXML()
     End Sub
-    Sub AywJEdjkNQulFqRSN(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableMergeFromText_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Table.MergeFromText()
     End Sub
-    Sub AyB1s4ttmtOianOqo(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableSetFunctionColumn_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Table.SetFunctionColumn()
     End Sub
-    Sub ARNBssP81OXFJ804s(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+    Sub TableToggleSortAndFilter_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
 
         Syscmd.Table.ToggleSortAndFilter()
     End Sub
 
-    Sub AUzQ3iKLlc55t7XIi(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableBuildChart_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         OO_00oOO.CurrentTable.BuildChart()
     End Sub
     Sub A8dvc4vKr6V002zmh(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.HideSameValues()
     End Sub
-    Sub AruXkzoJ2HMlloDSF(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterNotLike_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.NotLike()
     End Sub
-    Sub AtwgNkz3s34Zjr7EK(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+    Sub StateFilterUnChanged_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
         Syscmd.Filter.StateFilter(Foxtable.StateFilterEnum.UnChanged)
     End Sub
-    Sub AEs1BqDlU47B5VR6s(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterDialogMoreOrEqual_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.NotLessThan(True)
     End Sub
     Sub AKIgEph9PHw4ncQa5(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Project.ExportToExcel()
     End Sub
-    Sub ANWAlVxXWhk8nctqt(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnDataToExp_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Column.DataToExp()
     End Sub
-    Sub AxlYW3PdVxF1AP9sa(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnDelete_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Column.Delete()
     End Sub
 
-    Sub AnCc9JMD93rUTBVfz(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableDirectPrintPreview_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         If OO_00oOO.CurrentTable IsNot Nothing Then
             OO_00oOO.CurrentTable.DirectPrint(True, False)
         End If
 
     End Sub
-    Sub AiFSW1OttsXVBXpEK(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableExcelReportManager_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Table.ExcelReportManager()
     End Sub
-    Sub AhdLn2IYXewBT79PB(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableToggleSubtotalMode_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.ToggleSubtotalMode()
     End Sub
 
-    Sub AARl7Cy44hXwxMKmT(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableToggleMergeMode_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.ToggleMergeMode()
     End Sub
-    Sub AQVBhGCmCmpP3b1cI(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableModifyUserCellStyle_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.ModifyUserCellStyle()
     End Sub
-    Sub ABbYEvuxtcFDFd5vT(ByVal e As Foxtable.RibbonSplitButtonEventArgs)
+    Sub RowAddNew_Click(ByVal e As Foxtable.RibbonSplitButtonEventArgs)
         Syscmd.Row.AddNew()
     End Sub
-    Sub AyWRMEwYlnDQMm2vY(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectOpenWordTemplate_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.OpenWordTemplate()
     End Sub
 
-    Sub AWXHj5nhrJzUSsVwM(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnFreeze2_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Column.Freeze()
     End Sub
-    Sub AYbZJQm3l22khxZrA(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterByMonth11_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.FilterByMonth(11)
     End Sub
-    Sub AuUx5eC9qfDg8kbA9(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterContains_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.Contains()
     End Sub
-    Sub AvRajSNzCBMm7ALtg(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterDialogLess_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.LessThan(True)
     End Sub
-    Sub AaIRSVCYRhGuvRQTn(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterByMonth3_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.FilterByMonth(3)
     End Sub
-    Sub Ao8YQRfNArg7K1kVf(ByVal e As Foxtable.RibbonGroupEventArgs)
+    Sub LookAndFeel_Click(ByVal e As Foxtable.RibbonGroupEventArgs)
         Syscmd.Table.ModifyLookAndFeel()
     End Sub
-    Sub Am3SxpjjOMF3Srg2M(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableToggleGrandTotal_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.ToggleGrandTotal()
     End Sub
-    Sub AFB2RxkVxpo1UIKKU(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableExportToXML_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Table.ExportToXML()
     End Sub
-    Sub AryENNeoCRZsdYeOG(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterByQuarter1_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.FilterByQuarter(1)
     End Sub
-    Sub AH9wlJCoTRT1oj5I4(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub AddDataColumn_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Column.AddDataColumn()
     End Sub
-    Sub AMDbwZLzXsggRJSWa(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectCompact_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.Compact(True)
     End Sub
-    Sub AwLLCRzSyBxhyqH20(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectQuickImport_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.QuickImport()
     End Sub
     ''' <summary>
@@ -884,70 +884,70 @@ Public Module UserCode
         End If
 
     End Sub
-    Sub ALB7q3thNxzUN9kbS(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub SaveTableView_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.SaveTableView()
     End Sub
-    Sub Af4rPkFHVoR97nzRw(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectEditTree_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.EditTree()
     End Sub
-    Sub AYreMbxvCOHCiH0ig(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub EditCut_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Edit.Cut()
     End Sub
-    Sub ACFNR7s2rZPs9qhZZ(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TablePrintPreview_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         If OO_00oOO.CurrentTable IsNot Nothing Then
             OO_00oOO.CurrentTable.Print(True, False)
         End If
     End Sub
-    Sub ACS9pVClviPFBE8a7(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableWordReportManager_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Table.WordReportManager()
     End Sub
-    Sub AWr6lZAiaCS3NnZ6t(ByVal e As Foxtable.RibbonCheckBoxEventArgs)
+    Sub AggregateCount_Click(ByVal e As Foxtable.RibbonCheckBoxEventArgs)
         OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
     End Sub
-    Sub AS1dTXARXIrSd6RRJ(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub EditCopy_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Edit.Copy()
     End Sub
-    Sub AmoxP6xHnjMQ7XEGE(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub EditClearZero_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Edit.ClearZero()
     End Sub
-    Sub AQp8YhO6YlLEcsZEt(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterUnlockedRows_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.LockStatusFilter(False)
     End Sub
-    Sub ADfydCPMRcEzy40ZQ(ByVal e As Foxtable.RibbonCheckBoxEventArgs)
+    Sub AggregateSum_Click(ByVal e As Foxtable.RibbonCheckBoxEventArgs)
         OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
     End Sub
-    Sub Ajb7xDUEGGbGL5AqQ(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectViewStructure_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.ViewStructure()
 
 
     End Sub
-    Sub ApFZLmjoqTJAI3kSV(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterNotEqual_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.Unequal(False)
     End Sub
-    Sub AMKeDZ1l4xLwrIkdM(ByVal e As Foxtable.RibbonCheckBoxEventArgs)
+    Sub AggregateAverage_Click(ByVal e As Foxtable.RibbonCheckBoxEventArgs)
         OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
     End Sub
-    Sub AJgncRjqUcOu7U0xV(ByVal e As Foxtable.RibbonSplitButtonEventArgs)
+    Sub RowRefresh_Click(ByVal e As Foxtable.RibbonSplitButtonEventArgs)
 
         Syscmd.Row.Refresh()
     End Sub
 
 
-    Sub AZyZzaVVbpaK36HYY(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TablePrintSetting_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         If OO_00oOO.CurrentTable IsNot Nothing Then
             OO_00oOO.CurrentTable.PrintSetting()
         End If
 
     End Sub
-    Sub AwmSYYgtv3iJFnZ6Z(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnModifyProperty_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Column.ModifyProperty()
     End Sub
     Sub A7qVT0yTWCdufWteF(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterByMonth(9)
 
     End Sub
-    Sub A8huCftK6X6MlAgmS(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub RebuildGroupTable_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.RebuildGroupTable()
     End Sub
     ''' <summary>
@@ -969,17 +969,17 @@ Public Module UserCode
             OO_00oOO.ContextMenus.Items("Row").Items("delete").Visible = False
         End If
     End Sub
-    Sub AIvV1I1zazZxILiwT(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterSameMonth_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.SameMonth()
     End Sub
-    Sub AwTN2OWL3RlEBLvMG(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+    Sub StateFilterOriginal_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
         Syscmd.Filter.StateFilter(Foxtable.StateFilterEnum.Original)
     End Sub
     ''' <summary>
     ''' This toggles AllowEdit on the selected column's DataCol. It does nothing with no current
     ''' table or no selected column.
     ''' </summary>
-    Sub A78OiYOAXluGzolou(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnToggleLock_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         If OO_00oOO.CurrentTable IsNot Nothing Then
             If OO_00oOO.CurrentTable.ColSel >= 0 Then
                 Dim col As Col = OO_00oOO.CurrentTable.Cols(OO_00oOO.CurrentTable.ColSel)
@@ -992,18 +992,18 @@ Public Module UserCode
         Syscmd.Filter.SameYear()
 
     End Sub
-    Sub AmJqEHDwPCtOLEzPq(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectNewBlankDatabase_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         OO_00oOO.CreateBlankAccessFile()
 
 
     End Sub
-    Sub A8bQyMnJD7VUaDiTM(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableViewManager_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.TableViewManager()
     End Sub
-    Sub Ag77BBgEdiCaUY8Re(ByVal e As Foxtable.RibbonSplitButtonEventArgs)
+    Sub AddDataColumn2_Click(ByVal e As Foxtable.RibbonSplitButtonEventArgs)
         Syscmd.Column.AddDataColumn()
     End Sub
-    Sub AL5dQ02z0s82FutQy(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterNotEqual2_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.Unequal(False)
 
@@ -1012,7 +1012,7 @@ Public Module UserCode
     ''' Title, menu strip and tab are set again after every Open, so each opening starts on the
     ''' first tab without the menu.
     ''' </summary>
-    Sub AUjvi4ejnn83GYVY9(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectSoftwareVersion_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         OO_00oOO.Forms("update").Open(Int32.MaxValue, Int32.MaxValue)
         OO_00oOO.Forms("update").Text = "软件版本"
         OO_00oOO.Forms("update").Strips("menu").Visible = False
@@ -1024,43 +1024,43 @@ Public Module UserCode
         Syscmd.Filter.FilterByMonth(6)
 
     End Sub
-    Sub A1PfUHbU2QgHHgmhk(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+    Sub ProjectPauseTimers_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
         ' Flips the current pause state of MyTimers rather than copying the toggle's Pressed
         ' value.
         OO_00oOO.MyTimers.Pause = Not OO_00oOO.MyTimers.Pause
     End Sub
-    Sub AzDI03jqiot4Ro4g5(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableOpenLoadTree_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         OO_00oOO.MainTable.OpenLoadTree()
     End Sub
-    Sub AnqdXL1QR7sRnW2c6(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterBetween_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.Between()
     End Sub
-    Sub A0qoAbHLSbpPsykT2(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectExit_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.Exit(False)
     End Sub
-    Sub A4gk28vUXYEMS1AzO(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub HideUnSelectedRows_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Row.HideUnSelectedRows()
     End Sub
-    Sub A11Mot9rb4bTVPF2W(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectToAccess_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.ToAccess()
     End Sub
-    Sub AUPCLyOFuvPNDG6UW(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnMoveLeft_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Column.MoveLeft()
     End Sub
-    Sub ACjnnDsAW8R3wRHUN(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableChangeFont_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.ChangeFont()
     End Sub
-    Sub AesRslMHRNtH2CTnr(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub EditPaste_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Edit.Paste()
     End Sub
-    Sub AhqwGbFE7AmvsJrbQ(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TablePrintSelected_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         If OO_00oOO.CurrentTable IsNot Nothing Then
             OO_00oOO.CurrentTable.Print(False, True)
         End If
 
     End Sub
-    Sub AmdWnTvFB3UMlgCBI(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub AddTemporaryTable_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.AddTemporaryTable()
     End Sub
     ''' <summary>
@@ -1094,23 +1094,23 @@ Public Module UserCode
     Sub ABm5D9EDyGZljLWwp(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.ShowUnqiueValues()
     End Sub
-    Sub ADcXeCbGs6Db9m0VQ(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterLessOrEqual_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.NotMoreThan(False)
     End Sub
 
-    Sub ASoM1haYjrkxfPZHL(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectFormDesigner_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.FormDesigner()
     End Sub
-    Sub APa42KJaQ2wgCk0tL(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+    Sub StateFilterDefault_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
         Syscmd.Filter.StateFilter(StateFilterEnum.Default)
     End Sub
-    Sub AgMriW8FuwfhHzpWn(ByVal e As Foxtable.RibbonCheckBoxEventArgs)
+    Sub AggregateMax_Click(ByVal e As Foxtable.RibbonCheckBoxEventArgs)
         OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
     End Sub
-    Sub AAU2fN5omjR3NceLY(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnAlignLeft_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Column.ChangeTextAlign(Foxtable.TextAlignEnum.Left)
     End Sub
-    Sub A8PR0GexGOG9d9yac(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectSwitchUser_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.SwitchUser()
     End Sub
 
@@ -1124,40 +1124,40 @@ Public Module UserCode
     Sub AEXHRXlKQxC50CSGS(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterByQuarter(1)
     End Sub
-    Sub ACXdR4QHZPF3SO4nS(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterEndsWith_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.EndsWith()
     End Sub
-    Sub ACmE92HNgrKpstFho(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectCommandWindow_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.CommandWindow()
     End Sub
-    Sub A2degX3nAk49h1xNg(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectExcelVBCode_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.ExcelVBCode()
     End Sub
-    Sub AjbxouUp9i5nfCvZs(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableModifyDataRelation_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Table.ModifyDataRelation()
     End Sub
-    Sub Az5lMhCgj57F5Mlk1(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectReference_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.Refrence()
     End Sub
-    Sub AE2D7eT0SVx3K4VC4(ByVal e As Foxtable.RibbonSplitButtonEventArgs)
+    Sub AddTable_Click(ByVal e As Foxtable.RibbonSplitButtonEventArgs)
         ' The split button's main part runs the AddDataTable item's click, so both share one
         ' handler.
         CType(e.SplitButton.Items("AddDataTable"), RibbonMenu.Button).PerformClick()
     End Sub
-    Sub AosNlquf72QWkLbqV(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterByMonth5_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.FilterByMonth(5)
     End Sub
-    Sub AQhUqDlVwzKZPmRGU(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterByMonth8_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.FilterByMonth(8)
     End Sub
-    Sub AIqp95bwdT5gZh8cE(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableMerge_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.Merge()
     End Sub
-    Sub A7vWwwQu0Q724MCa3(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterByQuarter4_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.FilterByQuarter(4)
     End Sub
     Sub AO18Qax5bFr4B131o(ByVal e As Foxtable.ContextCommandEventArgs)
@@ -1178,25 +1178,25 @@ Public Module UserCode
         table.AutoSizeRows(2)
 
     End Sub
-    Sub AgMPvy8IJdJQxadsc(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub PublishProject_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.PublishProject()
     End Sub
 
-    Sub AjdkXMEhYqocWihk0(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterLockedRows_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.LockStatusFilter(True)
     End Sub
-    Sub AO8MXWphxIjwbH6DB(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterByMonth9_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.FilterByMonth(9)
     End Sub
     Sub A1drDYaLZ7xpikayV(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.Equal(False)
     End Sub
-    Sub AhEcPdZk1hfHPzqqo(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterByMonth10_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.FilterByMonth(10)
     End Sub
 
-    Sub ATZziPpdADa4k930i(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+    Sub StateFilterModifiedOriginal_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
         Syscmd.Filter.StateFilter(StateFilterEnum.ModifiedOriginal)
     End Sub
     Sub AWwJi26pTdm5LB6r0(ByVal e As Foxtable.ContextCommandEventArgs)
@@ -1206,19 +1206,19 @@ Public Module UserCode
         Syscmd.Filter.FilterByMonth(10)
     End Sub
 
-    Sub AERUmKROBaGIZwlMQ(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub RowAddNew2_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Row.AddNew()
     End Sub
-    Sub AfRE0ph66T3OC3HIF(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub UnSort_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Sort.UnSort()
     End Sub
-    Sub AQ9DLgEwdPiv27Fig(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectLoad_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.Load()
     End Sub
-    Sub A4VIFKLyXiFOTlYf5(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterDialogMore_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.MoreThan(True)
     End Sub
-    Sub AF9sKayrPaEwIn1PE(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectNewWordTemplate_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.NewWordTemplate()
     End Sub
     Sub ABTjXbTEIMr0peRtj(ByVal e As Foxtable.ContextCommandEventArgs)
@@ -1248,23 +1248,23 @@ Public Module UserCode
             moreOrEqual.Text = "不小于..."
         End If
     End Sub
-    Sub ARUfw1KUyg0o2lWLB(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterNotContains_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.NotContains()
     End Sub
-    Sub AaNCSTIFF7VBqXwTk(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterMore_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.MoreThan(False)
     End Sub
-    Sub AkNdHm86EtRfJHrPV(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectCodingScheme_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         OO_00oOO.Forms("编码方案").Show(Int32.MaxValue, Int32.MaxValue)
     End Sub
-    Sub AAK1sHvWcuo1i5cbG(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectExportToExcel2_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.ExportToExcel()
     End Sub
     ''' <summary>
     ''' Raises DataColChanged for the selected column's DataCol. It does nothing with no current
     ''' table or no selected column.
     ''' </summary>
-    Sub ArDBmzLPHJ63SdVMw(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnRecompute_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         If OO_00oOO.CurrentTable IsNot Nothing Then
             If OO_00oOO.CurrentTable.ColSel >= 0 Then
                 Dim col As Col = OO_00oOO.CurrentTable.Cols(OO_00oOO.CurrentTable.ColSel)
@@ -1277,10 +1277,10 @@ Public Module UserCode
     Sub AzyuvvUKLPyCCgwYi(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterByMonth(7)
     End Sub
-    Sub AX3qDXQDrPkvr5Xef(ByVal e As Foxtable.RibbonCheckBoxEventArgs)
+    Sub AggregateMin_Click(ByVal e As Foxtable.RibbonCheckBoxEventArgs)
         OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
     End Sub
-    Sub AlqGqASPe3ejdT83u(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub RowClone_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Row.Clone()
 
     End Sub
@@ -1292,7 +1292,7 @@ Public Module UserCode
     ''' current row, also hides the True and False filters and the separator. ColSel is used without
     ''' a negative check, so a column must be selected.
     ''' </summary>
-    Sub A6aoGuVGLzR5MsR8w(ByVal e As Foxtable.RibbonMenuButtonEventArgs)
+    Sub FilterByValue_Opening(ByVal e As Foxtable.RibbonMenuButtonEventArgs)
         Dim table As Table = OO_00oOO.CurrentTable
         Dim menubtn As RibbonMenu.MenuButton = e.MenuButton
         Dim col As Col = table.Cols(table.ColSel)
@@ -1409,62 +1409,62 @@ Public Module UserCode
     Sub AtWeriOve2CHFiW83(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Row.Insert()
     End Sub
-    Sub Az7S8DBM50lsVtih7(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub UnFilter_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.UnFilter()
     End Sub
     Sub AnCXdKNGclgaHQvQ3(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.FilterByMonth(1)
     End Sub
-    Sub AfBhIuGyHWrrnR9B4(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub EditFind_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Edit.Find()
     End Sub
-    Sub AWW9dHrmx8J9Vx30K(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterByMonth7_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.FilterByMonth(7)
     End Sub
-    Sub AtLTnZ4jTowSO0zQ1(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub AddExpressionColumn_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Column.AddExpressionColumn()
     End Sub
-    Sub AWtXH2XHvgw6OemzV(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableMergeFromXML_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.MergeFromXML()
     End Sub
 
-    Sub A0ulVZRpIM5570711(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterDialogLessOrEqual_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.NotMoreThan(True)
     End Sub
     Sub ApPHFdX5oxkFSsgcw(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.NotBetween()
     End Sub
-    Sub AHhyeL70MKFZS1vP7(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectVariable_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.Variable()
     End Sub
     Sub A85fnEhJrtbPOqD9c(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.NotStartsWith()
     End Sub
-    Sub AglVo9a7IOzfq0ul0(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableDelete_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.Delete()
     End Sub
-    Sub AaIpHGAosnOhMruZg(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnExpToData_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Column.ExpToData()
     End Sub
-    Sub AaIqh9DqvepPAxL5b(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ModiProjectInfo_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.ModiProjectInfo()
     End Sub
-    Sub AQsbpD0s4c8mVLbJe(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableModifyProperty_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.ModifyProperty()
     End Sub
     Sub AT6wqaP1Vt7U1Xvsy(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.NotLessThan(True)
     End Sub
-    Sub A8PAD7SJijfHNhmk8(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterSameMinute_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.SameMinute()
     End Sub
     Sub AVrXPd6nsJYd6PCJt(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.Equal(False)
 
     End Sub
-    Sub AgccAoItotB3wVpGl(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub InsertDataColumn2_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Column.InsertDataColumn()
     End Sub
 
@@ -1475,20 +1475,20 @@ Public Module UserCode
         Syscmd.Filter.NotLike()
 
     End Sub
-    Sub AxDLtik0wAU1BPSkd(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterAdvanced_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.Advanced()
     End Sub
-    Sub ACtlPA1Ex378LTmyV(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableExportToText_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.ExportToText()
     End Sub
 
-    Sub AwMEmMjgAUcI7HY8F(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterNotNull_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.NotNull()
     End Sub
     Sub Ao5DZqjqmQqUK9lBU(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.Unequal(False)
     End Sub
-    Sub AqOHD1g6gBaqe0Pmi(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableMoveLeft_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.MoveLeft()
     End Sub
     ''' <summary>
@@ -1639,26 +1639,26 @@ Public Module UserCode
         '定义全局变量
         OO_00oOO.Vars.Var("SysUpdateAggregate") = True
     End Sub
-    Sub AYFduLuEUz2rTDVg0(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub RebuildCrossTable_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.RebuildCrossTable()
     End Sub
-    Sub AwQvBleT7duf1WRIB(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+    Sub AggregateStd_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
         OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
     End Sub
-    Sub ASKkvS9QryMDBfKM3(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterHideSameValues_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.HideSameValues()
     End Sub
-    Sub AzXfzui8jSMlmIair(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectUsers_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.Users()
     End Sub
-    Sub AKEPiJ6Xjp4kxXwm8(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub RowInsert_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Row.Insert()
     End Sub
-    Sub Ag7WUy5LScPHZAEYe(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+    Sub AggregateStdPop_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
         OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
 
     End Sub
-    Sub AQ6otLBO0d58eubFb(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+    Sub TableListMode_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
         ' Only a real change marks NeedSaveSetting, so pressing the toggle into its current state
         ' does not flag the table.
         If OO_00oOO.CurrentTable IsNot Nothing AndAlso OO_00oOO.CurrentTable.ListMode <> e.ToggleButton.Pressed Then
@@ -1668,11 +1668,11 @@ Public Module UserCode
         End If
 
     End Sub
-    Sub AqvyNpN6bef9lsNJs(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+    Sub AggregateVar_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
         OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
 
     End Sub
-    Sub Apsi7ExEdshOvL1hr(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterByMonth4_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.FilterByMonth(4)
     End Sub
     Sub AmKRAUO1gLjpqpjRC(ByVal e As Foxtable.ContextCommandEventArgs)
@@ -1681,17 +1681,17 @@ Public Module UserCode
     Sub AwnbFZLuparszwIO1(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterBoolean(True)
     End Sub
-    Sub AVWH355useZOLbZZU(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterValues_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.Values()
     End Sub
-    Sub AK5teJjOxKbq9AUQy(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectImportFromText_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.ImportFromText()
     End Sub
     ''' <summary>
     ''' Same as the other DataColChanged button: it raises the event for the selected column's
     ''' DataCol, and only when a table and a column are selected.
     ''' </summary>
-    Sub ARsUZC4rDXmnD1ALU(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnRecompute2_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         If OO_00oOO.CurrentTable IsNot Nothing Then
             If OO_00oOO.CurrentTable.ColSel >= 0 Then
                 Dim col As Col = OO_00oOO.CurrentTable.Cols(OO_00oOO.CurrentTable.ColSel)
@@ -1701,7 +1701,7 @@ Public Module UserCode
             End If
         End If
     End Sub
-    Sub AYUL4IAoXPnZqpXLM(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterEqual_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.Equal(False)
 
@@ -1711,35 +1711,35 @@ Public Module UserCode
         Syscmd.Filter.SameWeek()
 
     End Sub
-    Sub AYUYYjUgvt9Oyujf8(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectVBCode_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.VBCode()
     End Sub
-    Sub ACUjfYMuBav7dxz3E(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterDialogEqual_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.Equal(True)
     End Sub
-    Sub ADfXH3DwJKXHRtLpN(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectDesignRibbonMenu_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.DesignRibbonMenu()
     End Sub
-    Sub Aoxqdhk5Cu8B7vLeQ(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterSameHour_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.SameHour()
     End Sub
-    Sub AHfKk2XfFCAQBNIAV(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+    Sub StateFilterModified_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
 
         Syscmd.Filter.StateFilter(Foxtable.StateFilterEnum.Modified)
     End Sub
-    Sub ASACF4yO4l7Ciovej(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectSetDeviceWatcher_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Project.SetDeviceWatcher()
     End Sub
-    Sub A0ajXhahfLo0IrlwR(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub EditSymbol_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Edit.Symbol()
     End Sub
-    Sub AJRc3h0tnpDmfH2If(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterSameDay_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.SameDay()
     End Sub
@@ -1747,7 +1747,7 @@ Public Module UserCode
 
         Syscmd.Filter.ShowRedundantValues()
     End Sub
-    Sub AnNZzFhB2E74CvR0L(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub EditReject_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Edit.Reject()
     End Sub
@@ -2013,7 +2013,7 @@ Public Module UserCode
     ''' All tables are refreshed so grids already on screen repaint with or without the
     ''' modified-cell marks.
     ''' </summary>
-    Sub A8r3u7cuz2BVT3Ab6(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+    Sub ProjectMarkModifiedCells_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
         OO_00oOO.MarkModifedCell = e.ToggleButton.Pressed
         Dim table As Table
         For Each table In OO_00oOO.Tables
@@ -2021,30 +2021,30 @@ Public Module UserCode
         Next
 
     End Sub
-    Sub Asr2YRKCXaN5cx6Xf(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub EditReplace_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Edit.Replace()
     End Sub
     Sub Aj8DVz49USxLIRswJ(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterByMonth(5)
     End Sub
-    Sub AwjQalWpmOyAbvQeS(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableModifyLookAndFeel_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.ModifyLookAndFeel()
     End Sub
 
 
-    Sub AkeeWYH3r8fo9NGb3(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
+    Sub AggregateVarPop_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
         OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
     End Sub
     Sub AxQtbYxA3VSJX4WO5(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.Values()
     End Sub
-    Sub AM9KmZ7T3VB8vL2Mw(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableRecycle_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.Recyle()
     End Sub
     Sub ADjMm81HKRS0mrMxa(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Row.MoveDown()
     End Sub
-    Sub A21zBDxcyewHyg7ap(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterNotEndsWith_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.NotEndsWith()
     End Sub
@@ -2052,26 +2052,26 @@ Public Module UserCode
         Syscmd.Filter.FilterByMonth(2)
     End Sub
 
-    Sub A11VFUHZ348oVeZoY(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterSameQuarter_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.SameQuarter()
     End Sub
-    Sub AHWusfjgfDc8C5RU0(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectBarCode_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.BarCode()
     End Sub
-    Sub AiNJjwoajRnI3IEtq(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ColumnUnFreeze2_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Column.UnFreeze()
     End Sub
-    Sub AtgEcpdCGVmcd3S7f(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub RowLoad_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Row.Load()
     End Sub
-    Sub AqL6R69BARn1I50BY(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectOpenExcelTemplate_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.OpenExcelTemplate()
     End Sub
     Sub ASlOUVzKe87Rabucd(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterByMonth(4)
     End Sub
-    Sub Aw3TeVOPx9wmMCVrE(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterShowSameValues_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.ShowSameValues()
     End Sub
     Sub AkeduR7pcrZj0GZKe(ByVal e As Foxtable.ContextCommandEventArgs)
@@ -2081,18 +2081,18 @@ Public Module UserCode
     ''' <summary>
     ''' Toggles AllowEdit on the whole DataTable behind the current table, not only on this view.
     ''' </summary>
-    Sub Asb5AquApq07ynkx8(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableToggleLock_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         If OO_00oOO.CurrentTable IsNot Nothing Then
             OO_00oOO.CurrentTable.DataTable.AllowEdit = Not OO_00oOO.CurrentTable.DataTable.AllowEdit
         End If
     End Sub
-    Sub AxFU6B2pppjAVlbJ1(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectExecuteSQL_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.ExecuteSQL()
     End Sub
-    Sub AuSMwlh282xbASvEb(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub AddDataTable_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.AddDataTable()
     End Sub
-    Sub AUctgV3qFHi03apWH(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterByMonth6_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.FilterByMonth(6)
     End Sub
@@ -2104,7 +2104,7 @@ Public Module UserCode
     Sub AVhyPwe7RKNeO6trx(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.SetUKey()
     End Sub
-    Sub AXrYINlTlVjj1TiM6(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableDirectPrintSelected_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         If OO_00oOO.CurrentTable IsNot Nothing Then
             OO_00oOO.CurrentTable.DirectPrint(False, True)
         End If
@@ -2149,25 +2149,25 @@ Public Module UserCode
 
         Syscmd.Filter.SameQuarter()
     End Sub
-    Sub AJ5SPhVm0jbV3SEQn(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableRename_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.Rename()
     End Sub
-    Sub AhbKQsmlkqe4uwCL8(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub ProjectViewCode_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.ViewCode()
     End Sub
-    Sub A2Bh8hx0bplEwYFol(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterShowRedundantValues_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.ShowRedundantValues()
     End Sub
-    Sub ApRSdySODsBrDP933(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterEqual2_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.Equal(False)
     End Sub
-    Sub AUd5Fa9jxaXfiz0WR(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableSetFilterTree_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         OO_00oOO.MainTable.SetFilterTree()
     End Sub
-    Sub APMC1GtM1cczVLlKq(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterByMonth1_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.FilterByMonth(1)
     End Sub
-    Sub A3KG4x6PNK5uaNriT(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub TableCopy_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.Copy()
     End Sub
     Sub AcBWp50L54j8t3NvF(ByVal e As Foxtable.ContextCommandEventArgs)
@@ -2178,7 +2178,7 @@ Public Module UserCode
 
         Syscmd.Row.Delete()
     End Sub
-    Sub ATgb755byRdFnSaEG(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterByQuarter3_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.FilterByQuarter(3)
     End Sub
@@ -2194,7 +2194,7 @@ Public Module UserCode
 
         Syscmd.Filter.FilterBoolean(False)
     End Sub
-    Sub AzcgoudADgFObQY3R(ByVal e As Foxtable.RibbonButtonEventArgs)
+    Sub FilterSameYear_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.SameYear()
     End Sub
