@@ -121,7 +121,7 @@ Public Class RibbonTests
         Assert.True(menu.Visible)
         Assert.Equal(1, t.Position)
         menu.DrawToBitmap(New Bitmap(menu.Width, menu.Height), New Drawing.Rectangle(0, 0, menu.Width, menu.Height))
-        cell.Items("AM3Jp99shiaxCU2JO").Base.PerformClick()
+        cell.Items("CellMenuUnFilter").Base.PerformClick()
         Assert.Equal("Filter.UnFilter()", Syscmd.Log.Last())
         Assert.False(menu.Visible)
     End Sub

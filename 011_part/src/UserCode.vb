@@ -14,7 +14,7 @@ Public Module UserCode
     ''' Range menu opening. Fill commands show only while the current table allows editing. A
     ''' current table must exist.
     ''' </summary>
-    Sub AgPKpnZYpTfodbuPl(ByVal e As Foxtable.ContextMenuEventArgs)
+    Sub RangeMenu_Opening(ByVal e As Foxtable.ContextMenuEventArgs)
         If OO_00oOO.CurrentTable.AllowEdit Then
             OO_00oOO.ContextMenus.Items("Range").Items("SerialFill").Visible = True
             OO_00oOO.ContextMenus.Items("Range").Items("RepeatFill1").Visible = True
@@ -24,13 +24,13 @@ Public Module UserCode
         End If
     End Sub
 
-    Sub AvWac7l0CkrHaxE6E(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterSameHour_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.SameHour()
     End Sub
     Sub ColumnUnFreeze_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Column.UnFreeze()
     End Sub
-    Sub AT178fQjx0DsJ0P3D(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub RowMenuMoveUp_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Row.MoveUp()
     End Sub
     Sub RelationFilter_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
@@ -67,7 +67,7 @@ Public Module UserCode
     Sub OuterTableManager_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.OuterTableManager()
     End Sub
-    Sub AT2zGOZSX7aC0nnJX(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterByQuarter2_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.FilterByQuarter(2)
 
@@ -75,7 +75,7 @@ Public Module UserCode
     Sub FilterNotStartsWith_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.NotStartsWith()
     End Sub
-    Sub AI49eQe2Ewc2eSY94(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterByQuarter4_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.FilterByQuarter(4)
 
@@ -96,7 +96,7 @@ Public Module UserCode
 
         Syscmd.Filter.NotLessThan(False)
     End Sub
-    Sub AfJeWHg4YAauQfhTb(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterByMonth3_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.FilterByMonth(3)
 
@@ -125,7 +125,7 @@ Public Module UserCode
 
         Syscmd.Column.InsertExpressionColumn()
     End Sub
-    Sub AR7s9ZbuKkE8o3gNX(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterNotNull_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.NotNull()
     End Sub
@@ -141,7 +141,7 @@ Public Module UserCode
 
         Syscmd.Row.Delete()
     End Sub
-    Sub AcaHrQhI00LxCHphw(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterSameMinute_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.SameMinute()
     End Sub
@@ -194,7 +194,7 @@ Public Module UserCode
 
         Syscmd.Row.AddNews(-1)
     End Sub
-    Sub AF2TwB0bE87WqkUjN(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterBetween_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.Between()
     End Sub
@@ -202,7 +202,7 @@ Public Module UserCode
 
         Syscmd.Project.Backup("", False)
     End Sub
-    Sub Awe2xMkb3kby7dqio(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub RangeMenuSortDescending_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Sort.Descending()
     End Sub
@@ -235,7 +235,7 @@ Public Module UserCode
 
         Syscmd.Row.MoveDown()
     End Sub
-    Sub AekcmD89JPJYGQvZV(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterDialogNotEqual_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.Unequal(True)
     End Sub
@@ -247,7 +247,7 @@ Public Module UserCode
 
         Syscmd.Project.ModifyProperty()
     End Sub
-    Sub A4Yn0zXcAKAyPFTJ9(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterSameDay_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.SameDay()
     End Sub
@@ -259,7 +259,7 @@ Public Module UserCode
 
         Syscmd.Project.Version()
     End Sub
-    Sub AQyV6HWTSPfglAS6W(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterDialogEqual_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.Equal(True)
 
@@ -268,7 +268,7 @@ Public Module UserCode
     ''' Opens the upstream source document of the current row, chosen by the row's soutype. Its key
     ''' is the code in soucode.
     ''' </summary>
-    Sub AcFqWSfNgOIlDWWwD(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuOpenUpstreamBill_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Dim idstr As String, cbupdate As String, vnd As Foxtable.DataRow
 
         Dim lkform As String, fldtab As String, souid As String, soucode As String '联查的页面名称， 联查的字段名称，主体表名称 ，来源表名称
@@ -459,7 +459,7 @@ Public Module UserCode
 
         OO_00oOO.MainTable.SetLoadTree()
     End Sub
-    Sub AZiZkK3UMuR9e6Fgq(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub RangeMenuUnSort_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Sort.UnSort()
     End Sub
@@ -471,7 +471,7 @@ Public Module UserCode
 
         Syscmd.Project.SetFileWatcher()
     End Sub
-    Sub A5H6cv13udSVd8WkA(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterMoreOrEqual_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.NotLessThan(False)
     End Sub
@@ -495,7 +495,7 @@ Public Module UserCode
 
         Syscmd.Filter.FilterByQuarter(2)
     End Sub
-    Sub AHISfecEM73lItrDP(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterStartsWith_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.StartsWith()
     End Sub
@@ -517,7 +517,7 @@ Public Module UserCode
             OO_00oOO.CurrentTable.Print(False, False)
         End If
     End Sub
-    Sub A3BMNjCouXQS6c7NW(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterDialogMore_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.MoreThan(True)
     End Sub
     Sub TableCodeReportManager_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
@@ -532,12 +532,12 @@ Public Module UserCode
 
         Syscmd.Project.EditMyTimers()
     End Sub
-    Sub Aairy50Mz25vxBur4(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub RowMenuClone_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Row.Clone()
     End Sub
 
-    Sub Ag0dadte8bCBpbGaP(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterContains_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.Contains()
     End Sub
@@ -557,7 +557,7 @@ Public Module UserCode
 
         OO_00oOO.MainTable.OpenFilterTree()
     End Sub
-    Sub ASVPKkBSprkFoUFNQ(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterNull_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.Null()
     End Sub
@@ -596,11 +596,11 @@ Public Module UserCode
         CType(menu.Items("ModifiedOriginal"), RibbonMenu.ToggleButton).Pressed = state = StateFilterEnum.ModifiedOriginal
         CType(menu.Items("Default"), RibbonMenu.ToggleButton).Pressed = state = StateFilterEnum.Default
     End Sub
-    Sub AZwPq3alvdWUsGQ80(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterNotEqual_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.Unequal(False)
     End Sub
-    Sub AM3Jp99shiaxCU2JO(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuUnFilter_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.UnFilter()
     End Sub
@@ -614,7 +614,7 @@ Public Module UserCode
 
         Syscmd.Column.UnHide()
     End Sub
-    Sub AVWi5CdmvpKtCJMF0(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterEndsWith_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.EndsWith()
     End Sub
@@ -626,11 +626,11 @@ Public Module UserCode
 
         Syscmd.Project.Redirect()
     End Sub
-    Sub AIQynHCjjWSRCEsFn(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub RangeMenuSerialFill_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Edit.SerialFill()
     End Sub
-    Sub A3Rqvmr4i6gQleApt(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterByMonth12_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.FilterByMonth(12)
 
@@ -657,7 +657,7 @@ Public Module UserCode
 
         OO_00oOO.CurrentTable.BuildChart()
     End Sub
-    Sub A8dvc4vKr6V002zmh(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterHideSameValues_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.HideSameValues()
     End Sub
     Sub FilterNotLike_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
@@ -669,7 +669,7 @@ Public Module UserCode
     Sub FilterDialogMoreOrEqual_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.NotLessThan(True)
     End Sub
-    Sub AKIgEph9PHw4ncQa5(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuExportToExcel_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Project.ExportToExcel()
     End Sub
     Sub ColumnDataToExp_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
@@ -747,7 +747,7 @@ Public Module UserCode
     ''' Sets up the cell filter context menu for the selected column's type and the current cell's
     ''' value. It does nothing when no column is selected.
     ''' </summary>
-    Sub AB4B12OOYeh0IYWTA(ByVal e As ContextCommandMenuEventArgs)
+    Sub CellMenuFilter_Opening(ByVal e As ContextCommandMenuEventArgs)
         Dim table As Table = OO_00oOO.CurrentTable
         If table.ColSel < 0 Then Exit Sub
         Dim menu As RibbonMenu.ContextCommandMenu = e.CommandMenu
@@ -943,7 +943,7 @@ Public Module UserCode
     Sub ColumnModifyProperty_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Column.ModifyProperty()
     End Sub
-    Sub A7qVT0yTWCdufWteF(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterByMonth9_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterByMonth(9)
 
     End Sub
@@ -954,7 +954,7 @@ Public Module UserCode
     ''' Row menu opening. Insert, Clone, MoveUp and MoveDown follow AllowEdit. The delete item is
     ''' hidden in both cases.
     ''' </summary>
-    Sub A3ZFrg8mrZ6pXYv1y(ByVal e As Foxtable.ContextMenuEventArgs)
+    Sub RowMenu_Opening(ByVal e As Foxtable.ContextMenuEventArgs)
         If OO_00oOO.CurrentTable.AllowEdit Then
             OO_00oOO.ContextMenus.Items("Row").Items("Insert").Visible = True
             OO_00oOO.ContextMenus.Items("Row").Items("Clone").Visible = True
@@ -988,7 +988,7 @@ Public Module UserCode
             End If
         End If
     End Sub
-    Sub AWpk1RG9KwaI6q4TG(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterSameYear_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.SameYear()
 
     End Sub
@@ -1020,7 +1020,7 @@ Public Module UserCode
         tab.SelectedIndex = 0
 
     End Sub
-    Sub AEtDNw7SlplE7nSTj(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterByMonth6_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterByMonth(6)
 
     End Sub
@@ -1067,7 +1067,7 @@ Public Module UserCode
     ''' Opens the material card for the current row. Only columns named exactly matecode or 物料编码
     ''' count. If a table has both, the form is loaded twice and the second code wins.
     ''' </summary>
-    Sub A8f4JNkYv713LRUgH(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuOpenMaterial_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Dim tb As Foxtable.Table = OO_00oOO.CurrentTable
 
         OO_00oOO.Functions.Execute("Loadtab", "sy_cinvtype")
@@ -1091,7 +1091,7 @@ Public Module UserCode
             End If
         Next
     End Sub
-    Sub ABm5D9EDyGZljLWwp(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterShowUniqueValues_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.ShowUnqiueValues()
     End Sub
     Sub FilterLessOrEqual_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
@@ -1114,14 +1114,14 @@ Public Module UserCode
         Syscmd.Project.SwitchUser()
     End Sub
 
-    Sub Ak2KjNq6lqv3CslXB(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterNotEndsWith_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.NotEndsWith()
     End Sub
-    Sub AC9EO6qLBs1iwoY3F(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub RangeMenuSortAscending_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Sort.Ascending()
     End Sub
-    Sub AEXHRXlKQxC50CSGS(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterByQuarter1_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterByQuarter(1)
     End Sub
     Sub FilterEndsWith_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
@@ -1160,18 +1160,18 @@ Public Module UserCode
     Sub FilterByQuarter4_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.FilterByQuarter(4)
     End Sub
-    Sub AO18Qax5bFr4B131o(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterByMonth11_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterByMonth(11)
 
     End Sub
-    Sub AtIDae6VhD4MEJzej(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterByMonth8_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterByMonth(8)
     End Sub
-    Sub AGTxTIpnrRn262t9o(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub RangeMenuReplace_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Edit.Replace()
 
     End Sub
-    Sub AbSHGqka8wI1a2076(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub RangeMenuWordWrap_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Dim table As Table = OO_00oOO.CurrentTable
         ' Word wrap is set before AutoSizeRows so row heights are measured on the wrapped text.
         table.CellStyles.Normal.WordWrap = True
@@ -1189,7 +1189,7 @@ Public Module UserCode
     Sub FilterByMonth9_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.FilterByMonth(9)
     End Sub
-    Sub A1drDYaLZ7xpikayV(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterEqual_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.Equal(False)
     End Sub
     Sub FilterByMonth10_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
@@ -1199,10 +1199,10 @@ Public Module UserCode
     Sub StateFilterModifiedOriginal_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
         Syscmd.Filter.StateFilter(StateFilterEnum.ModifiedOriginal)
     End Sub
-    Sub AWwJi26pTdm5LB6r0(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterMore_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.MoreThan(False)
     End Sub
-    Sub AhqyUJPULD7ouLsdP(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterByMonth10_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterByMonth(10)
     End Sub
 
@@ -1221,14 +1221,14 @@ Public Module UserCode
     Sub ProjectNewWordTemplate_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.NewWordTemplate()
     End Sub
-    Sub ABTjXbTEIMr0peRtj(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterDialogLessOrEqual_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.NotMoreThan(True)
     End Sub
     ''' <summary>
     ''' Same relabelling as the ribbon version, for the context command menu. It needs a selected
     ''' column, since ColSel is not checked.
     ''' </summary>
-    Sub AKc4LpQfldfww79yV(ByVal e As Foxtable.ContextCommandMenuEventArgs)
+    Sub CellMenuFilterDialog_Opening(ByVal e As Foxtable.ContextCommandMenuEventArgs)
         Dim table As Table = OO_00oOO.CurrentTable
         Dim menu As RibbonMenu.ContextCommandMenu = e.CommandMenu
         Dim col As Col = table.Cols(table.ColSel)
@@ -1274,7 +1274,7 @@ Public Module UserCode
             End If
         End If
     End Sub
-    Sub AzyuvvUKLPyCCgwYi(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterByMonth7_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterByMonth(7)
     End Sub
     Sub AggregateMin_Click(ByVal e As Foxtable.RibbonCheckBoxEventArgs)
@@ -1284,7 +1284,7 @@ Public Module UserCode
         Syscmd.Row.Clone()
 
     End Sub
-    Sub A9REvpEQF62g7EwVT(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterNotContains_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.NotContains()
     End Sub
     ''' <summary>
@@ -1403,16 +1403,16 @@ Public Module UserCode
             End If
         End If
     End Sub
-    Sub AXHqklwOBbTGlJ25r(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterShowSameValues_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.ShowSameValues()
     End Sub
-    Sub AtWeriOve2CHFiW83(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub RowMenuInsert_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Row.Insert()
     End Sub
     Sub UnFilter_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.UnFilter()
     End Sub
-    Sub AnCXdKNGclgaHQvQ3(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterByMonth1_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.FilterByMonth(1)
     End Sub
@@ -1432,13 +1432,13 @@ Public Module UserCode
     Sub FilterDialogLessOrEqual_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.NotMoreThan(True)
     End Sub
-    Sub ApPHFdX5oxkFSsgcw(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterNotBetween_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.NotBetween()
     End Sub
     Sub ProjectVariable_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.Variable()
     End Sub
-    Sub A85fnEhJrtbPOqD9c(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterNotStartsWith_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.NotStartsWith()
     End Sub
@@ -1454,13 +1454,13 @@ Public Module UserCode
     Sub TableModifyProperty_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.ModifyProperty()
     End Sub
-    Sub AT6wqaP1Vt7U1Xvsy(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterDialogMoreOrEqual_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.NotLessThan(True)
     End Sub
     Sub FilterSameMinute_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.SameMinute()
     End Sub
-    Sub AVrXPd6nsJYd6PCJt(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterEqual2_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.Equal(False)
 
     End Sub
@@ -1470,7 +1470,7 @@ Public Module UserCode
 
 
 
-    Sub AzNU422tA1KAOYYhw(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterNotLike_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.NotLike()
 
@@ -1485,7 +1485,7 @@ Public Module UserCode
     Sub FilterNotNull_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.NotNull()
     End Sub
-    Sub Ao5DZqjqmQqUK9lBU(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterNotEqual2_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.Unequal(False)
     End Sub
     Sub TableMoveLeft_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
@@ -1675,10 +1675,10 @@ Public Module UserCode
     Sub FilterByMonth4_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.FilterByMonth(4)
     End Sub
-    Sub AmKRAUO1gLjpqpjRC(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterLess_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.LessThan(False)
     End Sub
-    Sub AwnbFZLuparszwIO1(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterTrue_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterBoolean(True)
     End Sub
     Sub FilterValues_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
@@ -1706,7 +1706,7 @@ Public Module UserCode
         Syscmd.Filter.Equal(False)
 
     End Sub
-    Sub Ab1EUe9DTman82el1(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterSameWeek_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.SameWeek()
 
@@ -1743,7 +1743,7 @@ Public Module UserCode
 
         Syscmd.Filter.SameDay()
     End Sub
-    Sub A4hLCJvHfYtLlc4D3(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterShowRedundantValues_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.ShowRedundantValues()
     End Sub
@@ -1756,7 +1756,7 @@ Public Module UserCode
     ''' form "header.detail", picks the form to open (lkform), its header table (fldtab) and its
     ''' detail table (srtab). Names not listed get a message and nothing is opened.
     ''' </summary>
-    Sub ASTvDcc2zVFdl4uPP(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuOpenDownstreamBill_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Dim vnd As Foxtable.DataRow
         Dim cmd As Foxtable.SQLCommand, cmd1 As Foxtable.SQLCommand, cmd2 As Foxtable.SQLCommand, cmd3 As Foxtable.SQLCommand
         Dim lkform As String, fldtab As String, souid1 As String '联查的页面名称， 联查的字段名称，主体表名称
@@ -2024,7 +2024,7 @@ Public Module UserCode
     Sub EditReplace_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Edit.Replace()
     End Sub
-    Sub Aj8DVz49USxLIRswJ(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterByMonth5_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterByMonth(5)
     End Sub
     Sub TableModifyLookAndFeel_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
@@ -2035,20 +2035,20 @@ Public Module UserCode
     Sub AggregateVarPop_Click(ByVal e As Foxtable.RibbonToggleButtonEventArgs)
         OO_00oOO.RaiseSystemEvent(OO_00oOO.CurrentTable, SystemEventTypeEnum.CurrentCellChanged)
     End Sub
-    Sub AxQtbYxA3VSJX4WO5(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterValues_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.Values()
     End Sub
     Sub TableRecycle_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.Recyle()
     End Sub
-    Sub ADjMm81HKRS0mrMxa(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub RowMenuMoveDown_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Row.MoveDown()
     End Sub
     Sub FilterNotEndsWith_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
 
         Syscmd.Filter.NotEndsWith()
     End Sub
-    Sub AhEbcLHMb0RjZ2RRh(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterByMonth2_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterByMonth(2)
     End Sub
 
@@ -2068,13 +2068,13 @@ Public Module UserCode
     Sub ProjectOpenExcelTemplate_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.OpenExcelTemplate()
     End Sub
-    Sub ASlOUVzKe87Rabucd(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterByMonth4_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.FilterByMonth(4)
     End Sub
     Sub FilterShowSameValues_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Filter.ShowSameValues()
     End Sub
-    Sub AkeduR7pcrZj0GZKe(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterLessOrEqual_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.NotMoreThan(False)
     End Sub
 
@@ -2096,7 +2096,7 @@ Public Module UserCode
 
         Syscmd.Filter.FilterByMonth(6)
     End Sub
-    Sub A9xEO3K5cKPs7pLkQ(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterByQuarter3_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.FilterByQuarter(3)
     End Sub
@@ -2113,7 +2113,7 @@ Public Module UserCode
     ''' Cell menu opening. The three items are hidden first, then shown per table, so nothing is
     ''' left over from the previous table.
     ''' </summary>
-    Sub AZX24oeZHLOwub483(ByVal e As Foxtable.ContextMenuEventArgs)
+    Sub CellMenu_Opening(ByVal e As Foxtable.ContextMenuEventArgs)
         OO_00oOO.ContextMenus.Items("Cell").Items("lcywbill").Visible = False
         OO_00oOO.ContextMenus.Items("Cell").Items("lczxbill").Visible = False
         OO_00oOO.ContextMenus.Items("Cell").Items("openmate").Visible = False
@@ -2126,7 +2126,7 @@ Public Module UserCode
                 OO_00oOO.ContextMenus.Items("Cell").Items("openmate").Visible = True
             End If
         Next
-        ' The tables that show lczxbill are the same fourteen that ASTvDcc2zVFdl4uPP has branches
+        ' The tables that show lczxbill are the same fourteen that CellMenuOpenDownstreamBill_Click has branches
         ' for. Keep both lists in step. The st_crk tables show only lcywbill.
         If tb.Name = "sa_sod.sa_sods" Or tb.Name = "sa_fhd.sa_fhds" Or tb.Name = "pu_pod.pu_pods" Or tb.Name = "pu_wod.pu_wods" _
                 Or tb.Name = "mc_mod.mc_mods" Or tb.Name = "qm_shd.qm_shds" Or tb.Name = "qm_mobjd.qm_mobjds" Then
@@ -2141,11 +2141,11 @@ Public Module UserCode
 
     End Sub
 
-    Sub AwqzRElKjGTFn0V5g(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub RangeMenuRepeatFill_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Edit.RepeatFill()
     End Sub
-    Sub At7M38cYEWOKc5ipf(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterSameQuarter_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.SameQuarter()
     End Sub
@@ -2170,11 +2170,11 @@ Public Module UserCode
     Sub TableCopy_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Table.Copy()
     End Sub
-    Sub AcBWp50L54j8t3NvF(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterLike_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.Like()
     End Sub
 
-    Sub Aw0S13ZYiFA2z5WEr(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub RowMenuDelete_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Row.Delete()
     End Sub
@@ -2182,15 +2182,15 @@ Public Module UserCode
 
         Syscmd.Filter.FilterByQuarter(3)
     End Sub
-    Sub Am63JdnL4ZxYbC7R5(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterDialogLess_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.LessThan(True)
     End Sub
 
-    Sub A6wxYF3dx2TlLVg5x(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterSameMonth_Click(ByVal e As Foxtable.ContextCommandEventArgs)
         Syscmd.Filter.SameMonth()
     End Sub
-    Sub ADLqU9kE5gEPjhC8U(ByVal e As Foxtable.ContextCommandEventArgs)
+    Sub CellMenuFilterFalse_Click(ByVal e As Foxtable.ContextCommandEventArgs)
 
         Syscmd.Filter.FilterBoolean(False)
     End Sub
