@@ -1494,7 +1494,7 @@ Public Module UserCode
     ''' <summary>
     ''' 更新状态栏信息
     ''' </summary>
-    Sub AugGTbz9qun1F5hl9()
+    Sub Idle()
         If OO_00oOO.CurrentTable Is Nothing Then Exit Sub
 
         ' 记录表变量
@@ -1596,7 +1596,7 @@ Public Module UserCode
     End Sub
 
     '设置定时刷新标志(该事件在单元格文本改变时触发，此时还不能更新统计值)
-    Sub A0R8veOoqKtsESHTW()
+    Sub CellTextChanged()
         OO_00oOO.Vars.Var("SysUpdateAggregate") = True
 
     End Sub
@@ -1605,7 +1605,7 @@ Public Module UserCode
     ''' Selection handler for the status bar totals. It clears Message3 and the flag first, so every
     ''' early return leaves the status bar blank with nothing pending.
     ''' </summary>
-    Sub AbeaMMRNWWwcstH9j(ByVal e As Foxtable.TableEventArgs)
+    Sub SelectionChanged(ByVal e As Foxtable.TableEventArgs)
         Foxtable.RibbonMenu.StatusBar.Message3 = ""
         OO_00oOO.Vars.Var("SysUpdateAggregate") = False
 
