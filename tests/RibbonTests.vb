@@ -3,7 +3,7 @@ Imports System.Text.RegularExpressions
 Imports Xunit
 Imports Foxtable.RibbonMenu
 
-''' <summary>Step 5: the ribbon, context menus, status bar and table-wide events of part 011.</summary>
+''' <summary>The ribbon, context menus, status bar and table-wide events of part 011.</summary>
 Public Class RibbonTests
 
     ''' <summary>A ribbon item by name, from any tab.</summary>

@@ -269,12 +269,11 @@ Public Module UserCode
     ''' is the code in soucode.
     ''' </summary>
     Sub CellMenuOpenUpstreamBill_Click(ByVal e As Foxtable.ContextCommandEventArgs)
-        Dim idstr As String, cbupdate As String, vnd As Foxtable.DataRow
+        Dim idstr As String, cbupdate As String, menuRow As Foxtable.DataRow
 
         Dim lkform As String, fldtab As String, souid As String, soucode As String '联查的页面名称， 联查的字段名称，主体表名称 ，来源表名称
         Dim srtab As String                                                                         '联查操作后,要加载剩余排序的重建表
         Dim loadtabname As String, fcontent As String
-        Dim frmz As Foxtable.WinForm.Form
         Dim tb As Foxtable.Table = OO_00oOO.CurrentTable
 
         ' Rows with no souid, and rows from xx_jhbusiness, stop with a message before any form or
@@ -386,13 +385,13 @@ Public Module UserCode
             MessageBox.Show("当前行的来源类型不支持联查！", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End If
-        ' The sy_from row must exist for the translated name of lkform, since vnd is used without
+        ' The sy_from row must exist for the translated name of lkform, since menuRow is used without
         ' a Nothing check.
-        vnd = OO_00oOO.DataTables("sy_from").Find("menuname ='" & OO_00oOO.Functions.Execute("MessFanyi", lkform, ProjectConfig.GetConfigValue("LangSet", "CN")) & "'", "", 0)
+        menuRow = OO_00oOO.DataTables("sy_from").Find("menuname ='" & OO_00oOO.Functions.Execute("MessFanyi", lkform, ProjectConfig.GetConfigValue("LangSet", "CN")) & "'", "", 0)
 
         ' Each comma-separated part of runcode is passed to Loadtab as written, without trimming.
-        If vnd.IsNull("runcode") = False Then
-            fcontent = vnd.Item("runcode")
+        If menuRow.IsNull("runcode") = False Then
+            fcontent = menuRow.Item("runcode")
             ' 判断所执行命令有无逗号，如有，分别执行
             If fcontent.Contains(",") Then
                 For Each s As String In fcontent.Split(",")
@@ -433,8 +432,7 @@ Public Module UserCode
         ' cbupdate and BtnQxsz both run only after the data is loaded, so they work on the
         ' requested document.
         OO_00oOO.Functions.Execute(cbupdate, lkform, fldtab, loadtabname)
-        frmz = OO_00oOO.Forms(lkform)
-        OO_00oOO.Functions.Execute("BtnQxsz", frmz)
+        OO_00oOO.Functions.Execute("BtnQxsz", OO_00oOO.Forms(lkform))
     End Sub
     Sub ProjectNewExcelTemplate_Click(ByVal e As Foxtable.RibbonButtonEventArgs)
         Syscmd.Project.NewExcelTemplate()
@@ -757,7 +755,7 @@ Public Module UserCode
         Dim more As RibbonMenu.ContextCommand = CType(menu.Items("More"), RibbonMenu.ContextCommand)
         Dim moreOrEqual As RibbonMenu.ContextCommand = CType(menu.Items("MoreOrEqual"), RibbonMenu.ContextCommand)
         Dim equal As RibbonMenu.ContextCommand = CType(menu.Items("Equal"), RibbonMenu.ContextCommand)
-        Dim uequal As RibbonMenu.ContextCommand = CType(menu.Items("NotEqual"), RibbonMenu.ContextCommand)
+        Dim notEqual As RibbonMenu.ContextCommand = CType(menu.Items("NotEqual"), RibbonMenu.ContextCommand)
         Dim filtertrue As RibbonMenu.ContextCommand = CType(menu.Items("FilterTrue"), RibbonMenu.ContextCommand)
         Dim filterfalse As RibbonMenu.ContextCommand = CType(menu.Items("FilterFalse"), RibbonMenu.ContextCommand)
         Dim sameperiod As RibbonMenu.ContextCommandMenu = CType(menu.Items("SamePeriod"), RibbonMenu.ContextCommandMenu)
@@ -782,7 +780,7 @@ Public Module UserCode
             more.Visible = False
             moreOrEqual.Visible = False
             equal.Visible = False
-            uequal.Visible = False
+            notEqual.Visible = False
             sameperiod.Visible = False
             Period.Visible = col.IsDate
 
@@ -811,7 +809,7 @@ Public Module UserCode
                 filtertrue.Visible = True
                 filterfalse.Visible = True
                 equal.Visible = False
-                uequal.Visible = False
+                notEqual.Visible = False
                 less.Visible = False
                 more.Visible = False
                 lessOrEqual.Visible = False
@@ -824,7 +822,7 @@ Public Module UserCode
                 filtertrue.Visible = False
                 filterfalse.Visible = False
                 equal.Visible = True
-                uequal.Visible = True
+                notEqual.Visible = True
                 null.Visible = True
                 notnull.Visible = True
                 ' Range comparisons are hidden for strings and for a null current cell, which has
@@ -849,7 +847,7 @@ Public Module UserCode
             ' and NotEqual visibility set there.
             If table.Current.IsNull(table.ColSel) Then
                 equal.Visible = False
-                uequal.Visible = False
+                notEqual.Visible = False
 
                 sameperiod.Visible = False
                 valuefilter.Delimiter = True
@@ -861,19 +859,19 @@ Public Module UserCode
                     If desc.Length > 15 Then desc = desc.Substring(0, 15) & "..."
                 End If
                 equal.Text = "等于 " & Chr(34) & desc & Chr(34)
-                uequal.Text = "不等于 " & Chr(34) & desc & Chr(34)
+                notEqual.Text = "不等于 " & Chr(34) & desc & Chr(34)
             ElseIf col.IsNumeric Then
                 ' Numeric and date labels use the cell text as shown in the grid, not the stored
                 ' value.
                 equal.Text = "等于 " & table.Text
-                uequal.Text = "不等于 " & table.Text
+                notEqual.Text = "不等于 " & table.Text
                 less.Text = "小于 " & table.Text
                 lessOrEqual.Text = "不大于 " & table.Text
                 more.Text = "大于 " & table.Text
                 moreOrEqual.Text = "不小于 " & table.Text
             ElseIf col.IsDate Then
                 equal.Text = "等于 " & table.Text
-                uequal.Text = "不等于 " & table.Text
+                notEqual.Text = "不等于 " & table.Text
                 less.Text = "早于 " & table.Text
                 more.Text = "晚于 " & table.Text
                 lessOrEqual.Text = "不晚于 " & table.Text
@@ -983,8 +981,8 @@ Public Module UserCode
         If OO_00oOO.CurrentTable IsNot Nothing Then
             If OO_00oOO.CurrentTable.ColSel >= 0 Then
                 Dim col As Col = OO_00oOO.CurrentTable.Cols(OO_00oOO.CurrentTable.ColSel)
-                Dim col1 As DataCol = col.DataCol
-                col1.AllowEdit = Not col1.AllowEdit
+                Dim dataCol As DataCol = col.DataCol
+                dataCol.AllowEdit = Not dataCol.AllowEdit
             End If
         End If
     End Sub
@@ -1268,9 +1266,9 @@ Public Module UserCode
         If OO_00oOO.CurrentTable IsNot Nothing Then
             If OO_00oOO.CurrentTable.ColSel >= 0 Then
                 Dim col As Col = OO_00oOO.CurrentTable.Cols(OO_00oOO.CurrentTable.ColSel)
-                Dim col1 As DataCol = col.DataCol
+                Dim dataCol As DataCol = col.DataCol
 
-                col1.RaiseDataColChanged()
+                dataCol.RaiseDataColChanged()
             End If
         End If
     End Sub
@@ -1301,7 +1299,7 @@ Public Module UserCode
         Dim more As RibbonMenu.Button = CType(menubtn.Items("More"), RibbonMenu.Button)
         Dim moreOrEqual As RibbonMenu.Button = CType(menubtn.Items("MoreOrEqual"), RibbonMenu.Button)
         Dim equal As RibbonMenu.Button = CType(menubtn.Items("Equal"), RibbonMenu.Button)
-        Dim uequal As RibbonMenu.Button = CType(menubtn.Items("NotEqual"), RibbonMenu.Button)
+        Dim notEqual As RibbonMenu.Button = CType(menubtn.Items("NotEqual"), RibbonMenu.Button)
         Dim sameperiod As RibbonMenu.MenuButton = CType(menubtn.Items("SamePeriod"), RibbonMenu.MenuButton)
         Dim Period As RibbonMenu.MenuButton = CType(menubtn.Items("Period"), RibbonMenu.MenuButton)
         Dim sep As RibbonMenu.Separator = CType(menubtn.Items("Separator"), RibbonMenu.Separator)
@@ -1324,7 +1322,7 @@ Public Module UserCode
             more.Visible = False
             moreOrEqual.Visible = False
             equal.Visible = False
-            uequal.Visible = False
+            notEqual.Visible = False
             sameperiod.Visible = False
             sep.Visible = False
             Period.Visible = col.IsDate
@@ -1346,7 +1344,7 @@ Public Module UserCode
                 filtertrue.Visible = True
                 filterfalse.Visible = True
                 equal.Visible = False
-                uequal.Visible = False
+                notEqual.Visible = False
                 less.Visible = False
                 more.Visible = False
                 lessOrEqual.Visible = False
@@ -1357,7 +1355,7 @@ Public Module UserCode
                 filtertrue.Visible = False
                 filterfalse.Visible = False
                 equal.Visible = True
-                uequal.Visible = True
+                notEqual.Visible = True
                 null.Visible = True
                 notnull.Visible = True
                 If table.Current.IsNull(table.ColSel) OrElse col.IsString Then
@@ -1377,7 +1375,7 @@ Public Module UserCode
             ' after the type block has run.
             If table.Current.IsNull(table.ColSel) Then
                 equal.Visible = False
-                uequal.Visible = False
+                notEqual.Visible = False
                 menubtn.Items("SamePeriod").Visible = False
             ElseIf col.IsString Then
                 Dim desc As String = table.Text
@@ -1385,17 +1383,17 @@ Public Module UserCode
                     If desc.Length > 15 Then desc = desc.Substring(0, 15) & "..."
                 End If
                 equal.Text = "等于 " & Chr(34) & desc & Chr(34)
-                uequal.Text = "不等于 " & Chr(34) & desc & Chr(34)
+                notEqual.Text = "不等于 " & Chr(34) & desc & Chr(34)
             ElseIf col.IsNumeric Then
                 equal.Text = "等于 " & table.Text
-                uequal.Text = "不等于 " & table.Text
+                notEqual.Text = "不等于 " & table.Text
                 less.Text = "小于 " & table.Text
                 lessOrEqual.Text = "不大于 " & table.Text
                 more.Text = "大于 " & table.Text
                 moreOrEqual.Text = "不小于 " & table.Text
             ElseIf col.IsDate Then
                 equal.Text = "等于 " & table.Text
-                uequal.Text = "不等于 " & table.Text
+                notEqual.Text = "不等于 " & table.Text
                 less.Text = "早于 " & table.Text
                 more.Text = "晚于 " & table.Text
                 lessOrEqual.Text = "不晚于 " & table.Text
@@ -1560,31 +1558,31 @@ Public Module UserCode
             End If
 
             '执行聚合,并写入消息
-            Dim m As RibbonMenu.MenuButton = CType(group.Items("Other"), RibbonMenu.MenuButton)
+            Dim otherMenu As RibbonMenu.MenuButton = CType(group.Items("Other"), RibbonMenu.MenuButton)
             ' Std, StdPop, Var and VarPop are toggle buttons under the Other menu, so Pressed is
             ' read instead of Checked. For 10, 20 and 30: Std 10, StdPop about 8.165, Var 100,
             ' VarPop about 66.67.
-            If CType(m.Items("Std"), RibbonMenu.ToggleButton).Pressed Then
+            If CType(otherMenu.Items("Std"), RibbonMenu.ToggleButton).Pressed Then
                 msg += "标准差:" & CStr(table.Aggregate(Foxtable.AggregateEnum.Std, table.TopRow, table.LeftCol, table.BottomRow, table.RightCol)) & " "
             End If
 
             '执行聚合,并写入消息
-            If CType(m.Items("StdPop"), RibbonMenu.ToggleButton).Pressed Then
+            If CType(otherMenu.Items("StdPop"), RibbonMenu.ToggleButton).Pressed Then
                 msg += "总体标准差:" & CStr(table.Aggregate(Foxtable.AggregateEnum.StdPop, table.TopRow, table.LeftCol, table.BottomRow, table.RightCol)) & " "
             End If
 
             '执行聚合,并写入消息
-            If CType(m.Items("Var"), RibbonMenu.ToggleButton).Pressed Then
+            If CType(otherMenu.Items("Var"), RibbonMenu.ToggleButton).Pressed Then
                 msg += "方差:" & CStr(table.Aggregate(Foxtable.AggregateEnum.Var, table.TopRow, table.LeftCol, table.BottomRow, table.RightCol)) & " "
             End If
 
             '执行聚合,并写入消息
-            If CType(m.Items("VarPop"), RibbonMenu.ToggleButton).Pressed Then
+            If CType(otherMenu.Items("VarPop"), RibbonMenu.ToggleButton).Pressed Then
                 msg += "总体方差:" & CStr(table.Aggregate(Foxtable.AggregateEnum.VarPop, table.TopRow, table.LeftCol, table.BottomRow, table.RightCol)) & " "
             End If
 
             ' 释放
-            m = Nothing
+            otherMenu = Nothing
             ' Message3 is replaced whole. With the toggle pressed and nothing checked, it becomes
             ' empty.
             group = Nothing
@@ -1695,9 +1693,9 @@ Public Module UserCode
         If OO_00oOO.CurrentTable IsNot Nothing Then
             If OO_00oOO.CurrentTable.ColSel >= 0 Then
                 Dim col As Col = OO_00oOO.CurrentTable.Cols(OO_00oOO.CurrentTable.ColSel)
-                Dim col1 As DataCol = col.DataCol
+                Dim dataCol As DataCol = col.DataCol
 
-                col1.RaiseDataColChanged()
+                dataCol.RaiseDataColChanged()
             End If
         End If
     End Sub
@@ -1757,14 +1755,13 @@ Public Module UserCode
     ''' detail table (srtab). Names not listed get a message and nothing is opened.
     ''' </summary>
     Sub CellMenuOpenDownstreamBill_Click(ByVal e As Foxtable.ContextCommandEventArgs)
-        Dim vnd As Foxtable.DataRow
+        Dim menuRow As Foxtable.DataRow
         Dim cmd As Foxtable.SQLCommand, cmd1 As Foxtable.SQLCommand, cmd2 As Foxtable.SQLCommand, cmd3 As Foxtable.SQLCommand
         Dim lkform As String, fldtab As String, souid1 As String '联查的页面名称， 联查的字段名称，主体表名称
         Dim srtab As String                                                                         '联查操作后,要加载剩余排序的重建表
         Dim tb As Foxtable.Table = OO_00oOO.CurrentTable
-        Dim frd As Foxtable.DataRow, souidstr As String
+        Dim detailRow As Foxtable.DataRow, souidstr As String
         Dim soutype As String, loadtabname As String, fcontent As String
-        Dim frmz As Foxtable.WinForm.Form
 
         ' Every branch must set lkform, fldtab, srtab and souidstr. Branches that find the target
         ' with an SQL query also set souid1 to a ready-made filter. Branches that set soutype
@@ -1929,14 +1926,14 @@ Public Module UserCode
         End If
 
         ' The sy_from row is found by the translated menu name of lkform, using the LangSet config
-        ' value (default "CN"). vnd is used without a Nothing check, so sy_from must hold a row
+        ' value (default "CN"). menuRow is used without a Nothing check, so sy_from must hold a row
         ' for every form named above.
-        vnd = OO_00oOO.DataTables("sy_from").Find("menuname ='" & OO_00oOO.Functions.Execute("MessFanyi", lkform, ProjectConfig.GetConfigValue("LangSet", "CN")) & "'", "", 0)
+        menuRow = OO_00oOO.DataTables("sy_from").Find("menuname ='" & OO_00oOO.Functions.Execute("MessFanyi", lkform, ProjectConfig.GetConfigValue("LangSet", "CN")) & "'", "", 0)
 
         ' runcode may list several names separated by commas; each one goes to Loadtab in turn.
         ' Parts are not trimmed, so "a, b" passes "a" and " b".
-        If vnd.IsNull("runcode") = False Then
-            fcontent = vnd.Item("runcode")
+        If menuRow.IsNull("runcode") = False Then
+            fcontent = menuRow.Item("runcode")
             ' 判断所执行命令有无逗号，如有，分别执行
             If fcontent.Contains(",") Then
                 For Each s As String In fcontent.Split(",")
@@ -1974,24 +1971,24 @@ Public Module UserCode
                 ' The filter column depends on the source: dhzid for qm_shd, cdzid for qm_mobjd,
                 ' and souid otherwise. The soutype condition is added only when a branch set
                 ' soutype.
-                frd = CType(OO_00oOO.Functions.Execute("SqlFindRow", srtab, "souid=" & souidstr), Foxtable.DataRow)
+                detailRow = OO_00oOO.Functions.Execute("SqlFindRow", srtab, "souid=" & souidstr)
 
             ElseIf tb.Name = "qm_shd.qm_shds" Then
-                frd = CType(OO_00oOO.Functions.Execute("SqlFindRow", srtab, "soutype = '" & soutype & "' and dhzid=" & souidstr), Foxtable.DataRow)
+                detailRow = OO_00oOO.Functions.Execute("SqlFindRow", srtab, "soutype = '" & soutype & "' and dhzid=" & souidstr)
             ElseIf tb.Name = "qm_mobjd.qm_mobjds" Then
-                frd = CType(OO_00oOO.Functions.Execute("SqlFindRow", srtab, "soutype = '" & soutype & "' and cdzid=" & souidstr), Foxtable.DataRow)
+                detailRow = OO_00oOO.Functions.Execute("SqlFindRow", srtab, "soutype = '" & soutype & "' and cdzid=" & souidstr)
             Else
-                frd = CType(OO_00oOO.Functions.Execute("SqlFindRow", srtab, "soutype = '" & soutype & "' and souid=" & souidstr), Foxtable.DataRow)
+                detailRow = OO_00oOO.Functions.Execute("SqlFindRow", srtab, "soutype = '" & soutype & "' and souid=" & souidstr)
             End If
 
-            ' frd is read without a Nothing check, so a search that finds no row fails here.
+            ' detailRow is read without a Nothing check, so a search that finds no row fails here.
             ' Headers load before LoadChildren so the detail rows can be matched to them by ID.
-            OO_00oOO.DataTables(fldtab).LoadFilter = "id = " & frd.Item("ID")
+            OO_00oOO.DataTables(fldtab).LoadFilter = "id = " & detailRow.Item("ID")
             OO_00oOO.DataTables(fldtab).Load(False)
             OO_00oOO.DataTables(fldtab).LoadChildren(srtab, "ID", "ID")
             ' The view filter repeats the load condition, so the grid shows only the requested
             ' document.
-            OO_00oOO.Tables(fldtab).Filter = "id = " & frd.Item("ID")
+            OO_00oOO.Tables(fldtab).Filter = "id = " & detailRow.Item("ID")
         Else
             OO_00oOO.DataTables(fldtab).LoadFilter = souid1
             OO_00oOO.DataTables(fldtab).Load(False)
@@ -2003,8 +2000,7 @@ Public Module UserCode
         ' new rows.
         OO_00oOO.Forms(lkform).Controls("Btn_sx").PerformClick()
 
-        frmz = OO_00oOO.Forms(lkform)
-        OO_00oOO.Functions.Execute("BtnQxsz", frmz)
+        OO_00oOO.Functions.Execute("BtnQxsz", OO_00oOO.Forms(lkform))
 
     End Sub
 
