@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>Fix 2: the grids under a user's keys and mouse: the add-row line, emptied cells, the picker by keyboard.</summary>
+''' <summary>The grids under a user's keys and mouse: the add-row line, emptied cells, the picker by keyboard.</summary>
 Public Class GridInputTests
 
     <Fact>

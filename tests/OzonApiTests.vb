@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Net
 Imports Xunit
 
-''' <summary>Step 4: the OZON functions of 009 against the OZON stand-in, from the ozon toolbar where they have an item.</summary>
+''' <summary>The OZON functions of 009 against the OZON stand-in, from the ozon toolbar where they have an item.</summary>
 Public Class OzonApiTests
     Implements IDisposable
     Private ReadOnly Api As OzonApi.Server = StartOzonApi()

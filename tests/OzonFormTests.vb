@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>Step 3: the main form ozon, its query bar, tabs, tree, panes and detail tables.</summary>
+''' <summary>The main form ozon, its query bar, tabs, tree, panes and detail tables.</summary>
 Public Class OzonFormTests
 
     Private Shared Function Ozon() As Foxtable.WinForm.Form

@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>Step 3: the product picker skucz, dropped down from a SKU cell of 采购订单, 盘点单 and the MRP table.</summary>
+''' <summary>The product picker skucz, dropped down from a SKU cell of 采购订单, 盘点单 and the MRP table.</summary>
 Public Class PickerTests
 
     ''' <summary>Types a character into a cell, as a user does: a click on the cell, then the key.</summary>

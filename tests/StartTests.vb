@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>Step 1: the start opens a project folder, connects ozdb, runs Startup and closes with BeforeCloseProject.</summary>
+''' <summary>The start opens a project folder, connects ozdb, runs Startup and closes with BeforeCloseProject.</summary>
 Public Class StartTests
 
     <Fact>

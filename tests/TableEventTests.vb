@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>Step 2: the data tables' own rules, through data events and the main window's grids.</summary>
+''' <summary>The data tables' own rules, through data events and the main window's grids.</summary>
 Public Class TableEventTests
 
     ''' <summary>Types a value into a cell of a main table's grid, as a user would; False when the edit is refused.</summary>

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>Step 3: the form update: version, registration (unregistered here), shops and users.</summary>
+''' <summary>The form update: version, registration (unregistered here), shops and users.</summary>
 Public Class UpdateFormTests
 
     Private Shared Function Upd() As Foxtable.WinForm.Form
