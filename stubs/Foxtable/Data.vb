@@ -174,10 +174,14 @@ Namespace Foxtable
             Return Convert.ChangeType(v, tp, CultureInfo.InvariantCulture)
         End Function
 
-        ''' <summary>A null number reads as 0, a null text as "", a null yes/no as False, a null date as Nothing.
-        ''' A deleted row (the Original state filter shows it) reads its original values.</summary>
+        ''' <summary>The values a row shows: a deleted row (the Original state filter shows it) its original ones.</summary>
+        Friend Shared Function Shown(r As System.Data.DataRow) As DataRowVersion
+            Return If(r.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default)
+        End Function
+
+        ''' <summary>A null number reads as 0, a null text as "", a null yes/no as False, a null date as Nothing.</summary>
         Friend Shared Function Read(r As System.Data.DataRow, col As String) As Object
-            Dim v = r(col, If(r.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default))
+            Dim v = r(col, Shown(r))
             If v IsNot DBNull.Value Then Return v
             Dim tp = r.Table.Columns(col).DataType
             If tp Is GetType(String) Then Return ""
@@ -585,7 +589,7 @@ Namespace Foxtable
         End Property
 
         Public Function IsNull(col As String) As Boolean
-            Return Base(col, If(Base.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default)) Is DBNull.Value
+            Return Base(col, Db.Shown(Base)) Is DBNull.Value
         End Function
 
         Public Sub Save()
